@@ -1,0 +1,41 @@
+Imports Microsoft.Extensions.Configuration
+
+Partial Public Class frmMain
+    Inherits System.Windows.Forms.Form
+
+#Region "Controls"
+    Private WithEvents lblCabinAnnouncement As Label
+    Private WithEvents Label37 As Label
+    Private WithEvents Label16 As Label
+    Private WithEvents Label32 As Label
+    Private WithEvents Label38 As Label
+#End Region
+
+#Region "Variables"
+    ''' <summary>
+    ''' A Forms timer raises Tick on the UI thread, so its handler can touch controls directly.
+    ''' </summary>
+    Private WithEvents tmrUiHeartbeat As System.Windows.Forms.Timer
+
+    ' Background Workers
+    Private WithEvents bgWorker_Welcome As ComponentModel.BackgroundWorker
+    ''' <summary>
+    ''' One worker per announcement, because a single BackgroundWorker throws if started again while
+    ''' still busy.
+    ''' </summary>
+    Private WithEvents bgWorker_SafetyBriefing As ComponentModel.BackgroundWorker
+    Private WithEvents bgWorker_Turbulence As ComponentModel.BackgroundWorker
+#End Region
+
+#Region "Properties"
+    Friend Shared Property Config As IConfiguration
+        Get
+            Return _Config
+        End Get
+        Set(value As IConfiguration)
+            _Config = value
+        End Set
+    End Property
+#End Region
+
+End Class
