@@ -75,7 +75,7 @@ Public NotInheritable Class AirportDatabase
                         ' empty for this run.
                         client.Timeout = TimeSpan.FromSeconds(15)
                         Dim fileContent As String = Await client.GetStringAsync(fstrCSVUrl)
-                        Await File.WriteAllTextAsync(fstrCSVFile, fileContent)
+                        Await Task.Run(Sub() File.WriteAllText(fstrCSVFile, fileContent))
                     End Using
                 End Using
             End If

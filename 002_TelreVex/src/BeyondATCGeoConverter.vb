@@ -16,7 +16,7 @@ Public Class BeyondATCGeoConverter
         _originLon = originLongitude
     End Sub
 
-    Public Function BiasToLatLon(biasX As Double, biasZ As Double) As ValueTuple(Of Double, Double)
+    Public Function BiasToLatLon(biasX As Double, biasZ As Double) As (Latitude As Double, Longitude As Double)
 
         ' Approximation locale WGS84
         Dim dLat As Double = biasZ / EarthRadius

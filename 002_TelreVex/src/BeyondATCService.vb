@@ -24,7 +24,7 @@ Public Class BeyondATCService
             Dim batcUrl As New Uri("ws://127.0.0.1:41716")
 
             ' WebsocketClient constructor without custom client factory and memory stream manager
-            _batcClient = New WebsocketClient(batcUrl, Nothing, Nothing)
+            _batcClient = New WebsocketClient(batcUrl)
             ' The client reconnects when no message arrives for 5 seconds, so a quiet feed
             ' produces periodic reconnects that are logged as status lines.
             _batcClient.ReconnectTimeout = TimeSpan.FromSeconds(5)
@@ -228,7 +228,7 @@ Public Class BeyondATCService
         End Try
     End Sub
 
-    Private Sub HandleReconnection(info As ReconnectionInfo)
+    Private Sub HandleReconnection(info As Models.ReconnectionInfo)
         ' The first connection is already covered by the "Listener started" line, so only later
         ' reconnects are logged.
         If info.Type <> ReconnectionType.Initial Then

@@ -160,7 +160,7 @@ Public Class CabinManager
     End Sub
 
     Private Async Function GalbeRiaListenerAsync(ct As Threading.CancellationToken) As Task
-        Dim AircraftURL As String = "http://127.0.0.1:8080/xml?query=aircraft"
+        Dim AircraftURL As String = If(frmMain.Config?("GalbeRiaXmlUrl"), "http://127.0.0.1:8080/xml") & "?query=aircraft"
         Dim activeAircraft As GalbeRiaAircraftType = GalbeRiaAircraftType.Unknown
 
         Do While Not ct.IsCancellationRequested

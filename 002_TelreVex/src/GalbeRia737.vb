@@ -290,7 +290,7 @@ Public Class GalbeRia737
                 If Not Directory.Exists(lstrDrive) Then Continue For
 
                 ' Alle Verzeichnisse bis zu einer gewissen Tiefe durchsuchen
-                For Each dir In Directory.GetDirectories(lstrDrive)
+                For Each dir As String In Directory.GetDirectories(lstrDrive)
                     ' The file directly in a top-level folder is checked before that folder's
                     ' subfolders, so it wins over a copy one level further down.
                     Dim fullPath = Path.Combine(dir, lstrTargetFile)

@@ -17,9 +17,11 @@ Public NotInheritable Class HardwareFingerprint
         ' Trimming and upper-casing make the same GUID always hash to the same ID; changing the
         ' prefix changes every issued ID.
         Dim payload = "TelreVex-License-v1|" & machineGuid.Trim().ToUpperInvariant()
-        Dim hash = SHA256.HashData(Encoding.UTF8.GetBytes(payload))
+        Using sha = SHA256.Create()
+            Dim hash = sha.ComputeHash(Encoding.UTF8.GetBytes(payload))
 
-        Return Convert.ToHexString(hash)
+            Return BitConverter.ToString(hash).Replace("-", "")
+        End Using
     End Function
 
     Private Shared Function GetMachineGuid() As String

@@ -59,7 +59,7 @@ Public Class IniBuildsAircraftProvider
 		Me.ffuncEngine2Running = engine2Running
 	End Sub
 
-	Public ReadOnly Property ProviderName As String Implements IAircraftProvider.ProviderName
+	Public Overridable ReadOnly Property ProviderName As String Implements IAircraftProvider.ProviderName
 		Get
 			Return "iniBuilds"
 		End Get

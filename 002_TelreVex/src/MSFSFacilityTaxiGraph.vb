@@ -3553,6 +3553,10 @@ Public Class MSFSFacilityTaxiGraph
         ''' Nodens alla edges med indexering och viktning
         ''' </summary>
         Public ReadOnly Property Edges As New List(Of Edge)
+
+        Public Function DistanceTo(other As Node) As Double
+            Return MSFSFacilityTaxiGraph.Distance(Me, other)
+        End Function
     End Class
 
     ''' <summary>
@@ -3621,6 +3625,37 @@ Public Class MSFSFacilityTaxiGraph
         ''' Stays -1 until FinalizeParkings runs, and also when the parking has no connector.
         ''' </summary>
         Public Property TaxiPointIndex As Integer = -1
+
+    End Class
+
+    ''' <summary>
+    ''' Min-priority queue (.NET Framework has none). The list is kept sorted from highest to lowest
+    ''' priority, so Dequeue takes the last item; equal priorities leave in the order they came.
+    ''' </summary>
+    Private Class PriorityQueue(Of TElement, TPriority)
+
+        Private ReadOnly _Items As New List(Of KeyValuePair(Of TPriority, TElement))
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _Items.Count
+            End Get
+        End Property
+
+        Public Sub Enqueue(element As TElement, priority As TPriority)
+            Dim lintLow = 0, lintHigh = _Items.Count
+            While lintLow < lintHigh
+                Dim lintMid = (lintLow + lintHigh) \ 2
+                If Comparer(Of TPriority).Default.Compare(_Items(lintMid).Key, priority) > 0 Then lintLow = lintMid + 1 Else lintHigh = lintMid
+            End While
+            _Items.Insert(lintLow, New KeyValuePair(Of TPriority, TElement)(priority, element))
+        End Sub
+
+        Public Function Dequeue() As TElement
+            Dim lobjItem = _Items(_Items.Count - 1)
+            _Items.RemoveAt(_Items.Count - 1)
+            Return lobjItem.Value
+        End Function
 
     End Class
 

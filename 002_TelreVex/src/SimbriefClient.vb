@@ -66,7 +66,7 @@ Public Class SimBriefClient
     Public Async Function LoadSimBriefFlightPlanRoute(lstrUserid As String) As Task(Of Boolean)
         Dim brsultat As Boolean
         Dim lstrSimbriefAPIURL As String
-        lstrSimbriefAPIURL = $"https://www.simbrief.com/api/xml.fetcher.php?userid={lstrUserid}"
+        lstrSimbriefAPIURL = $"{If(frmMain.Config?("SimBriefUrl"), "https://www.simbrief.com/api/xml.fetcher.php")}?userid={lstrUserid}"
         Try
             Dim request = New HttpRequestMessage(HttpMethod.Get, lstrSimbriefAPIURL)
 

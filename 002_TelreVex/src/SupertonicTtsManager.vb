@@ -949,9 +949,9 @@ Public Class SupertonicTtsManager
                     Dim lobjFileInfo As FileInfo = New FileInfo(lstrOutputFile)
                     ' Reads the whole file back only for the log. The hash lets the outputs of
                     ' repeated runs be compared.
-                    Dim lstrHash As String = Convert.ToHexString(
-                        SHA256.HashData(File.ReadAllBytes(lstrOutputFile))
-                    )
+                    Dim lstrHash As String = BitConverter.ToString(
+                        SHA256.Create().ComputeHash(File.ReadAllBytes(lstrOutputFile))
+                    ).Replace("-", "")
 
                     WriteLog(
                         "[SUPERTONIC RAW WAV] " &

@@ -13,8 +13,9 @@ Public NotInheritable Class TrialManager
     ' Configuration
     '==================================================
 
-    Private Const TRIAL_API_URL As String =
-        "https://licensing.example/api/trial.php"
+    Private Shared Function TRIAL_API_URL() As String
+        Return If(frmMain.Config?("TrialUrl"), "https://licensing.example/api/trial.php")
+    End Function
 
     Private Const TRIAL_TEST_API_URL As String =
     "https://licensing.example/api/trial_120h_test.php"

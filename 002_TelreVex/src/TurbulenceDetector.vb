@@ -1,4 +1,4 @@
-Public Class TurbulenceDetector
+Friend Class TurbulenceDetector
     Private ReadOnly accelHistory As New List(Of Double)
     Private ReadOnly historySize As Integer = 20
     Public Property CurrentLevel As modFunction.TurbulenceLevel = modFunction.TurbulenceLevel.None

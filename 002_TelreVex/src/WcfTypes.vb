@@ -36,3 +36,36 @@ Public Enum PilotRole
     Captain
     FirstOfficer
 End Enum
+
+''' <summary>
+''' Client of the GalbeRia SDK over the contract above, at net.tcp://127.0.0.1:8082/SDK. Connect
+''' subscribes for one panel mode ("mcdu" or "efis"); efisGetRange reads the EFIS range DataRef.
+''' </summary>
+Public Class GalbeRiaSdkClient
+    Private Const EFIS_RANGE_DATAREF As String = "EFIS_RANGE"
+    Private fobjSdk As ISDK
+
+    Public Property ComPort As String
+    Public Property Mode As String
+
+    Public Function Connect(lstrComPort As String, lstrMode As String) As Boolean
+        Try
+            Dim lobjFactory As New DuplexChannelFactory(Of ISDK)(New InstanceContext(New GalbeRiaCallback()), New NetTcpBinding(SecurityMode.None), "net.tcp://127.0.0.1:8082/SDK")
+            fobjSdk = lobjFactory.CreateChannel()
+            ComPort = lstrComPort
+            Mode = lstrMode
+            Return fobjSdk.Subscribe()
+        Catch ex As Exception
+            WriteLog("[WCF] " & ex.Message)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' -1 when not connected or the DataRef has no value.
+    ''' </summary>
+    Public Function efisGetRange() As Integer
+        Dim lobjValue = fobjSdk?.ReadDataRef(EFIS_RANGE_DATAREF)
+        Return If(lobjValue Is Nothing, -1, CInt(lobjValue))
+    End Function
+End Class

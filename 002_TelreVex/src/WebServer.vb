@@ -11,7 +11,6 @@ Imports System.Windows.Forms
 Imports Newtonsoft.Json.Linq
 Imports System.Text.RegularExpressions
 Imports TelreVex.frmMain
-Imports System.Windows
 
 Public Class WebServer
     Private listener As HttpListener
@@ -942,7 +941,7 @@ Public Class WebServer
                     End If
 
                     Dim icaoIds = idsRaw.ToUpperInvariant().
-                             Split(","c, StringSplitOptions.RemoveEmptyEntries).
+                             Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries).
                              Select(Function(x) x.Trim()).
                              Distinct().
                              ToArray()
@@ -952,7 +951,7 @@ Public Class WebServer
                         Return
                     End If
 
-                    Dim targetUrl As String = "https://aviationweather.gov/api/data/metar?ids=" & String.Join(",", icaoIds) & "&format=json"
+                    Dim targetUrl As String = If(frmMain.Config?("MetarUrl"), "https://aviationweather.gov/api/data/metar") & "?ids=" & String.Join(",", icaoIds) & "&format=json"
 
                     Using client As New System.Net.Http.HttpClient()
                         client.Timeout = TimeSpan.FromSeconds(15)
@@ -1643,7 +1642,7 @@ Public Class WebServer
 
     Public Async Function GetFMSData() As Task(Of String)
         Try
-            Return Await _fmsClient.GetStringAsync("http://127.0.0.1:8080/xml?query=fms")
+            Return Await _fmsClient.GetStringAsync(If(frmMain.Config?("GalbeRiaXmlUrl"), "http://127.0.0.1:8080/xml") & "?query=fms")
         Catch
             Return Nothing
         End Try

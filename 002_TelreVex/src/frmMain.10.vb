@@ -100,7 +100,7 @@ Partial Public Class frmMain
             ' AI_TRAFFIC_REQUEST_TIMEOUT_MS (5000 ms) the flag is forced back to 0, so one lost
             ' answer cannot stop polling for good.
             If Threading.Volatile.Read(fintAiTrafficRequestPending) = 1 Then
-                If Environment.TickCount64 - flngAiTrafficRequestStarted >= AI_TRAFFIC_REQUEST_TIMEOUT_MS Then
+                If (Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)) - flngAiTrafficRequestStarted >= AI_TRAFFIC_REQUEST_TIMEOUT_MS Then
                     Threading.Interlocked.Exchange(fintAiTrafficRequestPending, 0)
                 Else
                     Exit Sub
@@ -115,7 +115,7 @@ Partial Public Class frmMain
 
             ' The start time is stamped only after the slot is claimed, so the timeout is measured
             ' from the request actually sent.
-            flngAiTrafficRequestStarted = Environment.TickCount64
+            flngAiTrafficRequestStarted = Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)
 
             Try
                 'Always request AI Traffic
@@ -149,7 +149,7 @@ Partial Public Class frmMain
             ' This follows the same pending, timeout and claim pattern as the AI traffic tick, and
             ' it shares the same 5000 ms limit.
             If Threading.Volatile.Read(fintGroundVehicleRequestPending) = 1 Then
-                If Environment.TickCount64 - flngGroundVehicleRequestStarted >= AI_TRAFFIC_REQUEST_TIMEOUT_MS Then
+                If (Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)) - flngGroundVehicleRequestStarted >= AI_TRAFFIC_REQUEST_TIMEOUT_MS Then
                     ' When no answer came within the timeout, both lists are emptied under
                     ' groundVehicleLock. This drops the last known vehicles rather than showing a
                     ' batch that may be partial or stale.
@@ -168,7 +168,7 @@ Partial Public Class frmMain
                 Exit Sub
             End If
 
-            flngGroundVehicleRequestStarted = Environment.TickCount64
+            flngGroundVehicleRequestStarted = Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)
             ' The radius is 5000 metres, which is unrelated to the timeout constant. Any exception
             ' in this Try also stops the ground timer, unlike the AI traffic tick.
             my_SimConnect.RequestDataOnSimObjectType(DATA_REQUESTS.REQUEST_GROUNDVEHICLES, DEFINITIONS.GROUNDVEHICLES, 5000, SIMCONNECT_SIMOBJECT_TYPE.GROUND)
@@ -342,7 +342,8 @@ Partial Public Class frmMain
     Public Function PlayWavAsync(ByVal lstrFilePath As String) As Task
         Return Task.Run(
             Sub()
-                Call PlayWav(lstrFilePath)
+                Dim lobjPlayer As New SoundPlayerTask With {.FilePath = lstrFilePath}
+                lobjPlayer.PlaySound()
             End Sub
         )
     End Function

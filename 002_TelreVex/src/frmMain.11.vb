@@ -4,7 +4,6 @@ Imports System.Diagnostics
 Imports System.IO
 Imports System.Text.Json
 Imports System.Threading
-Imports System.Windows
 
 Imports AutoUpdaterDotNET
 Imports Microsoft.FlightSimulator.SimConnect
@@ -281,7 +280,7 @@ Partial Public Class frmMain
         ' e.NewValue. The write is deferred until after the event has finished.
         BeginInvoke(Sub()
                         Dim lstrPhase = lstCheckPhrase.Items(e.Index).ToString()
-                        Write_Config(lstrPhase, (e.NewValue = CheckState.Checked))
+                        UpdateAppSetting(lstrPhase, (e.NewValue = CheckState.Checked))
                     End Sub)
     End Sub
 

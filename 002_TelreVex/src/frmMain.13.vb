@@ -121,24 +121,8 @@ Partial Public Class frmMain
             ' the guard above even if the task has not started yet.
             fbolPrepareTakeoffPlaying = True
 
-            Task.Run(Async Function()
-                         Dim lobjPlayCabinScript As New PlayCabinScript(myVoiceAttendant,
-                                     SoundRoot,
-                                     fdblSettings_Volume_VoiceAttendant,
-                                     "PrepareTakeoff",
-                                     valCabinPhase.PrepareTakeoff)
-
-                         Await lobjPlayCabinScript.Play()
-                         ' Played is set before Playing is cleared, so no tick can see both False
-                         ' and start the call a second time. If Play throws, these lines are
-                         ' skipped and Playing stays True, which blocks any later trigger. The
-                         ' exception stays inside the discarded task and never reaches the Catch
-                         ' below.
-                         fbolPrepareTakeoffPlayed = True
-                         fbolPrepareTakeOffAdviced = True
-                         fbolPrepareTakeoffPlaying = False
-
-                     End Function)
+            ' PlayPrepareTakeoffAsync sets Played after playback and clears Playing on every path.
+            Task.Run(Function() (New PrepareTakeoffAnnouncement With {.RunwayDistance = lnmDistance, .Owner = Me}).PlayPrepareTakeoffAsync())
 
         Catch ex As Exception
             ' Only errors raised before or by Task.Run land here; errors during playback happen
@@ -180,11 +164,7 @@ Partial Public Class frmMain
             fbolPrepareTakeoffPlaying = True
 
             Task.Run(Async Function()
-                         Await PlayCabinAnnouncement(
-                        "PrepareTakeoff",
-                        valCabinPhase.PrepareTakeoff,
-                        valFlightPhase.Departure,
-                        Sub() fbolPrepareTakeoffPlayed = True)
+                         Await (New PrepareTakeoffAnnouncement With {.RunwayDistance = lnmDistance, .Owner = Me}).PlayPrepareTakeoffAsync()
                          fbolPrepareTakeoffPlaying = False
                      End Function)
 
@@ -219,11 +199,7 @@ Partial Public Class frmMain
             fbolPrepareTakeoffPlaying = True
 
             Task.Run(Async Function()
-                         Await PlayCabinAnnouncement(
-                    "PrepareTakeoff",
-                    valCabinPhase.PrepareTakeoff,
-                    valFlightPhase.Departure,
-                    Sub() fbolPrepareTakeoffPlayed = True)
+                         Await (New PrepareTakeoffAnnouncement With {.RunwayDistance = lnmDistance, .Owner = Me}).PlayPrepareTakeoffAsync()
                          fbolPrepareTakeoffPlaying = False
                      End Function)
 

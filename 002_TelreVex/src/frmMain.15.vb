@@ -66,11 +66,14 @@ Partial Public Class frmMain
         "EnglishText=" & lstrEnglishText
 
         Dim lbytInput() As Byte = Encoding.UTF8.GetBytes(lstrInputData)
-        Dim lbytHash() As Byte = SHA256.HashData(lbytInput)
+        Dim lbytHash() As Byte
+        Using lobjSha As SHA256 = SHA256.Create()
+            lbytHash = lobjSha.ComputeHash(lbytInput)
+        End Using
 
         ' Returns 64 uppercase hex characters; the comparison in IsCabinWavCacheValid ignores
         ' case.
-        Return Convert.ToHexString(lbytHash)
+        Return BitConverter.ToString(lbytHash).Replace("-", "")
 
     End Function
 

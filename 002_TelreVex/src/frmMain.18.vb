@@ -1010,7 +1010,7 @@ Partial Public Class frmMain
             Dim lobjToNode = pRoute(lintFromNodeIndex + 1)
 
             Dim lobjEdge =
-            lobjFromNode.Edges.FirstOrDefault(Function(e) e.ToNode = lobjToNode.Index)
+            lobjFromNode.Edges.FirstOrDefault(Function(e) e.ToNode.Index = lobjToNode.Index)
             If lobjEdge Is Nothing Then
                 TaxiLog.Info("[FACILITY ARRIVAL EDGE] " & lobjFromNode.Index &
                          " -> " & lobjToNode.Index &

@@ -114,7 +114,7 @@ Partial Public Class frmMain
             ' Edges are matched by object identity, so route nodes must be the graph's own
             ' instances. A pair with no direct A→B edge adds nothing, and when there are several
             ' such edges only the first counts.
-            Dim edge = oA.Edges.FirstOrDefault(Function(ee) ee.TargetNode Is oB)
+            Dim edge = oA.Edges.FirstOrDefault(Function(ee) ee.ToNode Is oB)
 
             If edge IsNot Nothing Then
                 dblTotal += edge.Length
@@ -148,7 +148,7 @@ Partial Public Class frmMain
         For iLoop = 0 To route.Count - 2
             Dim oA = route(iLoop)
             Dim oB = route(iLoop + 1)
-            Dim oEdge = oA.Edges.FirstOrDefault(Function(ee) ee.TargetNode Is oB)
+            Dim oEdge = oA.Edges.FirstOrDefault(Function(ee) ee.ToNode Is oB)
 
             If oEdge Is Nothing Then
                 WriteLog($"[FACILITY EDGE] {oA.Index.ToString} -> {oB.Index.ToString} | EDGE NOT FOUND")
@@ -206,7 +206,7 @@ Partial Public Class frmMain
         For iLoop = 0 To route.Count - 2
             Dim oA = route(iLoop)
             Dim oB = route(iLoop + 1)
-            Dim edge = oA.Edges.FirstOrDefault(Function(ee) ee.TargetNode Is oB)
+            Dim edge = oA.Edges.FirstOrDefault(Function(ee) ee.ToNode Is oB)
 
             If edge IsNot Nothing Then
                 Dim strTaxiway = If(edge.Taxiway, "").Trim.ToUpperInvariant

@@ -1,7 +1,6 @@
 Imports System.IO.Ports
 Imports System.Net.Mail
 Imports System.Net.Sockets
-Imports System.Reflection.Emit
 Imports System.Runtime.Intrinsics
 Imports System.Runtime.Intrinsics.X86
 Imports System.Security.Cryptography

@@ -672,7 +672,7 @@ Partial Public Class frmMain
         Select Case fstrGalbeRiaVersion
             Case "GalbeRia737NG"
                 Return "GalbeRiaB738"
-            Case "GalbeRia737Max"
+            Case "GalbeRia737MAX"
                 Return "GalbeRiaB38M"
             Case "GalbeRiaA320"
                 Return "GalbeRiaA322-System"

@@ -133,6 +133,14 @@ Partial Public Class frmMain
 
         End If
 
+        Await StartBehindLicenseGateAsync(licenseOK)
+    End Sub
+
+    ''' <summary>
+    ''' The program's start behind the licence gate, awaited by frmMain_Load once the licence or the
+    ''' trial is accepted.
+    ''' </summary>
+    Friend Async Function StartBehindLicenseGateAsync(licenseOK As Boolean) As Task
         InitializeAircraftProvider()
 
         Select Case gstrAircraftProvider
@@ -509,13 +517,13 @@ Partial Public Class frmMain
                             "TelreVex - SimBrief Required",
                             MessageBoxButtons.OK,
                             MessageBoxIcon.Information)
-                        ' BeginInvoke defers Exit until Load has returned. Exit Sub stops the
+                        ' BeginInvoke defers Exit until Load has returned. Exit Function stops the
                         ' rest of startup in the meantime.
                         Me.BeginInvoke(
                             CType(Sub()
                                       Application.Exit()
                                   End Sub, Action))
-                        Exit Sub
+                        Exit Function
                     End If
 
                     ' Only digits are accepted, e.g. "123456" is saved while "12a" shows a
@@ -780,13 +788,13 @@ Partial Public Class frmMain
             ' TCP port 1912 must be ready before FlightPhaseEnum or state changes are published
             BeyondATC.StartListener()
 
-            ' An Exit Sub here or at 725 leaves the Try early. The update check,
+            ' An Exit Function here or at 725 leaves the Try early. The update check,
             ' GalbeRia/BeyondATC start, auto-connect, the wait for cabin generation and the
             ' "Ready..." status are then all skipped, but the web server, GSX bridge and
             ' BeyondATC listener above are already running.
             If Plan Is Nothing Then
                 TaxiLog.Info("SimBrief: Plan ist Nothing.")
-                Exit Sub
+                Exit Function
             End If
 
             If Not String.IsNullOrWhiteSpace(Plan.CallSign) Then
@@ -809,7 +817,7 @@ Partial Public Class frmMain
                     $"Departure={If(Plan.DepartureICAO, "NULL")} | " &
                     $"Arrival={If(Plan.ArrivalICAO, "NULL")}")
 
-                Exit Sub
+                Exit Function
             End If
 
             ' Codes are normalized, e.g. " eddf" becomes "EDDF", for the lookups and
@@ -864,7 +872,7 @@ Partial Public Class frmMain
             ' If flight data is displayed in the frmMain console output, call it here..
             ' If SimConnect is started..
             If modFunction.gstrAircraftProvider.Equals("GalbeRia", StringComparison.OrdinalIgnoreCase) Then
-                Me.RunWcfTest("AutoStart")
+                Me.RunWcfTest("efis")
             End If
 
             ' ----------------------------------------------------------
@@ -932,6 +940,6 @@ Partial Public Class frmMain
             WriteLog("Error... " + ex.Message.ToString)
             MessageBox.Show("Error: " & ex.Message.ToString(), "Attention", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
-    End Sub
+    End Function
 
 End Class

@@ -123,9 +123,9 @@ Partial Public Class frmMain
 
                 WriteLog("[TRIAL 120H] Network grace: " &
                         lngMinutesOffline.ToString("F1") & " / " &
-                        clsHelper.TRIAL_NETWORK_GRACE_MINUTES.ToString() & " minutes")
+                        TRIAL_NETWORK_GRACE_MINUTES.ToString() & " minutes")
 
-                If lngMinutesOffline >= clsHelper.TRIAL_NETWORK_GRACE_MINUTES Then
+                If lngMinutesOffline >= TRIAL_NETWORK_GRACE_MINUTES Then
 
                     fbolTrialExpired = True
                     tmrTrial.Stop()
@@ -187,9 +187,9 @@ Partial Public Class frmMain
 
             WriteLog("[TRIAL 120H] Network grace (exception): " &
                     lngMinutesOffline.ToString("F1") & " / " &
-                    clsHelper.TRIAL_NETWORK_GRACE_MINUTES.ToString() & " minutes")
+                    TRIAL_NETWORK_GRACE_MINUTES.ToString() & " minutes")
 
-            If lngMinutesOffline >= clsHelper.TRIAL_NETWORK_GRACE_MINUTES Then
+            If lngMinutesOffline >= TRIAL_NETWORK_GRACE_MINUTES Then
 
                 fbolTrialExpired = True
                 tmrTrial.Stop()

@@ -97,7 +97,7 @@ Partial Public Class frmMain
             If fbolPlayCabinAnnouncementsCockpit Then
                 ' The chime always comes before the announcement, with a 1 s gap and a
                 ' cancellation check in between.
-                Await PlayWavAsync(Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav"), fsngCabinCockpitVolume).ConfigureAwait(False)
+                Await AudioService.PlayWavAsync(Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav"), fsngCabinCockpitVolume).ConfigureAwait(False)
                 Await Task.Delay(1000).ConfigureAwait(False)
 
                 'Cancelation Token
@@ -177,7 +177,7 @@ Partial Public Class frmMain
             End If
 
             If fbolPlayCabinAnnouncementsCockpit Then
-                Await PlayWavAsync(Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav"), fsngCabinCockpitVolume).ConfigureAwait(False)
+                Await AudioService.PlayWavAsync(Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav"), fsngCabinCockpitVolume).ConfigureAwait(False)
                 Await Task.Delay(1000).ConfigureAwait(False)
 
                 'Cancelation Token

@@ -15,16 +15,16 @@ Partial Public Class frmMain
     ''' <summary>
     ''' A Forms timer raises Tick on the UI thread, so its handler can touch controls directly.
     ''' </summary>
-    Private WithEvents tmrUiHeartbeat As System.Windows.Forms.Timer
+    Private WithEvents tmrUiHeartbeat As New System.Windows.Forms.Timer()
 
     ' Background Workers
-    Private WithEvents bgWorker_Welcome As ComponentModel.BackgroundWorker
+    Private WithEvents bgWorker_Welcome As New ComponentModel.BackgroundWorker()
     ''' <summary>
     ''' One worker per announcement, because a single BackgroundWorker throws if started again while
     ''' still busy.
     ''' </summary>
-    Private WithEvents bgWorker_SafetyBriefing As ComponentModel.BackgroundWorker
-    Private WithEvents bgWorker_Turbulence As ComponentModel.BackgroundWorker
+    Private WithEvents bgWorker_SafetyBriefing As New ComponentModel.BackgroundWorker()
+    Private WithEvents bgWorker_Turbulence As New ComponentModel.BackgroundWorker()
 #End Region
 
 #Region "Properties"

@@ -48,7 +48,7 @@ Partial Public Class frmMain
 
                     ' Play Pax Sign WAV first
                     If File.Exists(paxSignFile) Then
-                        Await PlayWavAsync(paxSignFile, fsngCabinCockpitVolume).ConfigureAwait(False)
+                        Await AudioService.PlayWavAsync(paxSignFile, fsngCabinCockpitVolume).ConfigureAwait(False)
                     Else
                         Await WriteLogAsync($"Pax Sign WAV not found: {paxSignFile}").ConfigureAwait(False)
                     End If
@@ -75,7 +75,7 @@ Partial Public Class frmMain
                 Else
                     ' Play Pax Sign WAV first
                     If File.Exists(paxSignFile) Then
-                        Await PlayWavAsync(paxSignFile, fsngCabinCockpitVolume).ConfigureAwait(False)
+                        Await AudioService.PlayWavAsync(paxSignFile, fsngCabinCockpitVolume).ConfigureAwait(False)
                     Else
                         Await WriteLogAsync($"Pax Sign WAV not found: {paxSignFile}").ConfigureAwait(False)
                     End If
@@ -108,7 +108,7 @@ Partial Public Class frmMain
 
                     ' Play Pax Sign WAV first
                     If File.Exists(paxSignFile) Then
-                        Await PlayWavAsync(paxSignFile, fsngCabinCockpitVolume).ConfigureAwait(False)
+                        Await AudioService.PlayWavAsync(paxSignFile, fsngCabinCockpitVolume).ConfigureAwait(False)
                     Else
                         Await WriteLogAsync($"Pax Sign WAV not found: {paxSignFile}").ConfigureAwait(False)
                     End If

@@ -69,7 +69,7 @@ Partial Public Class frmMain
             ' ConfigureAwait(False) may resume off the UI thread, so the light update is posted to
             ' the form, and only while the form still has a live handle.
             If Not Me.IsDisposed AndAlso Me.IsHandleCreated Then
-                Me.BeginInvoke(New Action(AddressOf UpdateOverheadLights))
+                Me.BeginInvoke(New Action(AddressOf UpdateNavLightsDisplay))
             End If
             Return True
 

@@ -251,10 +251,12 @@ Partial Public Class frmMain
         End Try
     End Function
 
+    Private Shared ReadOnly _mainClient As New HttpClient()
+
     Public Async Function Get_Loading_IVAO_Data() As Task(Of JObject)
         Try
             'NETWORK POLLING
-            Dim ivaoApiUrl As String = "https://api.ivao.aero/v2/tracker/whazzup"
+            Dim ivaoApiUrl As String = If(Config("IvaoWhazzupUrl"), "https://api.ivao.aero/v2/tracker/whazzup")
 
             Dim request As New HttpRequestMessage(HttpMethod.Get, ivaoApiUrl)
             request.Headers.UserAgent.ParseAdd("MyApp/1.0 (info@contact.example)")

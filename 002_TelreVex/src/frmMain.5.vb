@@ -22,9 +22,9 @@ Partial Public Class frmMain
     ''' <summary>
     ''' Shared, so every form instance locks on the same object around both ground vehicle lists.
     ''' </summary>
-    Public Shared ReadOnly groundVehicleLock As Object
-    Public Shared tempGroundVehicleList As List(Of GroundVehicleInfo)
-    Public Shared finalGroundVehicleList As List(Of GroundVehicleInfo)
+    Public Shared ReadOnly groundVehicleLock As New Object
+    Public Shared tempGroundVehicleList As New List(Of GroundVehicleInfo)
+    Public Shared finalGroundVehicleList As New List(Of GroundVehicleInfo)
 
 #End Region
 

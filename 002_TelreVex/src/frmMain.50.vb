@@ -33,7 +33,7 @@ Partial Public Class frmMain
             ' Synchronous mode makes Start block, so it runs on a pool thread to keep the UI
             ' responsive.
             Await Task.Run(Sub()
-                               AutoUpdater.Start("https://www.updates.example/updater/update.xml")
+                               AutoUpdater.Start(If(Config("UpdateXmlUrl"), "https://www.updates.example/updater/update.xml"))
                            End Sub)
 
 
@@ -45,6 +45,43 @@ Partial Public Class frmMain
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Shows the program updates page once after an update was found (My.Settings.InfoUpdate, which
+    ''' frmUpdate clears). The update check itself runs at every start.
+    ''' </summary>
+    Private Function Get_Load_UpdateInfo() As Boolean
+        If My.Settings.InfoUpdate Then Get_LoadUpdatesText("TelreVex.html", "TelreVex - Program Updates")
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Shows an updates page of the program folder in frmUpdate. False when the file is missing.
+    ''' </summary>
+    Friend Function Get_LoadUpdatesText(lstrFile As String, lstrTitle As String) As Boolean
+        If Not File.Exists(Path.Combine(My.Application.Info.DirectoryPath, lstrFile)) Then Return False
+        Using lfrmUpdate As New frmUpdate With {.Text = lstrTitle}
+            lfrmUpdate.ShowDialog(Me)
+        End Using
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Result of AutoUpdater.Start. A newer version is reported in the status bar and the log, and
+    ''' marks the program updates page to be shown at the next start.
+    ''' </summary>
+    Private Sub AutoUpdaterOnCheckForUpdate(args As UpdateInfoEventArgs)
+        If args.Error IsNot Nothing Then
+            WriteLog("[UPDATE] Check failed: " & args.Error.Message)
+        ElseIf args.IsUpdateAvailable Then
+            WriteLog($"[UPDATE] Version {args.CurrentVersion} available (installed {args.InstalledVersion}): {args.DownloadURL}")
+            My.Settings.InfoUpdate = True
+            My.Settings.Save()
+            BeginInvoke(Sub() ToolStripStatusLabel.Text = $"Update {args.CurrentVersion} available!")
+        Else
+            WriteLog($"[UPDATE] No update available (installed {args.InstalledVersion}).")
+        End If
+    End Sub
 
     Public Async Function Get_Full_Airport_Data(lstrICAO As String) As Task(Of JObject)
         Try

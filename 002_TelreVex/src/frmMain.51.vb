@@ -61,7 +61,7 @@ Partial Public Class frmMain
         If fbolGalbeRiaStart AndAlso gstrAircraftProvider.Equals("GalbeRia", StringComparison.OrdinalIgnoreCase) Then
             Try
                 myGalbeRiaInstance = New GalbeRia737()
-                Await Task.Run(AddressOf LaunchGalbeRiaInBackground)
+                Await Task.Run(Sub() myGalbeRiaInstance.StartSequence(fstrGalbeRiaVersion, fstrMCPComPort))
 
                 ' BeyondATC is started only when it is not already running. The task is stored in
                 ' fobjBATCStartTask and not awaited here.
@@ -167,7 +167,7 @@ Partial Public Class frmMain
 
                 'Start GalbeRia (does not block here)
                 myGalbeRiaInstance = New GalbeRia737()
-                Await Task.Run(AddressOf StartGalbeRiaProcess)
+                Await Task.Run(Sub() myGalbeRiaInstance.StartSequence(fstrGalbeRiaVersion, fstrMCPComPort))
             Else
                 WriteLog("[GALBERIA] Already running.")
             End If
@@ -196,10 +196,12 @@ Partial Public Class frmMain
         For i = 1 To 120
             Try
                 Using client As New TcpClient()
-                    ' Each attempt waits at most 1 s for the connect. A refusal or the WaitAsync
+                    ' Each attempt waits at most 1 s for the connect. A refusal or the 1 s
                     ' timeout throws, which the empty Catch swallows, so 120 tries take roughly 60
                     ' to 180 s.
-                    Await client.ConnectAsync("127.0.0.1", 8082).WaitAsync(TimeSpan.FromSeconds(1))
+                    Dim lobjConnect As Task = client.ConnectAsync("127.0.0.1", 8082)
+                    If Await Task.WhenAny(lobjConnect, Task.Delay(TimeSpan.FromSeconds(1))) IsNot lobjConnect Then Throw New TimeoutException()
+                    Await lobjConnect
                     ' This only proves the port accepts a connection; the Using block closes the
                     ' probe socket.
                     Return True 'SDK socket is listening

@@ -4,6 +4,20 @@ Imports System.Security.Cryptography
 Partial Public Class frmMain
     Inherits Form
 
+    ''' <summary>
+    ''' Waits up to a minute for the GalbeRia process, then starts BeyondATC with StartBeyondATC.
+    ''' </summary>
+    Private Sub StartBATC(lstrProcessName As String)
+        For i = 1 To 120
+            If Process.GetProcessesByName(lstrProcessName).Length > 0 Then
+                StartBeyondATC()
+                Exit Sub
+            End If
+            Threading.Thread.Sleep(500)
+        Next
+        WriteLog("[BATC] GalbeRia not detected - start cancelled.")
+    End Sub
+
     Private Async Function StartBeyondAtcDelayedAsync() As Task
         Try
 
@@ -137,11 +151,11 @@ Partial Public Class frmMain
                 ttsManager.NormalizeWavFile(fullPath, -1.0F)
 
                 ' 2️⃣ SHA256 berechnen
-                wavHash = Convert.ToHexString(
-            SHA256.HashData(
+                wavHash = BitConverter.ToString(
+            SHA256.Create().ComputeHash(
                 File.ReadAllBytes(fullPath)
             )
-        )
+        ).Replace("-", "")
 
                 successfulHashes.Add(wavHash)
 
@@ -263,11 +277,11 @@ Partial Public Class frmMain
                 ttsManager.NormalizeWavFile(fullPath, -1.0F)
 
                 ' 2️⃣ SHA256 berechnen
-                wavHash = Convert.ToHexString(
-            SHA256.HashData(
+                wavHash = BitConverter.ToString(
+            SHA256.Create().ComputeHash(
                 File.ReadAllBytes(fullPath)
             )
-        )
+        ).Replace("-", "")
 
                 successfulHashes.Add(wavHash)
 

@@ -85,7 +85,7 @@ Partial Public Class frmMain
     End Function
 
     Private Sub StartHeartbeatMonitor()
-        Dim lToken As CancellationToken = fbolCancelTokenSource.Token
+        Dim lToken As CancellationToken = fctsDiagnosticHeartbeat.Token
 
         Task.Run(Async Function()
                      Dim lastTick As Long

@@ -6,7 +6,9 @@ Imports TelreVex.modFunction
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    Public Shared trafficLock As Object
+    Public Shared trafficLock As New Object
+    Public Shared tempTrafficList As New List(Of AiTrafficStruct)
+    Public Shared finalTrafficList As New List(Of AiTrafficStruct)
 
     Public Shared CurrentTrafficSnapshot As Dictionary(Of String, AiTrafficStruct)
 

@@ -267,7 +267,7 @@ Partial Public Class frmMain
 
 	Private Sub SimConnect_OnRecvEventFrame(sender As Microsoft.FlightSimulator.SimConnect.SimConnect, data As Microsoft.FlightSimulator.SimConnect.SIMCONNECT_RECV_EVENT_FRAME)
 		Try
-			Dim uiText As New FpsOverlayUpdate()
+			Dim uiText As New FrameRateLabelUpdate()
 			uiText.Owner = Me
 
 			Dim now As Date = Date.UtcNow
@@ -285,17 +285,17 @@ Partial Public Class frmMain
 				displayFps = Math.Round(fpsValue, 0)
 			End If
 			uiText.FpsText = displayFps.ToString("F0")
-			uiText.FrameGenerationText = If(fstrFrameGeneration, "")
+			uiText.FrameGenText = If(fstrFrameGeneration, "")
 
 			' Skips the UI call when neither text changed.
-			If uiText.FpsText = fstrLastFpsText AndAlso uiText.FrameGenerationText = fstrLastFrameGenText Then Exit Sub
+			If uiText.FpsText = fstrLastFpsText AndAlso uiText.FrameGenText = fstrLastFrameGenText Then Exit Sub
 			fstrLastFpsText = uiText.FpsText
-			fstrLastFrameGenText = uiText.FrameGenerationText
+			fstrLastFrameGenText = uiText.FrameGenText
 
 			' Checked before BeginInvoke, which needs a live window handle.
 			If Me.IsDisposed OrElse Me.Disposing OrElse Not Me.IsHandleCreated Then Exit Sub
 
-			Dim uiAction As New System.Action(AddressOf uiText.UpdateFrameLabels)
+			Dim uiAction As New System.Action(AddressOf uiText.UpdateLabels)
 			If Me.InvokeRequired Then
 				Me.BeginInvoke(uiAction)
 			Else

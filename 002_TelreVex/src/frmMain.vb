@@ -304,9 +304,9 @@ Partial Public Class frmMain
     '  BeyondATC
     '********************************************************************************
 
-    Private TurbulenceDetector As TurbulenceDetector
+    Private TurbulenceDetector As New TurbulenceDetector
 
-    Private BeyondATC As BeyondATCService
+    Private BeyondATC As New BeyondATCService
     Private fbolBATCStart As Boolean
     Private fobjBATCStartTask As Task
     Private fstrBATCRenderer As String
@@ -330,7 +330,7 @@ Partial Public Class frmMain
     ''' The lock target must stay the same object for every caller. ReadOnly means only the
     ''' constructor can assign it, so a later assignment cannot split callers across two locks.
     ''' </summary>
-    Private ReadOnly fobjTelemetryLock As Object
+    Private ReadOnly fobjTelemetryLock As New Object
     Private fintMintUserObjectID As UInteger
     ''' <summary>
     ''' This is Integer for the same Interlocked reason as fintAiRecorderRunning. A Boolean cannot
@@ -368,7 +368,7 @@ Partial Public Class frmMain
     Private fbolTouchdownStateInitialized As Boolean
 
     Private mySupertonicTts As SupertonicTtsManager
-    Private myCabinManager As CabinManager
+    Private myCabinManager As New CabinManager
 
 
     Private AirportMap As AirportMapLoader
@@ -402,6 +402,8 @@ Partial Public Class frmMain
     '******************************************************************************************
 
     Private myGalbeRiaInstance As GalbeRia737
+    Private ReadOnly wcfClient As New GalbeRiaSdkClient()
+    Private ReadOnly bolCode As GalbeRiaSdkClient = wcfClient
 
     Private fstrGalbeRiaVersion As String 'GalbeRia installation path from Windws Registry
 
@@ -454,7 +456,7 @@ Partial Public Class frmMain
     '   Ground movement variables
     '********************************************************************************************
 
-    Private Flow As GroundFlow
+    Private Flow As New GroundFlow
     Private Taxi As TaxiRoute
 
     '********************************************************************************************

@@ -90,7 +90,8 @@ Public NotInheritable Class LicenseManager
             Dim signatureBytes As Byte() = Convert.FromBase64String(envelope.SignatureBase64)
 
             Using rsa As RSA = RSA.Create()
-                rsa.ImportFromPem(GetEmbeddedPublicKey())
+                Dim lobjPem As New Org.BouncyCastle.OpenSsl.PemReader(New IO.StringReader(GetEmbeddedPublicKey()))
+                rsa.ImportParameters(Org.BouncyCastle.Security.DotNetUtilities.ToRSAParameters(CType(lobjPem.ReadObject(), Org.BouncyCastle.Crypto.Parameters.RsaKeyParameters)))
 
                 ' The signature covers the raw payload bytes, so the payload is parsed only after
                 ' it verifies.
@@ -229,7 +230,7 @@ Public NotInheritable Class LicenseManager
             Using httpClient As New HttpClient()
                 httpClient.Timeout = TimeSpan.FromSeconds(10)
                 Using content As New StringContent(jsonBody, Encoding.UTF8, "application/json")
-                    Using response As HttpResponseMessage = Await httpClient.PostAsync("https://license.example/api/license_check.php", content)
+                    Using response As HttpResponseMessage = Await httpClient.PostAsync(If(frmMain.Config?("LicenseCheckUrl"), "https://license.example/api/license_check.php"), content)
                         Dim responseString As String = Await response.Content.ReadAsStringAsync()
                         ' A non-success HTTP status is treated like a network failure, so the
                         ' caller falls back to offline grace.
