@@ -4,6 +4,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all PATH="$PWD/stubs/bin:$PATH"
+stubs/machine-guid.sh
 out=002_TelreVex/src/bin/Debug/net48
 [ -f $out/TelreVex.exe ] || dotnet build 002_TelreVex/src
 [ -f stubs/Hosts/bin/Debug/net48/Hosts.exe ] || dotnet build stubs/Hosts
@@ -12,6 +13,7 @@ out=002_TelreVex/src/bin/Debug/net48
 # The run folder keeps the settings a user saved; the program files are refreshed.
 mkdir -p run
 tar -C $out --exclude=appsettings.json -cf - . | tar -C run -xf -
+ln -sfn Data run/data   # the program also reads data\airlines.dat in lower case
 [ -f run/appsettings.json ] || python3 -c 'import json,sys; s=json.load(open(sys.argv[1])); s.update(json.load(open(sys.argv[2]))); json.dump(s, open(sys.argv[3], "w"), indent=2)' \
   $out/appsettings.json stubs/run-settings.json run/appsettings.json
 

@@ -12,7 +12,8 @@ if [ ${#missing[@]} -gt 0 ]; then
   $SUDO apt-get update -qq
   DEBIAN_FRONTEND=noninteractive $SUDO apt-get install -y -qq "${missing[@]}"
 fi
-export MONO_IOMAP=all
+export MONO_IOMAP=all PATH="$PWD/stubs/bin:$PATH"
+stubs/machine-guid.sh
 
 dotnet build stubs/GalbeRiaSystem
 dotnet test 001_GalveVio/tests
@@ -20,4 +21,4 @@ dotnet build 001_GalveVio/example
 dotnet build stubs/Hosts
 dotnet build 002_TelreVex/tests
 (cd 002_TelreVex/tests/bin/Debug/net48 &&
-  xvfb-run -a mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" TelreVex.Tests.dll -parallel none)
+  xvfb-run -a mono xunit.console.exe TelreVex.Tests.dll -parallel none -noshadow)

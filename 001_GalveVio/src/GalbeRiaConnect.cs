@@ -218,6 +218,7 @@ namespace GalveVio
             {
                 oldHost.Opened -= CommObject_Opened;
                 oldHost.Faulted -= faulted;
+                oldHost.Closed -= faulted;
                 try { oldHost.Abort(); } catch { }
             }
 
@@ -233,6 +234,9 @@ namespace GalveVio
 
             var commObject = _host as ICommunicationObject;
             commObject.Faulted += faulted;
+            // When the server goes away, the .NET (Core) client closes the channel instead of
+            // faulting it; both end the connection.
+            commObject.Closed += faulted;
             // Subscribe has normally opened the channel by now, so the Opened event would already
             // have fired; that case is handled directly here.
             if (commObject.State == CommunicationState.Opened)

@@ -42,7 +42,7 @@ End Enum
 ''' subscribes for one panel mode ("mcdu" or "efis"); efisGetRange reads the EFIS range DataRef.
 ''' </summary>
 Public Class GalbeRiaSdkClient
-    Private Const EFIS_RANGE_DATAREF As String = "EFIS_RANGE"
+    Private Const EFIS_RANGE_DATAREF As String = "efis.range"
     Private fobjSdk As ISDK
 
     Public Property ComPort As String

@@ -13,7 +13,7 @@
 ' keyframe, true/false and text step, the first and last keyframes hold, a datum never given reads 0 or "".
 '   "version": 12           dwApplicationVersionMajor of the open reply (12 MSFS2024, 1 MSFS2020)
 '   "speed": 1              scenario seconds per real second
-'   "user": table           the user aircraft; "FRAME RATE" feeds the "Frame" event (ten a second).
+'   "user": [table, …]      the user aircraft; "FRAME RATE" feeds the "Frame" event (ten a second).
 '                           SetDataOnSimObject overrides a datum until its next keyframe.
 '   "objects": [{"id": 101, "type": "AIRCRAFT" | "GROUND", "fields": …, "rows": …}]   AI objects
 '   "events": [{"t": 900, "name": "SimStop", "data": 0}]   system events for their subscribers;
@@ -571,14 +571,16 @@ Namespace Microsoft.FlightSimulator.SimConnect
             Return (DateTime.UtcNow - fdatStart).TotalSeconds * If(fobjScenario.Value(Of Double?)("speed"), 1.0)
         End Function
 
-        ' The keyframes of a datum in a table {"fields": ["t", names…], "rows": [[time, values…], …]}; null is none.
-        Private Shared Iterator Function Keyframes(table As JToken, datum As String) As IEnumerable(Of (Time As Double, Value As Object))
-            If table?("fields") Is Nothing Then Return
-            Dim lobjFields As List(Of String) = table("fields").Select(Function(f) Norm(CStr(f))).ToList()
-            Dim lintColumn As Integer = lobjFields.IndexOf(Norm(datum))
-            If lintColumn < 0 Then Return
-            For Each lobjRow As JArray In table("rows")
-                If Raw(lobjRow(lintColumn)) IsNot Nothing Then Yield (Number(Raw(lobjRow(lobjFields.IndexOf("T")))), Raw(lobjRow(lintColumn)))
+        ' The keyframes of a datum in a table or a list of tables.
+        Private Shared Iterator Function Keyframes(tables As JToken, datum As String) As IEnumerable(Of (Time As Double, Value As Object))
+            If tables Is Nothing Then Return
+            For Each lobjTable As JToken In If(TypeOf tables Is JArray, tables.Children(), {tables})
+                Dim lobjFields As List(Of String) = lobjTable("fields").Select(Function(f) Norm(CStr(f))).ToList()
+                Dim lintColumn As Integer = lobjFields.IndexOf(Norm(datum))
+                If lintColumn < 0 Then Continue For
+                For Each lobjRow As JArray In lobjTable("rows")
+                    If Raw(lobjRow(lintColumn)) IsNot Nothing Then Yield (Number(Raw(lobjRow(lobjFields.IndexOf("T")))), Raw(lobjRow(lintColumn)))
+                Next
             Next
         End Function
 
@@ -586,7 +588,7 @@ Namespace Microsoft.FlightSimulator.SimConnect
         ' first one holds, after the last the last.
         Private Shared Function Value(table As JToken, datum As String, time As Double) As Object
             Dim lobjPrevious As (Time As Double, Value As Object) = (0, Nothing)
-            For Each lobjKey In Keyframes(table, datum)
+            For Each lobjKey In Keyframes(table, datum).OrderBy(Function(k) k.Time)
                 If lobjKey.Time <= time Then
                     lobjPrevious = lobjKey
                     Continue For
@@ -626,7 +628,8 @@ Namespace Microsoft.FlightSimulator.SimConnect
         Private Shared Function Fill(target As Type, values As List(Of Object)) As Object
             If target Is Nothing Then Return values.ToArray()
             If target.IsPrimitive OrElse target Is GetType(String) Then Return ConvertTo(values.FirstOrDefault(), target)
-            Dim lobjResult As Object = Activator.CreateInstance(target)
+            ' Held as ValueType: an Object variable would hand SetValue a copy of the boxed structure.
+            Dim lobjResult As ValueType = CType(Activator.CreateInstance(target), ValueType)
             Dim lobjFields As FieldInfo() = Fields(target)
             For i As Integer = 0 To Math.Min(lobjFields.Length, values.Count) - 1
                 lobjFields(i).SetValue(lobjResult, ConvertTo(values(i), lobjFields(i).FieldType))
