@@ -281,6 +281,9 @@ Partial Public Class frmMain
                     Async Function() As Task(Of Boolean)
 
                         WriteLog("[CABIN] Generating " & llngTotal.ToString() & " cabin announcements...")
+                        Dim lobjTts As New SupertonicTtsManager()
+                        Await lobjTts.InitializeAsync()
+                        Dim lintDone As Integer = 0
 
                         For Each lAnnouncement In lobjGenerateList
 
@@ -295,6 +298,21 @@ Partial Public Class frmMain
                                 File.Delete(lMP3Path)
                             End If
 
+                            lfrmProgress.UpdateStatus("Generating Cabin Audio...", $"{lintDone + 1}/{llngTotal}")
+                            Dim lbolGenerated As Boolean
+                            If lAnnouncement.ForceEnglish Then
+                                lbolGenerated = Await lobjTts.GenerateCabinAnnouncementAsync(lAnnouncement.Text, lAnnouncement.WavPath, "en", lAnnouncement.VoiceSettings.SpeakerID, lAnnouncement.VoiceSettings.Speed, 8)
+                            Else
+                                lbolGenerated = Await lobjTts.GenerateCabinBilingualAnnouncementAsync(lAnnouncement.Text, lAnnouncement.TextEnglish, lAnnouncement.WavPath, lstrLanguage, lAnnouncement.VoiceSettings.SpeakerID, lAnnouncement.VoiceSettings.Speed, 8)
+                            End If
+                            ' Stops at the first failure; what was made keeps its hash, the rest stays stale.
+                            If Not lbolGenerated Then
+                                WriteLog("Cabin Audio generation failed: " & lAnnouncement.Key)
+                                Return False
+                            End If
+                            lobjTts.NormalizeWavFile(lAnnouncement.WavPath, -1.0F)
+                            File.WriteAllText(lAnnouncement.WavPath & ".hash", lAnnouncement.CacheHash)
+                            lintDone += 1
                         Next
 
                         Return True

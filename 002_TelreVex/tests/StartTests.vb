@@ -11,7 +11,7 @@ Public Class StartTests
         Dim lstrStatus = OnUi(Function() Task.FromResult(lfrmMain.ToolStripStatusLabel.Text))
         Assert.Equal("Ready...", lstrStatus)
         Dim lstrLog = LogText()
-        Assert.Contains("FlightPlan successfuly loaded", lstrLog)
+        Assert.Contains("FlightPlan successfully loaded: DLH 100", lstrLog)
     End Sub
 
 End Class

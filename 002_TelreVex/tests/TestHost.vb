@@ -34,8 +34,10 @@ Public Module TestHost
         If Not Directory.Exists("data") Then Process.Start("ln", "-s Data data").WaitForExit()
         Environment.SetEnvironmentVariable("PATH", Path.Combine(RepoRoot, "stubs", "bin") & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
 
-        fobjHosts = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(RepoRoot, "stubs/Hosts/bin/Debug/net48/Hosts.exe")}"" ""{Path.Combine(RepoRoot, "stubs/Hosts/data")}""") With {.UseShellExecute = False})
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() If Not fobjHosts.HasExited Then fobjHosts.Kill()
+        fobjHosts = Process.Start(New ProcessStartInfo("mono", $"""{Path.Combine(RepoRoot, "stubs/Hosts/bin/Debug/net48/Hosts.exe")}"" ""{Path.Combine(RepoRoot, "stubs/Hosts/data")}""") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        fobjHosts.BeginOutputReadLine()
+        fobjHosts.BeginErrorReadLine()
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() If Not fobjHosts.HasExited Then fobjHosts.Kill()
         Thread.Sleep(1500)
 
         Dim lobjReady As New ManualResetEventSlim()

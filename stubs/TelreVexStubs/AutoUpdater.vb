@@ -29,17 +29,19 @@ Namespace AutoUpdaterDotNET
         ''' Checks on the calling thread when Synchronous is set, else on a pool thread.
         ''' </summary>
         Public Shared Sub Start(appCast As String)
+            ' The program is the entry assembly; where a host runs it (a test runner) it is the caller.
+            Dim lobjProgram = If(Assembly.GetEntryAssembly(), Assembly.GetCallingAssembly())
             If Synchronous Then
-                CheckForUpdate(appCast)
+                CheckForUpdate(appCast, lobjProgram)
             Else
-                Task.Run(Sub() CheckForUpdate(appCast))
+                Task.Run(Sub() CheckForUpdate(appCast, lobjProgram))
             End If
         End Sub
 
-        Private Shared Sub CheckForUpdate(appCast As String)
+        Private Shared Sub CheckForUpdate(appCast As String, lobjProgram As Assembly)
             Dim lobjArgs As New UpdateInfoEventArgs()
             Try
-                lobjArgs.InstalledVersion = Assembly.GetEntryAssembly().GetName().Version
+                lobjArgs.InstalledVersion = lobjProgram.GetName().Version
                 Using lobjClient As New HttpClient()
                     If Not String.IsNullOrEmpty(HttpUserAgent) Then lobjClient.DefaultRequestHeaders.UserAgent.ParseAdd(HttpUserAgent)
                     Dim lobjItem = XDocument.Parse(lobjClient.GetStringAsync(appCast).GetAwaiter().GetResult()).Descendants("item").First()
