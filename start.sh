@@ -19,7 +19,7 @@ ln -sfn Data run/data   # the program also reads data\airlines.dat in lower case
 
 mono stubs/Hosts/bin/Debug/net48/Hosts.exe stubs/Hosts/data > run/hosts.log 2>&1 &
 hosts=$!
-(cd stubs/GalbeRiaSystem && mono bin/Debug/net48/GalbeRiaSystem.exe) > run/galberia.log 2>&1 &
+(cd stubs/GalbeRiaSystem && mono bin/Debug/net48/GalbeRiaSystem.exe --datarefs datarefs.txt --metars metars.txt --failures failures.txt) > run/galberia.log 2>&1 &
 galberia=$!
 trap 'kill $hosts $galberia 2>/dev/null || true' EXIT
 
