@@ -56,13 +56,13 @@ Partial Public Class frmMain
     End Function
 
     ''' <summary>
-    ''' Shows an updates page of the program folder in frmUpdate. False when the file is missing.
+    ''' Shows an updates page of the program folder in frmUpdate, beside the main window, so the
+    ''' start goes on. False when the file is missing.
     ''' </summary>
     Friend Function Get_LoadUpdatesText(lstrFile As String, lstrTitle As String) As Boolean
         If Not File.Exists(Path.Combine(My.Application.Info.DirectoryPath, lstrFile)) Then Return False
-        Using lfrmUpdate As New frmUpdate With {.Text = lstrTitle}
-            lfrmUpdate.ShowDialog(Me)
-        End Using
+        Dim lfrmUpdate As New frmUpdate With {.Text = lstrTitle}
+        lfrmUpdate.Show(Me)
         Return True
     End Function
 
