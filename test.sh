@@ -3,15 +3,18 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 
+SUDO=$(command -v sudo || true)
 missing=()
 for pair in mono-complete:mono xvfb:xvfb-run gcc:gcc espeak-ng:espeak-ng xdg-utils:xdg-open; do
   command -v "${pair#*:}" >/dev/null 2>&1 || missing+=("${pair%%:*}")
 done
 if [ ${#missing[@]} -gt 0 ]; then
-  SUDO=$(command -v sudo || true)
   $SUDO apt-get update -qq
   DEBIAN_FRONTEND=noninteractive $SUDO apt-get install -y -qq "${missing[@]}"
 fi
+# Mono's net.tcp listener looks its address up by name: the GalveVio tests' extra stand-ins
+# listen on 127.0.0.2 and 127.0.0.3.
+grep -q "^127.0.0.2 " /etc/hosts || printf '127.0.0.2 galberia-2\n127.0.0.3 galberia-3\n' | $SUDO tee -a /etc/hosts >/dev/null
 export MONO_IOMAP=all PATH="$PWD/stubs/bin:$PATH"
 stubs/machine-guid.sh
 
