@@ -4,7 +4,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 
 missing=()
-for pair in mono-complete:mono xvfb:xvfb-run gcc:gcc espeak-ng:espeak-ng xdg-utils:xdg-open; do
+for pair in mono-complete:mono xvfb:xvfb-run gcc:gcc espeak-ng:espeak-ng xdg-utils:xdg-open vorbis-tools:oggenc; do
   command -v "${pair#*:}" >/dev/null 2>&1 || missing+=("${pair%%:*}")
 done
 if [ ${#missing[@]} -gt 0 ]; then
