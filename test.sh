@@ -5,7 +5,7 @@ cd "$(dirname "$0")"
 
 SUDO=$(command -v sudo || true)
 missing=()
-for pair in mono-complete:mono xvfb:xvfb-run gcc:gcc espeak-ng:espeak-ng xdg-utils:xdg-open; do
+for pair in mono-complete:mono xvfb:xvfb-run gcc:gcc espeak-ng:espeak-ng xdg-utils:xdg-open vorbis-tools:oggenc; do
   command -v "${pair#*:}" >/dev/null 2>&1 || missing+=("${pair%%:*}")
 done
 if [ ${#missing[@]} -gt 0 ]; then
