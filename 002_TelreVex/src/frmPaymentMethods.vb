@@ -78,13 +78,10 @@ Public Class frmPaymentMethods
                 Const TelreVexCheckoutUrl As String =
                     "https://www.paypal.com/ncp/payment/YOUR_PAYMENT_LINK_ID"
 
-                ' On .NET, UseShellExecute defaults to False, and a URL then fails to start.
-                ' Setting it True opens the default browser. A failure is shown in a message
-                ' box instead of escaping the handler.
+                ' The link goes to the system's opener. A failure is shown in a message box
+                ' instead of escaping the handler.
                 Try
-                    Process.Start(New ProcessStartInfo(TelreVexCheckoutUrl) With {
-                        .UseShellExecute = True
-                    })
+                    Process.Start(LinkStartInfo(TelreVexCheckoutUrl))
                 Catch ex As Exception
                     MessageBox.Show(Me,
                         "The PayPal payment page could not be opened." & vbCrLf & vbCrLf &
@@ -102,7 +99,7 @@ Public Class frmPaymentMethods
                 ' becomes %20, so the mailto URI stays valid.
                 Dim subject = Uri.EscapeDataString("TelreVex – Bank Transfer Request")
                 ' Opens the default mail client with only the recipient and subject filled in.
-                Process.Start(New ProcessStartInfo("mailto:" & email & "?subject=" & subject) With {.UseShellExecute = True})
+                Process.Start(LinkStartInfo("mailto:" & email & "?subject=" & subject))
             End Sub
 
         AddHandler btnClose.Click, Sub() Close()

@@ -72,9 +72,7 @@ Public Class frmUpdateReminder
 
     Private Function OpenRenewalWebsite() As Boolean
         Try
-            ' .NET 8 defaults UseShellExecute to False, which cannot open a URL in the default
-            ' browser.
-            Process.Start(New ProcessStartInfo(RenewalUrl) With {.UseShellExecute = True})
+            Process.Start(LinkStartInfo(RenewalUrl))
             Return True
         Catch ex As Exception
             MessageBox.Show(Me,

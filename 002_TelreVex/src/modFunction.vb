@@ -674,6 +674,15 @@ Module modFunction
 
     End Sub
 
+    ''' <summary>
+    ''' Start info that hands a web address or mailto link to the system's opener: the shell on
+    ''' Windows, xdg-open elsewhere, where Mono's shell execute does not open links.
+    ''' </summary>
+    Public Function LinkStartInfo(lstrLink As String) As ProcessStartInfo
+        If Environment.OSVersion.Platform <> PlatformID.Unix Then Return New ProcessStartInfo(lstrLink) With {.UseShellExecute = True}
+        Return New ProcessStartInfo("xdg-open", $"""{lstrLink}""") With {.UseShellExecute = False}
+    End Function
+
     Public Sub EnsureUrlAcl(ByVal lstrPrefix As String)
 
         Try
