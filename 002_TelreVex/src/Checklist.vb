@@ -151,6 +151,7 @@ Public Class Checklist
         Me.lstChecklist = outputCheckList
         Me.lstCheckPhrase = outputCheckPhrase
         Me.chkPlayResponse = outputCheckPlay
+        Me.ButtonLoad = frmMain.cmdXMLLoad  ' the "…" button reloads checklistdata.xml (ButtonLoad_Click)
         InitializeTimer()
     End Sub
 
