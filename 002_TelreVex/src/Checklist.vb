@@ -549,37 +549,37 @@ Public Class Checklist
                 Return "cockpitpreparationchecklist"
 
             Case "Start"
-                Return "startchecklist"
+                Return "StartChecklist"
 
             Case "After Start"
-                Return "afterstartchecklist"
+                Return "AfterStartChecklist"
 
             Case "Taxi"
-                Return "taxichecklist"
+                Return "TaxiChecklist"
 
             Case "Before Takeoff"
-                Return "takeoffchecklist"
+                Return "TakeoffChecklist"
 
             Case "Takeoff"
-                Return "taxichecklist"
+                Return "TaxiChecklist"
 
             Case "After Takeoff"
-                Return "aftertakeoffchecklist"
+                Return "AfterTakeoffChecklist"
 
             Case "Descent"
                 Return "descendchecklist"
 
             Case "Landing"
-                Return "landingchecklist"
+                Return "LandingChecklist"
 
             Case "After Landing"
-                Return "afterlandingchecklist"
+                Return "AfterLandingChecklist"
 
             Case "Shutdown"
-                Return "shutdownchecklist"
+                Return "ShutdownChecklist"
 
             Case "Secured"
-                Return "securedchecklist"
+                Return "SecuredChecklist"
 
             Case Else
                 Return ""
