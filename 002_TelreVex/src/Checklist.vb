@@ -1053,7 +1053,7 @@ Public Class Checklist
             ' --Play Procedure is completed--
             Dim lptrFileComplete = IO.Path.Combine(Application.StartupPath, "Sounds\CoPilot\beforetartchecklistcompleted.wav")
             If IO.File.Exists(lptrFileComplete) Then
-                Await PlayWavAsync(lptrFileComplete)
+                Await AudioService.PlayWavAsync(lptrFileComplete)
             End If
 
             ' Selecting the next checklist raises lstChecklist_SelectedIndexChanged, which reloads
