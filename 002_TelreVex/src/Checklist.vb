@@ -151,6 +151,7 @@ Public Class Checklist
         Me.lstChecklist = outputCheckList
         Me.lstCheckPhrase = outputCheckPhrase
         Me.chkPlayResponse = outputCheckPlay
+        Me.ButtonLoad = frmMain.cmdXMLLoad  ' the "…" button reloads checklistdata.xml (ButtonLoad_Click)
         InitializeTimer()
     End Sub
 
@@ -548,37 +549,37 @@ Public Class Checklist
                 Return "cockpitpreparationchecklist"
 
             Case "Start"
-                Return "startchecklist"
+                Return "StartChecklist"
 
             Case "After Start"
-                Return "afterstartchecklist"
+                Return "AfterStartChecklist"
 
             Case "Taxi"
-                Return "taxichecklist"
+                Return "TaxiChecklist"
 
             Case "Before Takeoff"
-                Return "takeoffchecklist"
+                Return "TakeoffChecklist"
 
             Case "Takeoff"
-                Return "taxichecklist"
+                Return "TaxiChecklist"
 
             Case "After Takeoff"
-                Return "aftertakeoffchecklist"
+                Return "AfterTakeoffChecklist"
 
             Case "Descent"
                 Return "descendchecklist"
 
             Case "Landing"
-                Return "landingchecklist"
+                Return "LandingChecklist"
 
             Case "After Landing"
-                Return "afterlandingchecklist"
+                Return "AfterLandingChecklist"
 
             Case "Shutdown"
-                Return "shutdownchecklist"
+                Return "ShutdownChecklist"
 
             Case "Secured"
-                Return "securedchecklist"
+                Return "SecuredChecklist"
 
             Case Else
                 Return ""
@@ -1052,7 +1053,7 @@ Public Class Checklist
             ' --Play Procedure is completed--
             Dim lptrFileComplete = IO.Path.Combine(Application.StartupPath, "Sounds\CoPilot\beforetartchecklistcompleted.wav")
             If IO.File.Exists(lptrFileComplete) Then
-                Await PlayWavAsync(lptrFileComplete)
+                Await AudioService.PlayWavAsync(lptrFileComplete)
             End If
 
             ' Selecting the next checklist raises lstChecklist_SelectedIndexChanged, which reloads
