@@ -224,10 +224,8 @@ Partial Public Class frmMain
                 Exit Sub
             End If
 
-            ' UseShellExecute must be True for a folder path to open in the shell, because .NET
-            ' defaults it to False.
-            Process.Start(New ProcessStartInfo() With {
-                .FileName = lstrLicensesPath,
+            ' Explorer opens the folder.
+            Process.Start(New ProcessStartInfo("explorer.exe", """" & lstrLicensesPath & """") With {
                 .UseShellExecute = True
             })
 
@@ -334,6 +332,12 @@ Partial Public Class frmMain
 
     Private Sub ExitToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ExitToolStripMenuItem.Click
         Me.Close()
+    End Sub
+
+    Private Sub cmdMap_Click(sender As Object, e As EventArgs) Handles cmdMap.Click
+        Using lfrmMapConnection As New frmMapConnection
+            lfrmMapConnection.ShowDialog(Me)
+        End Using
     End Sub
 
     ''' <summary>

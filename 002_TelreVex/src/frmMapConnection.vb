@@ -136,7 +136,7 @@ Public Class frmMapConnection
     Private Sub cmdOpenBrowser_Click(sender As Object, e As EventArgs) Handles cmdOpenBrowser.Click
         If Not String.IsNullOrWhiteSpace(fstrMapURL) Then
             Try
-                Process.Start(New ProcessStartInfo() With {.FileName = fstrMapURL, .UseShellExecute = True})
+                Process.Start(New ProcessStartInfo("explorer.exe", fstrMapURL) With {.UseShellExecute = True})
             Catch ex As Exception
                 MessageBox.Show(Me, ex.Message, "TelreVex", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
