@@ -163,7 +163,8 @@ Public Class WebServer
                 Exit Sub
             End If
 
-            Dim json As String = JsonConvert.SerializeObject(data)
+            ' /aitraffic hands over JSON text already; it is sent as it is, not as a JSON string.
+            Dim json As String = If(TypeOf data Is String, CStr(data), JsonConvert.SerializeObject(data))
             Dim buffer As Byte() = Encoding.UTF8.GetBytes(json)
 
             res.ContentType = "application/json"
@@ -188,7 +189,7 @@ Public Class WebServer
             Dim json As String = JsonConvert.SerializeObject(data)
             Dim buffer As Byte() = Encoding.UTF8.GetBytes(json)
 
-            res.StatusCode = 200
+            ' The status stays as the caller set it (200 unless an error was set).
             res.ContentType = "application/json; charset=utf-8"
             res.ContentEncoding = Encoding.UTF8
             res.ContentLength64 = buffer.Length
