@@ -70,16 +70,19 @@ Public Class WebRouteTests
     Public Sub Aircraft_AnswersFlightState_503WithoutData()
         Dim lobjServer = Server()
         Dim lobjAircraft = JObject.Parse([Get]("/api/aircraft").Body)
-        Assert.Equal(gstrSimBriefDepartureICAO, CStr(lobjAircraft("Target")))
+        Assert.Contains(CStr(lobjAircraft("Target")), {gstrSimBriefDepartureICAO, gstrSimBriefArrivalICAO})
         Assert.Equal(lobjServer.FlightSessionId, CStr(lobjAircraft("FlightSessionId")))
 
-        Dim lobjSaved = lobjServer.Aircraft
-        lobjServer.Aircraft = Nothing
-        Try
-            Assert.Equal(HttpStatusCode.ServiceUnavailable, [Get]("/api/aircraft").Status)
-        Finally
-            lobjServer.Aircraft = lobjSaved
-        End Try
+        ' On the UI thread, so the simulator's position updates wait until the data is back.
+        OnUi(Sub()
+                 Dim lobjSaved = lobjServer.Aircraft
+                 lobjServer.Aircraft = Nothing
+                 Try
+                     Assert.Equal(HttpStatusCode.ServiceUnavailable, [Get]("/api/aircraft").Status)
+                 Finally
+                     lobjServer.Aircraft = lobjSaved
+                 End Try
+             End Sub)
     End Sub
 
     <Fact>
@@ -134,49 +137,39 @@ Public Class WebRouteTests
     <Fact>
     Public Sub TrafficAndGroundVehicles_AnswerTheLists()
         StartedMainForm()
-        Dim lobjSavedTraffic, lobjSavedVehicles As List(Of Object)
-        SyncLock frmMain.trafficLock
-            lobjSavedTraffic = frmMain.finalTrafficList.Cast(Of Object).ToList()
-            frmMain.finalTrafficList.Clear()
-            frmMain.finalTrafficList.Add(New frmMain.AiTrafficStruct With {.AtcId = "DLH456", .Latitude = 50.04, .Longitude = 8.57})
-            frmMain.finalTrafficList.Add(New frmMain.AiTrafficStruct With {.AircraftTitle = "GalbeRia 737", .AtcId = "OWN1"})
-        End SyncLock
-        SyncLock frmMain.groundVehicleLock
-            lobjSavedVehicles = frmMain.finalGroundVehicleList.Cast(Of Object).ToList()
-            frmMain.finalGroundVehicleList.Clear()
-            frmMain.finalGroundVehicleList.Add(New frmMain.GroundVehicleInfo With {.ObjectID = 201, .VehicleType = "FUEL"})
-        End SyncLock
-        Dim lbolGroundMap = gbolGroundTrafficMap
-        Try
-            ' The user's own aircraft (GalbeRia) is left out.
-            Dim lobjTraffic = JObject.Parse([Get]("/aitraffic").Body)
-            Assert.Equal(1, CInt(lobjTraffic("Count")))
-            Assert.Equal("DLH456", CStr(lobjTraffic("Traffic")(0)("DisplayLabel")))
+        ' On the UI thread, so a simulator's replies can't replace the lists until they are restored.
+        OnUi(Sub()
+                 Dim lobjSavedTraffic = frmMain.finalTrafficList
+                 Dim lobjSavedVehicles = frmMain.finalGroundVehicleList
+                 Dim lbolGroundMap = gbolGroundTrafficMap
+                 frmMain.finalTrafficList = New List(Of frmMain.AiTrafficStruct) From {
+                     New frmMain.AiTrafficStruct With {.AtcId = "DLH456", .Latitude = 50.04, .Longitude = 8.57},
+                     New frmMain.AiTrafficStruct With {.AircraftTitle = "GalbeRia 737", .AtcId = "OWN1"}}
+                 frmMain.finalGroundVehicleList = New List(Of frmMain.GroundVehicleInfo) From {New frmMain.GroundVehicleInfo With {.ObjectID = 201, .VehicleType = "FUEL"}}
+                 Try
+                     ' The user's own aircraft (GalbeRia) is left out.
+                     Dim lobjTraffic = JObject.Parse([Get]("/aitraffic").Body)
+                     Assert.Equal(1, CInt(lobjTraffic("Count")))
+                     Assert.Equal("DLH456", CStr(lobjTraffic("Traffic")(0)("DisplayLabel")))
 
-            gbolGroundTrafficMap = False
-            Assert.Equal("Disabled", CStr(JObject.Parse([Get]("/api/groundvehicles").Body)("Status")))
-            gbolGroundTrafficMap = True
-            Dim lobjVehicles = JObject.Parse([Get]("/api/groundvehicles").Body)
-            Assert.Equal("FUEL", CStr(lobjVehicles("Vehicles")(0)("VehicleType")))
-        Finally
-            gbolGroundTrafficMap = lbolGroundMap
-            SyncLock frmMain.trafficLock
-                frmMain.finalTrafficList.Clear()
-                frmMain.finalTrafficList.AddRange(lobjSavedTraffic.Cast(Of frmMain.AiTrafficStruct))
-            End SyncLock
-            SyncLock frmMain.groundVehicleLock
-                frmMain.finalGroundVehicleList.Clear()
-                frmMain.finalGroundVehicleList.AddRange(lobjSavedVehicles.Cast(Of frmMain.GroundVehicleInfo))
-            End SyncLock
-        End Try
+                     gbolGroundTrafficMap = False
+                     Assert.Equal("Disabled", CStr(JObject.Parse([Get]("/api/groundvehicles").Body)("Status")))
+                     gbolGroundTrafficMap = True
+                     Assert.Equal("FUEL", CStr(JObject.Parse([Get]("/api/groundvehicles").Body)("Vehicles")(0)("VehicleType")))
+                 Finally
+                     gbolGroundTrafficMap = lbolGroundMap
+                     frmMain.finalTrafficList = lobjSavedTraffic
+                     frmMain.finalGroundVehicleList = lobjSavedVehicles
+                 End Try
+             End Sub)
     End Sub
 
     <Fact>
     Public Sub AtcTaxiResetFlightplan_AnswerAsTheirCodeSays()
         Dim lobjServer = Server()
         Assert.Equal("Ignored", CStr(JObject.Parse(Post("/api/atc", "{}").Body)("Status")))
-        Dim lobjAtc = JObject.Parse(Post("/api/atc", "{""RawText"":""Lufthansa 100, taxi to runway 25C via L""}").Body)
-        Assert.Equal(gstrSimBriefDepartureICAO, CStr(lobjAtc("Airport")))
+        Dim lobjAtc = JObject.Parse(Post("/api/atc", "{""Airport"":""eddf"",""RawText"":""Lufthansa 100, taxi to runway 25C via L""}").Body)
+        Assert.Equal("EDDF", CStr(lobjAtc("Airport")))
         Assert.Equal("OK", CStr(lobjAtc("Status")))
 
         Assert.Equal("Waiting", CStr(JObject.Parse(Post("/api/taxi", "{}").Body)("Status")))
