@@ -918,6 +918,8 @@ Partial Public Class frmMain
             Else
                 ToolStripStatusLabel.Text = "Ready..."
             End If
+            ' The designer starts the button disabled; a loaded plan can now be replaced.
+            cmdNewFlight.Enabled = True
 
             If fbolBATCStart Then
                 ' This match ignores case, unlike the exact match at 125. For iniBuilds
