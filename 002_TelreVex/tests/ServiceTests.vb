@@ -82,8 +82,8 @@ Public Class ServiceTests
             Dim lintReset = LogCount("[NEW FLIGHT] Flight reset completed.")
             Dim lobjTimer = OnUi(Function()
                                      SetField(lfrmMain, "fstrSimBriefID", "100001")
+                                     Assert.True(lfrmMain.cmdNewFlight.Enabled)
                                      Dim lobjAnswer = AnswerMessageBoxes(DialogResult.Yes, lobjBoxes)
-                                     lfrmMain.cmdNewFlight.Enabled = True
                                      Member(lfrmMain, "cmdNewFlight_Click", lfrmMain.cmdNewFlight, EventArgs.Empty)
                                      Return Task.FromResult(lobjAnswer)
                                  End Function)
