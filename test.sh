@@ -24,4 +24,4 @@ dotnet build 001_GalveVio/example
 dotnet build stubs/Hosts
 dotnet build 002_TelreVex/tests
 (cd 002_TelreVex/tests/bin/Debug/net48 &&
-  xvfb-run -a mono xunit.console.exe TelreVex.Tests.dll -parallel none -noshadow)
+  xvfb-run -a mono xunit.console.exe TelreVex.Tests.dll -parallel none -noshadow -noappdomain)

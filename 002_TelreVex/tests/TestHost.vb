@@ -38,6 +38,7 @@ Public Module TestHost
         fobjHosts.BeginOutputReadLine()
         fobjHosts.BeginErrorReadLine()
         AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() If Not fobjHosts.HasExited Then fobjHosts.Kill()
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() If Not fobjHosts.HasExited Then fobjHosts.Kill()
         Thread.Sleep(1500)
 
         Dim lobjReady As New ManualResetEventSlim()
