@@ -119,7 +119,7 @@ Partial Public Class frmMain
 
             Try
                 'Always request AI Traffic
-                my_SimConnect.RequestDataOnSimObjectType(DATA_REQUESTS.REQUEST_AITRAFFIC, DEFINITIONS.AITRAFFIC, 0, SIMCONNECT_SIMOBJECT_TYPE.AIRCRAFT)
+                my_SimConnect.RequestDataOnSimObjectType(DATA_REQUESTS.REQUEST_AITRAFFIC, DEFINITIONS.AITRAFFIC, 10000, SIMCONNECT_SIMOBJECT_TYPE.AIRCRAFT)
             Catch ex As System.Runtime.InteropServices.COMException
                 ' Only a COM failure stops the traffic timer. The pending flag is cleared first so
                 ' a later restart is not blocked by a stale claim.

@@ -172,6 +172,7 @@ Partial Public Class frmMain
 					' Scaled by 60. For example, 25 becomes 1500.
 					Dim dblVerticalSpeed As Double = structVerticalSpeed.VerticalSpeed * 60
 					fdblVerticalSpeed = dblVerticalSpeed
+					TurbulenceDetector.Update(structVerticalSpeed.VerticalAccel)
 
 				Case DATA_REQUESTS.REQUEST_CRUISE_ALT
 					Dim structCruiseAltitude As StructCruiseAltitude = CType(data.dwData(0), StructCruiseAltitude)

@@ -188,7 +188,7 @@ Partial Public Class frmMain
     ''' still change. A HashSet ignores a repeated Add, so each object ID is held at most once. Add
     ''' returns False on a duplicate, which makes "first time seen" a single call.
     ''' </summary>
-    Private ReadOnly fobjLoggedAiAircraft As HashSet(Of UInteger)
+    Private ReadOnly fobjLoggedAiAircraft As New HashSet(Of UInteger)
 
     Private fintGroundVehicleRequestPending As Integer
     Private flngGroundVehicleRequestStarted As Long
@@ -196,7 +196,7 @@ Partial Public Class frmMain
     ''' The same rules apply as for fobjLoggedAiAircraft. ReadOnly means only the constructor
     ''' assigns it, and a repeated Add of an ID is ignored and returns False.
     ''' </summary>
-    Private ReadOnly fobjLoggedGroundVehicles As HashSet(Of UInteger)
+    Private ReadOnly fobjLoggedGroundVehicles As New HashSet(Of UInteger)
 
     '******************************************************************************************
     ' Trial
@@ -447,7 +447,7 @@ Partial Public Class frmMain
     Private StatusCallback As Action(Of String, System.Drawing.Color)
 
     'Threading
-    Private ReadOnly fobjLastRequestTicks As Dictionary(Of DATA_REQUESTS, Long)
+    Private ReadOnly fobjLastRequestTicks As New Dictionary(Of DATA_REQUESTS, Long)
 
     'Physical Input Simconnect Constants
     Private Const LVAR_NAME_RAASPRO As String = "L:FS2Crew_RAASPro_Master_Switch"
