@@ -1059,7 +1059,7 @@ Public Class WebServer
                     jsonResponse = JsonConvert.SerializeObject(responseData)
 
                     Try
-                        SendAiTrafficJson(res, jsonResponse)
+                        SendAiTrafficJson(res, responseData)
                     Catch ioEx As Exception
                     End Try
 

@@ -43,8 +43,8 @@ Public Class SimTests
     End Sub
 
     ''' <summary>
-    ''' Connects with Connect on the scenario, calls lsubSample on the UI thread every 250 ms while
-    ''' the session lasts, and returns once the quit event has enabled Connect again.
+    ''' Connects with Connect on the scenario, calls lsubSample every 250 ms while the session lasts,
+    ''' and returns once the quit event has enabled Connect again.
     ''' </summary>
     Private Shared Sub Fly(lfrmMain As frmMain, ldblSpeed As Double, ldblQuit As Double, lsubSample As Action)
         Dim lstrScenario = Path.Combine(Path.GetTempPath(), "telrevex-flight-" & Guid.NewGuid().ToString("N") & ".json")
@@ -53,10 +53,17 @@ Public Class SimTests
         Try
             Click(lfrmMain, "cmdConnect")
             Assert.True(WaitFor(Function() OnUi(Function() Task.FromResult(Not Ctl(lfrmMain, "cmdConnect").Enabled)), 15), "not connected")
+            ' A failing sample is kept until the session has ended, so the next test finds Connect enabled.
+            Dim lobjFailure As Exception = Nothing
             Do
-                OnUi(lsubSample)
+                Try
+                    lsubSample()
+                Catch ex As Exception
+                    lobjFailure = If(lobjFailure, ex)
+                End Try
                 Threading.Thread.Sleep(250)
             Loop Until OnUi(Function() Task.FromResult(Ctl(lfrmMain, "cmdConnect").Enabled))
+            If lobjFailure IsNot Nothing Then Throw lobjFailure
         Finally
             Environment.SetEnvironmentVariable("TELREVEX_SCENARIO", Nothing)
             File.Delete(lstrScenario)
@@ -100,6 +107,161 @@ Public Class SimTests
         Assert.Contains("MSFS2024 has exited", LogText())
         Assert.Equal("🔴 Simulator closed", OnUi(Function() Task.FromResult(Ctl(lfrmMain, "lblStatus_FlightSim").Text)))
         Assert.Null(Member(lfrmMain, "my_SimConnect"))
+    End Sub
+
+    Private Shared Function UiText(lfrmMain As frmMain, lstrName As String) As String
+        Return OnUi(Function() Task.FromResult(Ctl(lfrmMain, lstrName).Text))
+    End Function
+
+    <Fact>
+    Public Sub FlightLogic_PhasesDriveCabinConditionsAndChecklist_TurbulenceFromMotion()
+        Dim lfrmMain = StartedMainForm()
+        Dim lobjPhases As New List(Of String), lobjRows As New HashSet(Of Integer), lobjSeen As New HashSet(Of String)
+        Http.GetStringAsync("http://127.0.0.1:6060/api/reset").Wait()
+        SetMember(lfrmMain, "fbolCabinAnnouncementChecked", True)
+        Try
+            Fly(lfrmMain, 1, 29,
+                Sub()
+                    ' The map page asks for the aircraft, which advances the phase.
+                    Dim lstrPhase = CStr(JObject.Parse(Http.GetStringAsync("http://127.0.0.1:6060/api/aircraft").Result)("Phase"))
+                    If lobjPhases.LastOrDefault() <> lstrPhase Then lobjPhases.Add(lstrPhase)
+                    OnUi(Sub()
+                             lobjRows.Add(CType(Ctl(lfrmMain, "lstCheckList"), ListBox).SelectedIndex)
+                             lobjSeen.Add("Turbulence=" & Ctl(lfrmMain, "lblTurbulence").Text)
+                             For Each lstrCondition In {"Safety", "CrewClimb", "Climb", "Cruise", "Descent", "TaxiLanding"}
+                                 If CBool(Member(lfrmMain, "fbol" & lstrCondition & "Condition")) Then lobjSeen.Add(lstrCondition)
+                             Next
+                         End Sub)
+                End Sub)
+        Finally
+            SetMember(lfrmMain, "fbolCabinAnnouncementChecked", False)
+        End Try
+
+        Assert.Equal({"DEPARTURE", "CLIMB", "CRUISE", "DESCENT", "ARRIVAL"}, lobjPhases.SkipWhile(Function(p) p <> "DEPARTURE").ToArray())
+        Assert.Superset(New HashSet(Of String) From {"Safety", "CrewClimb", "Climb", "Cruise", "Descent"}, lobjSeen)
+        ' Taxi (3) on the taxiway with taxi lights, After Takeoff (6) in climb and cruise, Descent (7).
+        Assert.Superset(New HashSet(Of Integer) From {3, 6, 7}, lobjRows)
+        Assert.Contains(lobjSeen, Function(s) {"Turbulence=Light", "Turbulence=Moderate", "Turbulence=Severe"}.Contains(s))
+    End Sub
+
+    <Fact>
+    Public Sub Traffic_RequestsFillAiTrafficAndGroundVehicleLists()
+        Dim lfrmMain = StartedMainForm()
+        Dim lobjTraffic As JObject = Nothing, lobjVehicles As JObject = Nothing
+        OnUi(Sub()
+                 CType(Ctl(lfrmMain, "chkAITrafficMap"), CheckBox).Checked = True
+                 CType(Ctl(lfrmMain, "chkGroundTraffic"), CheckBox).Checked = True
+             End Sub)
+        Try
+            Fly(lfrmMain, 1, 6,
+                Sub()
+                    ' The traffic as the polling keeps it up to the end; the vehicles are emptied by the quit.
+                    lobjTraffic = JObject.Parse(Http.GetStringAsync("http://127.0.0.1:6060/aitraffic").Result)
+                    Dim lobjNow = JObject.Parse(Http.GetStringAsync("http://127.0.0.1:6060/api/groundvehicles").Result)
+                    If CInt(lobjNow("Count")) > 0 Then lobjVehicles = lobjNow
+                End Sub)
+        Finally
+            OnUi(Sub()
+                     CType(Ctl(lfrmMain, "chkAITrafficMap"), CheckBox).Checked = False
+                     CType(Ctl(lfrmMain, "chkGroundTraffic"), CheckBox).Checked = False
+                 End Sub)
+        End Try
+
+        ' The 747 at the gate next door is within 10 km; the A350 in Munich and the user's own aircraft are not listed.
+        Assert.Equal(1, CInt(lobjTraffic("Count")))
+        Assert.Equal("Boeing 747-8 Lufthansa", CStr(lobjTraffic("Traffic")(0)("AircraftTitle")))
+        Assert.Equal({"pushback", "fuel"}, lobjVehicles("Vehicles").Select(Function(v) CStr(v("VehicleType"))).OrderByDescending(Function(t) t).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub Vibration_TelemetryDrivesShaker_ToneAndWavTestsPlayOnChosenCard()
+        Dim lfrmMain = StartedMainForm()
+        Dim lstrOut = Path.Combine(Path.GetTempPath(), "telrevex-shaker-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(lstrOut)
+        Environment.SetEnvironmentVariable("TELREVEX_AUDIO_OUT", lstrOut)
+        Dim lintLogStart = LogText().Length
+        Dim lobjSettings = {"Vibration", "VibrationBassShaker", "VibrationFlaps", "VibrationTaxiBumps"}
+        Try
+            ' The vibration settings as saved, read by the start's initialisation.
+            For Each lstrKey In lobjSettings
+                frmMain.Config(lstrKey) = "True"
+            Next
+            OnUi(Sub() Invoke(lfrmMain, "InitializeVibration"))
+            Fly(lfrmMain, 2, 33, Sub() Return)
+            Dim lstrLog = LogText().Substring(lintLogStart)
+            For Each lstrEffect In {"[TAXI BUMP]", "[TOUCHDOWN EFFECT]", "[FLAPS RESULT]", "Bass Shaker initialized. Device=0"}
+                Assert.Contains(lstrEffect, lstrLog)
+            Next
+            ' The shaker output (IEEE float, mono) carried the rumble.
+            Dim lstrShaker = Directory.GetFiles(lstrOut).OrderBy(Function(f) f).First()
+            Dim lbytShaker = ReadShared(lstrShaker)
+            Assert.True(Enumerable.Range(0, (lbytShaker.Length - 100) \ 4).Any(Function(i) Math.Abs(BitConverter.ToSingle(lbytShaker, 100 + i * 4)) > 0.05F))
+
+            ' Tone test on the shaker's card, then the WAV test on the chosen card.
+            Click(lfrmMain, "cmdTestBassShaker")
+            Threading.Thread.Sleep(500)
+            Click(lfrmMain, "cmdTestBassShaker")
+            Dim lintFiles = Directory.GetFiles(lstrOut).Length
+            Click(lfrmMain, "cmdShakerWavTest")
+            Assert.True(WaitFor(Function() Directory.GetFiles(lstrOut).Length > lintFiles, 5))
+            Threading.Thread.Sleep(500)
+            Click(lfrmMain, "cmdShakerWavTest")
+            lstrLog = LogText().Substring(lintLogStart)
+            Assert.Contains("[BASS TEST] START | DeviceID=0 | Frequency=24 Hz", lstrLog)
+            Assert.Contains("[SHAKER WAV TEST] Started | DeviceID=0", lstrLog)
+        Finally
+            For Each lstrKey In lobjSettings
+                frmMain.Config(lstrKey) = If(lstrKey = "VibrationTaxiBumps", "True", "False")
+            Next
+            OnUi(Sub() Invoke(lfrmMain, "StopVibrationAudio"))
+            OnUi(Sub() Invoke(lfrmMain, "InitializeVibration"))
+            Environment.SetEnvironmentVariable("TELREVEX_AUDIO_OUT", Nothing)
+        End Try
+    End Sub
+
+    Private Shared Function ReadShared(lstrFile As String) As Byte()
+        Using lobjStream As New FileStream(lstrFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete), lobjMemory As New MemoryStream()
+            lobjStream.CopyTo(lobjMemory)
+            Return lobjMemory.ToArray()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub AircraftProviders_PmdgClientDataAndIniBuildsLVarsSetCabinSigns()
+        Dim lfrmMain = StartedMainForm()
+        Dim lstrProvider = gstrAircraftProvider
+        Dim lstrConfigHome = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME")
+        Dim lstrHome = Path.Combine(Path.GetTempPath(), "telrevex-pmdg-" & Guid.NewGuid().ToString("N"))
+        Dim lstrIni = Path.Combine(lstrHome, "Microsoft Flight Simulator 2024", "WASM", "MSFS2020", "pmdg-aircraft-738", "work", "737_Options.ini")
+        Directory.CreateDirectory(Path.GetDirectoryName(lstrIni))
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", lstrHome)
+        Try
+            ' PMDG: the SDK broadcast must be enabled in 737_Options.ini.
+            File.WriteAllText(lstrIni, "[SDK]" & vbLf & "EnableDataBroadcast=0" & vbLf)
+            Assert.False(OnUi(Function() Task.FromResult(CBool(Invoke(lfrmMain, "CheckPMDGDataBroadcast")))))
+            File.WriteAllText(lstrIni, "[SDK]" & vbLf & "EnableDataBroadcast=1 ; on" & vbLf)
+            Assert.True(OnUi(Function() Task.FromResult(CBool(Invoke(lfrmMain, "CheckPMDGDataBroadcast")))))
+
+            ' Belts selector 2 and no-smoking 1 switch the signs on, 0 switches them off again.
+            Dim lobjPmdg As New List(Of String)
+            gstrAircraftProvider = "PMDG"
+            OnUi(Sub() Invoke(lfrmMain, "InitializeAircraftProvider"))
+            Fly(lfrmMain, 1, 5, Sub() lobjPmdg.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
+            Assert.Contains("ON/ON", lobjPmdg)
+            Assert.Equal("OFF/OFF", lobjPmdg.Last())
+
+            ' iniBuilds: switch position 0 is on.
+            Dim lobjIni As New List(Of String)
+            gstrAircraftProvider = "iniBuilds"
+            OnUi(Sub() Invoke(lfrmMain, "InitializeAircraftProvider"))
+            Fly(lfrmMain, 1, 4, Sub() lobjIni.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
+            Assert.Equal("ON/ON", lobjIni.Last())
+        Finally
+            Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", lstrConfigHome)
+            Directory.Delete(lstrHome, True)
+            gstrAircraftProvider = lstrProvider
+            OnUi(Sub() Invoke(lfrmMain, "InitializeAircraftProvider"))
+        End Try
     End Sub
 
 End Class
