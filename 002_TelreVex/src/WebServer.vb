@@ -163,8 +163,7 @@ Public Class WebServer
                 Exit Sub
             End If
 
-            ' /aitraffic hands over JSON text already; it is sent as it is, not as a JSON string.
-            Dim json As String = If(TypeOf data Is String, CStr(data), JsonConvert.SerializeObject(data))
+            Dim json As String = JsonConvert.SerializeObject(data)
             Dim buffer As Byte() = Encoding.UTF8.GetBytes(json)
 
             res.ContentType = "application/json"
