@@ -65,8 +65,9 @@ Public Class MainWindowTests
         Assert.Equal("TelreVex V1.0 Requirements", PressAndRead(lfrmMain.RequirementsToolStripMenuItem, Function(f) f.Text))
         ' No mail program is registered here, so the manual instructions show.
         Assert.Equal("TelreVex - Contact Support", PressAndRead(lfrmMain.ContactSupportToolStripMenuItem, Function(f) f.Text))
-        Dim lobjInfo = GetType(frmMain).Assembly.GetName()
-        Assert.Equal($"{lobjInfo.Name} Version {lobjInfo.Version}", PressAndRead(lfrmMain.AboutTelreVexToolStripMenuItem, Function(f) f.Controls("lblProductName").Text & " " & f.Controls("lblVersion").Text))
+        ' The program's My.Application.Info: TelreVex in a run, the runner that hosts it in a test.
+        Dim lobjInfo = Global.TelreVex.My.MyProject.Application.Info
+        Assert.Equal($"{lobjInfo.ProductName} Version {lobjInfo.Version}", PressAndRead(lfrmMain.AboutTelreVexToolStripMenuItem, Function(f) f.Controls("lblProductName").Text & " " & f.Controls("lblVersion").Text))
     End Sub
 
     <Fact>
