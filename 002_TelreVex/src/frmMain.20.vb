@@ -280,6 +280,10 @@ Partial Public Class frmMain
                  " | ParkingIndex=" & lobjParkingInfo.ParkingIndex.ToString() &
                  " | StartTaxiPoint=" & lobjParkingInfo.TaxiPointIndex.ToString())
     End Sub
+
+    Private Sub cmdRoute_Click(sender As Object, e As EventArgs) Handles cmdRoute.Click
+        TestMSFSFacilityRoute_CurrentParking()
+    End Sub
 #End Region
 
 #Region "ATC Parser"

@@ -224,15 +224,15 @@ Partial Public Class frmMain
     ''' so TryGetValue is the safe read. Add throws on a duplicate key, while assigning through the
     ''' indexer overwrites the existing entry.
     ''' </summary>
-    Private ReadOnly fobjFacilityTaxiPoints As Dictionary(Of Integer, TaxiPointFacilityData)
+    Private ReadOnly fobjFacilityTaxiPoints As New Dictionary(Of Integer, TaxiPointFacilityData)
 
-    Private ReadOnly fobjFacilityTaxiNames As Dictionary(Of Integer, TaxiNameFacilityData)
+    Private ReadOnly fobjFacilityTaxiNames As New Dictionary(Of Integer, TaxiNameFacilityData)
 
-    Private ReadOnly fobjFacilityTaxiPaths As Dictionary(Of Integer, TaxiPathFacilityData)
+    Private ReadOnly fobjFacilityTaxiPaths As New Dictionary(Of Integer, TaxiPathFacilityData)
 
-    Private ReadOnly fobjFacilityTaxiParking As Dictionary(Of Integer, TaxiParkingFacilityData)
+    Private ReadOnly fobjFacilityTaxiParking As New Dictionary(Of Integer, TaxiParkingFacilityData)
 
-    Private ReadOnly fobjFacilityRunways As Dictionary(Of Integer, RunwayFacilityData)
+    Private ReadOnly fobjFacilityRunways As New Dictionary(Of Integer, RunwayFacilityData)
 
     Private fstrFacilityICAO As String
 
@@ -447,7 +447,7 @@ Partial Public Class frmMain
     Private StatusCallback As Action(Of String, System.Drawing.Color)
 
     'Threading
-    Private ReadOnly fobjLastRequestTicks As Dictionary(Of DATA_REQUESTS, Long)
+    Private ReadOnly fobjLastRequestTicks As New Dictionary(Of DATA_REQUESTS, Long)
 
     'Physical Input Simconnect Constants
     Private Const LVAR_NAME_RAASPRO As String = "L:FS2Crew_RAASPro_Master_Switch"
