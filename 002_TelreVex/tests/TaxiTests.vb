@@ -80,4 +80,70 @@ Public Class TaxiTests
         Assert.Equal(lobjPoints.Last().Lat, CDbl(lobjLine.Last()(1)), 4)
     End Sub
 
+    Private Shared Function Receive(lobjSocket As ClientWebSocket) As JObject
+        Dim lbytBuffer(65535) As Byte
+        Dim lobjResult = lobjSocket.ReceiveAsync(New ArraySegment(Of Byte)(lbytBuffer), New CancellationTokenSource(10000).Token).Result
+        Return JObject.Parse(Encoding.UTF8.GetString(lbytBuffer, 0, lobjResult.Count))
+    End Function
+
+    Private Shared Sub Send(lobjSocket As ClientWebSocket, lstrMessage As String)
+        lobjSocket.SendAsync(New ArraySegment(Of Byte)(Encoding.UTF8.GetBytes(lstrMessage)), WebSocketMessageType.Text, True, CancellationToken.None).Wait()
+    End Sub
+
+    <Fact>
+    Public Sub GsxBridge_TabletCommandsBecomeLVarsAndEvents_MenuChangesArePushed()
+        ' An MSFS 2024 install whose Community folder holds GSX's menu file.
+        Dim lstrGsx = Path.Combine(WorkFolder, "gsx")
+        Dim lstrCfg = Path.Combine(lstrGsx, "share", "Packages", "Microsoft.Limitless_8wekyb3d8bbwe", "LocalCache")
+        Dim lstrPanel = Path.Combine(lstrGsx, "packages", "Community", "fsdreamteam-gsx-pro", "html_ui", "InGamePanels", "FSDT_GSX_Panel")
+        Dim lstrMenu = Path.Combine(lstrPanel, "menu")
+        Directory.CreateDirectory(lstrCfg)
+        Directory.CreateDirectory(lstrPanel)
+        File.WriteAllText(Path.Combine(lstrCfg, "UserCfg.opt"), $"InstalledPackagesPath ""{Path.Combine(lstrGsx, "packages")}""{vbLf}")
+        File.WriteAllText(lstrMenu, "Select handling" & vbLf & "Request Boarding")
+        Dim lstrDataHome = Environment.GetEnvironmentVariable("XDG_DATA_HOME")
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(lstrGsx, "share"))
+        Dim lstrLog = Path.Combine(WorkFolder, "simconnect-gsx.log")
+        Dim lfrmMain As frmMain
+        Try
+            lfrmMain = Reconnect(Path.Combine(RepoRoot, "stubs", "scenario", "scenario.json"), lstrLog)
+        Finally
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", lstrDataHome)
+        End Try
+        ' The bridge finds the program through Application.OpenForms, where Mono puts a form in its
+        ' OnLoad; the tests start the program behind frmMain_Load, so it is put there as OnLoad would.
+        OnUi(Sub()
+                 If Application.OpenForms("frmMain") Is Nothing Then GetType(Application).GetMethod("AddForm", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, {lfrmMain})
+                 lfrmMain.chkGSXPro.Checked = True
+             End Sub)
+        Try
+            Using lobjSocket As New ClientWebSocket()
+                lobjSocket.ConnectAsync(New Uri("ws://127.0.0.1:7070/"), CancellationToken.None).Wait()
+                Send(lobjSocket, "REQUEST_GSX")
+                Dim lobjMenu = Receive(lobjSocket)
+                Assert.Equal("GSX_MENU", CStr(lobjMenu("type")))
+                Assert.Equal("Select handling" & vbLf & "Request Boarding", CStr(lobjMenu("payload")))
+
+                ' Entry 2 is choice 1; 250 ms later the choice is reset and the toggle event sent.
+                Send(lobjSocket, "OPEN_GSX")
+                Send(lobjSocket, "GSX_SELECT:2")
+                Assert.True(WaitFor(Function() File.Exists(lstrLog) AndAlso File.ReadAllText(lstrLog).Contains("-> EXTERNAL_SYSTEM_TOGGLE data=2"), 10))
+                Send(lobjSocket, "GSX_CLOSE")
+                Send(lobjSocket, "GSX_RESET")
+                Dim lstrExpected = {"L:FSDT_GSX_MENU_OPEN=1", "L:FSDT_GSX_MENU_CHOICE=1", "L:FSDT_GSX_MENU_CHOICE=-1",
+                                    "L:FSDT_GSX_MENU_CHOICE=-1", "L:FSDT_GSX_MENU_OPEN=0", "L:FSDT_GSX_MENU_CHOICE=-2", "L:FSDT_GSX_MENU_OPEN=0"}
+                Assert.True(WaitFor(Function() File.ReadAllText(lstrLog).Contains("L:FSDT_GSX_MENU_CHOICE=-2"), 10))
+                Dim lstrWrites = File.ReadAllLines(lstrLog).Where(Function(l) l.Contains(" SetDataOnSimObject object=0 ")).Select(Function(l) l.Substring(l.LastIndexOf(" "c) + 1))
+                Assert.Equal(lstrExpected, lstrWrites)
+
+                ' GSX rewrites its menu file: the new menu reaches the tablet unasked.
+                File.WriteAllText(lstrMenu, "Boarding in progress")
+                Dim lobjPushed = Receive(lobjSocket)
+                Assert.Equal("Boarding in progress", CStr(lobjPushed("payload")))
+            End Using
+        Finally
+            OnUi(Sub() lfrmMain.chkGSXPro.Checked = False)
+        End Try
+    End Sub
+
 End Class
