@@ -63,7 +63,7 @@ Public Class TaxiTests
         ' Parked at stand 26 (parking 2, taxi point 2): cmdRoute logs where a route starts.
         Assert.True(WaitFor(Function() CBool(Member(lfrmMain, "fbolAircraftFacilityPositionValid")), 10))
         OnUi(Sub() Click(lfrmMain.cmdRoute))
-        Assert.Contains("| ParkingIndex=2 | StartTaxiPoint=2", LogText())
+        Assert.True(WaitFor(Function() LogText().Contains("| ParkingIndex=2 | StartTaxiPoint=2"), 5))
 
         Dim lobjRoute = PostTaxi("{""Airport"":""EDDF"",""RawText"":""Lufthansa 100, taxi to runway 25C via L, N8""}")
         Assert.Equal("25C", CStr(lobjRoute("Runway")))
@@ -78,6 +78,49 @@ Public Class TaxiTests
         Assert.Equal(6, lobjLine.Count())
         Assert.Equal(lobjPoints.Last().Lon, CDbl(lobjLine.Last()(0)), 4)
         Assert.Equal(lobjPoints.Last().Lat, CDbl(lobjLine.Last()(1)), 4)
+
+        ' The holding-point diagnosis ranks the hold nodes (type 2: points 6 and 10) by their
+        ' distance to the reference hold, nearest first.
+        OnUi(Sub()
+                 Dim lobjNodes = CType(Member(lfrmMain, "fobjMSFSFacilityTaxiGraph"), MSFSFacilityTaxiGraph).Nodes
+                 GetType(frmMain).GetMethod("DiagnoseDepartureHoldingRoutes", Flags).Invoke(lfrmMain, {"25C", lobjNodes(2), lobjNodes(10), 2})
+             End Sub)
+        Dim lstrRanked = File.ReadAllLines(Path.Combine(WorkFolder, "Log", "TaxiRouterLog.log")).Where(Function(l) l.Contains("[FACILITY HOLD ROUTE TEST] Node=")).Reverse().Take(2).Reverse()
+        Assert.Equal({"Node=10", "Node=6"}, lstrRanked.Select(Function(l) l.Split("|"c)(0).Split("]"c)(1).Trim()))
+    End Sub
+
+    <Fact>
+    Public Sub ArrivalTaxi_LoadsDuringDescent_ClearanceGetsRouteToStand()
+        ' Descending from FL350 right above EDDM's exit B6 (taxi point 1 of its network).
+        Dim lobjScenario = JObject.Parse(File.ReadAllText(Path.Combine(RepoRoot, "stubs", "scenario", "scenario.json")))
+        Dim lstrLat = (48.353783 - 1176 / 111320.0).ToString(Globalization.CultureInfo.InvariantCulture)
+        Dim lstrLon = (11.786086 - 198 / (111320.0 * Math.Cos(48.353783 * Math.PI / 180))).ToString(Globalization.CultureInfo.InvariantCulture)
+        lobjScenario("user") = JArray.Parse($"[{{""fields"": [""t"", ""PLANE LATITUDE"", ""PLANE LONGITUDE"", ""PLANE ALTITUDE"", ""PLANE ALT ABOVE GROUND"", ""GROUND VELOCITY""],
+            ""rows"": [[0, {lstrLat}, {lstrLon}, 35000, 33500, 450], [2, null, null, 35000, 33500, null], [8, null, null, 15000, 13500, null]]}}]")
+        lobjScenario.Remove("events")
+        Dim lstrScenario = Path.Combine(WorkFolder, "scenario-descent.json")
+        File.WriteAllText(lstrScenario, lobjScenario.ToString())
+        File.Delete(Path.Combine(WebRoot, "MSFSFacility_EDDM.json"))
+        Dim lfrmMain = Reconnect(lstrScenario, Path.Combine(WorkFolder, "simconnect-arrival.log"))
+        Try
+            ' The tablet's polling of /api/aircraft moves the phase on; in DESCENT the arrival's
+            ' facility data loads.
+            Assert.True(WaitFor(Function()
+                                    Http.GetStringAsync("http://127.0.0.1:6060/api/aircraft").Wait()
+                                    Return File.Exists(Path.Combine(WebRoot, "MSFSFacility_EDDM.json"))
+                                End Function, 20))
+            Assert.True(WaitFor(Function() CBool(Member(lfrmMain, "fbolAircraftFacilityPositionValid")), 10))
+
+            Dim lobjRoute = PostTaxi("{""Airport"":""EDDM"",""RawText"":""Lufthansa 100, taxi to stand H32 via B6, B, L""}")
+            Assert.Equal("H32", CStr(lobjRoute("Gate")))
+            ' Taxi points 1 -> 3 -> 4 (B6), 5 (B), 6 (L), the stand's connector.
+            Dim lobjLast = lobjRoute("TaxiRoute").Last()
+            Assert.Equal(5, lobjRoute("TaxiRoute").Count())
+            Assert.Equal(48.353783 - 220 / 111320.0, CDbl(lobjLast("Lat")), 4)
+            Assert.Contains("[FACILITY ARRIVAL EDGE] 5 -> 6 | Taxiway=L", File.ReadAllText(Path.Combine(WorkFolder, "Log", "TaxiRouterLog.log")))
+        Finally
+            Http.PostAsync("http://127.0.0.1:6060/api/reset", Nothing).Wait()
+        End Try
     End Sub
 
     Private Shared Function Receive(lobjSocket As ClientWebSocket) As JObject
