@@ -23,14 +23,20 @@ Public Class TaxiTests
     ''' </summary>
     Private Shared Function Reconnect(lstrScenario As String, lstrLog As String) As frmMain
         Dim lfrmMain = StartedMainForm()
+        Dim lstrOld = {Environment.GetEnvironmentVariable("TELREVEX_SCENARIO"), Environment.GetEnvironmentVariable("TELREVEX_SIMCONNECT_LOG")}
         Environment.SetEnvironmentVariable("TELREVEX_SCENARIO", lstrScenario)
         Environment.SetEnvironmentVariable("TELREVEX_SIMCONNECT_LOG", lstrLog)
         File.Delete(lstrLog)
-        OnUi(Sub()
-                 GetType(frmMain).GetMethod("CloseConnection", Flags).Invoke(lfrmMain, Nothing)
-                 Click(lfrmMain.cmdConnect)
-             End Sub)
-        Assert.True(WaitFor(Function() gbolSimConnect AndAlso OnUi(Function() Task.FromResult(lfrmMain.ToolStripStatusLabel.Text)) = "Ready...", 20))
+        Try
+            OnUi(Sub()
+                     GetType(frmMain).GetMethod("CloseConnection", Flags).Invoke(lfrmMain, Nothing)
+                     Click(lfrmMain.cmdConnect)
+                 End Sub)
+            Assert.True(WaitFor(Function() gbolSimConnect AndAlso OnUi(Function() Task.FromResult(lfrmMain.ToolStripStatusLabel.Text)) = "Ready...", 20))
+        Finally
+            Environment.SetEnvironmentVariable("TELREVEX_SCENARIO", lstrOld(0))
+            Environment.SetEnvironmentVariable("TELREVEX_SIMCONNECT_LOG", lstrOld(1))
+        End Try
         Return lfrmMain
     End Function
 
