@@ -224,15 +224,15 @@ Partial Public Class frmMain
     ''' so TryGetValue is the safe read. Add throws on a duplicate key, while assigning through the
     ''' indexer overwrites the existing entry.
     ''' </summary>
-    Private ReadOnly fobjFacilityTaxiPoints As Dictionary(Of Integer, TaxiPointFacilityData)
+    Private ReadOnly fobjFacilityTaxiPoints As New Dictionary(Of Integer, TaxiPointFacilityData)
 
-    Private ReadOnly fobjFacilityTaxiNames As Dictionary(Of Integer, TaxiNameFacilityData)
+    Private ReadOnly fobjFacilityTaxiNames As New Dictionary(Of Integer, TaxiNameFacilityData)
 
-    Private ReadOnly fobjFacilityTaxiPaths As Dictionary(Of Integer, TaxiPathFacilityData)
+    Private ReadOnly fobjFacilityTaxiPaths As New Dictionary(Of Integer, TaxiPathFacilityData)
 
-    Private ReadOnly fobjFacilityTaxiParking As Dictionary(Of Integer, TaxiParkingFacilityData)
+    Private ReadOnly fobjFacilityTaxiParking As New Dictionary(Of Integer, TaxiParkingFacilityData)
 
-    Private ReadOnly fobjFacilityRunways As Dictionary(Of Integer, RunwayFacilityData)
+    Private ReadOnly fobjFacilityRunways As New Dictionary(Of Integer, RunwayFacilityData)
 
     Private fstrFacilityICAO As String
 
