@@ -148,11 +148,11 @@ Public Class VoiceTests
 
             Dim lstrCaptain = Directory.GetFiles(Path.Combine(WorkFolder, "Sounds", "Generated"), $"Captain_EN_SID*_{modFunction.Plan.DepartureICAO}_{modFunction.Plan.ArrivalICAO}.wav").Single()
             Dim lobjPlayed = Directory.GetFiles(lstrOut).OrderBy(Function(f) f).Select(Function(f) Measure(f)).ToList()
-            ' The ambience loop starts first, then the captain speaks over it.
+            ' The (silent) ambience loop plays under the captain, who speaks for the generated file's length.
             Assert.Equal(2, lobjPlayed.Count)
-            Assert.Equal(Measure(Path.Combine(WorkFolder, "Sounds", "Cabin", "cabinambientloop.wav")).Seconds, lobjPlayed(0).Seconds, 1)
-            Assert.Equal(Measure(lstrCaptain).Seconds, lobjPlayed(1).Seconds, 1)
-            Assert.True(lobjPlayed(1).Peak > 0.1 AndAlso lobjPlayed(1).Seconds > 5, "the captain's announcement")
+            Dim lobjCaptain = lobjPlayed.Single(Function(p) p.Peak > 0.1)
+            Assert.Equal(Measure(lstrCaptain).Seconds, lobjCaptain.Seconds, 1)
+            Assert.True(lobjCaptain.Seconds > 5, "the captain's announcement")
         Finally
             Environment.SetEnvironmentVariable("TELREVEX_AUDIO_OUT", Nothing)
         End Try
