@@ -119,6 +119,9 @@ Public Class SimTests
         Dim lobjPhases As New List(Of String), lobjRows As New HashSet(Of Integer), lobjSeen As New HashSet(Of String)
         Http.GetStringAsync("http://127.0.0.1:6060/api/reset").Wait()
         SetMember(lfrmMain, "fbolCabinAnnouncementChecked", True)
+        ' A descent announcement played earlier in the run marks the flight inbound for the program's life.
+        Dim lobjDescent = Member(lfrmMain, "fbolDescentFlag")
+        SetMember(lfrmMain, "fbolDescentFlag", False)
         Try
             Fly(lfrmMain, 1, 29,
                 Sub()
@@ -135,6 +138,7 @@ Public Class SimTests
                 End Sub)
         Finally
             SetMember(lfrmMain, "fbolCabinAnnouncementChecked", False)
+            SetMember(lfrmMain, "fbolDescentFlag", lobjDescent)
         End Try
 
         Assert.Equal({"DEPARTURE", "CLIMB", "CRUISE", "DESCENT", "ARRIVAL"}, lobjPhases.SkipWhile(Function(p) p <> "DEPARTURE").ToArray())
