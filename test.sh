@@ -23,5 +23,11 @@ dotnet test 001_GalveVio/tests
 dotnet build 001_GalveVio/example
 dotnet build stubs/Hosts
 dotnet build 002_TelreVex/tests
-(cd 002_TelreVex/tests/bin/Debug/net48 &&
-  xvfb-run -a mono xunit.console.exe TelreVex.Tests.dll -parallel none -noshadow -noappdomain)
+# Each test class runs in its own process: the classes share one started program, and what one
+# flight leaves behind (a descent flag, a connected simulator) must not steer another's.
+cd 002_TelreVex/tests/bin/Debug/net48
+failed=0
+for class in $(ls ../../../*Tests.vb | xargs -n1 basename | sed 's/\.vb$//'); do
+  xvfb-run -a mono xunit.console.exe TelreVex.Tests.dll -parallel none -noshadow -noappdomain -class "TelreVex.Tests.$class" || failed=1
+done
+exit $failed
