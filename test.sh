@@ -31,7 +31,7 @@ for class in $(ls ../../../*Tests.vb | xargs -n1 basename | sed 's/\.vb$//'); do
   # Mono can hang at exit after the results are printed, so the printed summary decides, and a
   # run that got no display is tried once more.
   for try in 1 2; do
-    timeout 600 xvfb-run -a mono xunit.console.exe TelreVex.Tests.dll -parallel none -noshadow -noappdomain -class "TelreVex.Tests.$class" 2>&1 | tee "$class.log" || true
+    timeout 300 xvfb-run -a mono xunit.console.exe TelreVex.Tests.dll -parallel none -noshadow -noappdomain -class "TelreVex.Tests.$class" 2>&1 | tee "$class.log" || true
     grep -q "Total: " "$class.log" && break
   done
   grep -q "Errors: 0, Failed: 0" "$class.log" || failed=1
