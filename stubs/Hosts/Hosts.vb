@@ -5,9 +5,6 @@
 ' Usage: mono Hosts.exe <dataFolder> [webPort=8090] [galberiaPort=8080] [beyondAtcPort=41716]
 Imports System.IO
 Imports System.Net
-Imports System.Net.Sockets
-Imports System.Net.WebSockets
-Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Threading
@@ -20,13 +17,12 @@ Module Program
         fstrData = Path.GetFullPath(args(0))
         Listen(If(args.Length > 1, CInt(args(1)), 8090), AddressOf AnswerWeb)
         Listen(If(args.Length > 2, CInt(args(2)), 8080), AddressOf AnswerGalbeRia)
-        Dim lobjFeed As New TcpListener(IPAddress.Loopback, If(args.Length > 3, CInt(args(3)), 41716))
-        lobjFeed.Start()
-        Console.WriteLine($"Hosts: serving {fstrData}; BeyondATC feed on {lobjFeed.LocalEndpoint}")
-        Do
-            Dim lobjClient = lobjFeed.AcceptTcpClient()
-            Task.Run(Function() FeedAsync(lobjClient))
-        Loop
+        ' The feed is served by the WebSocket server stand-in of stubs/TelreVexStubs (Fleck.vb).
+        Dim lintFeedPort = If(args.Length > 3, CInt(args(3)), 41716)
+        Dim lobjFeed As New Fleck.WebSocketServer($"ws://127.0.0.1:{lintFeedPort}", False)
+        lobjFeed.Start(Sub(connection) connection.OnOpen = Sub() Feed(connection))
+        Console.WriteLine($"Hosts: serving {fstrData}; BeyondATC feed on 127.0.0.1:{lintFeedPort}")
+        Thread.Sleep(Timeout.Infinite)
     End Sub
 
     Private Sub Listen(lintPort As Integer, answer As Func(Of HttpListenerRequest, (Status As Integer, Type As String, Body As String)))
@@ -100,41 +96,17 @@ Module Program
     End Function
 
     ''' <summary>
-    ''' Answers the WebSocket opening handshake, sends each line of beyondatc/messages.txt as a text
-    ''' message half a second apart, then reads until the client closes.
+    ''' Sends each line of beyondatc/messages.txt as a text message half a second apart; the
+    ''' connection then stays open until the client closes it.
     ''' </summary>
-    Private Async Function FeedAsync(client As TcpClient) As Task
-        Try
-            Using client
-                Dim lobjStream = client.GetStream()
-                Dim lobjHeader As New StringBuilder()
-                Do Until lobjHeader.ToString().EndsWith(vbCrLf & vbCrLf)
-                    Dim lintByte = lobjStream.ReadByte()
-                    If lintByte < 0 Then Return
-                    lobjHeader.Append(ChrW(lintByte))
-                Loop
-                Dim lstrKey = Regex.Match(lobjHeader.ToString(), "Sec-WebSocket-Key:\s*(\S+)", RegexOptions.IgnoreCase).Groups(1).Value
-                Dim lstrAccept = Convert.ToBase64String(SHA1.Create().ComputeHash(Encoding.ASCII.GetBytes(lstrKey & "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")))
-                Dim lbytReply = Encoding.ASCII.GetBytes($"HTTP/1.1 101 Switching Protocols{vbCrLf}Upgrade: websocket{vbCrLf}Connection: Upgrade{vbCrLf}Sec-WebSocket-Accept: {lstrAccept}{vbCrLf}{vbCrLf}")
-                Await lobjStream.WriteAsync(lbytReply, 0, lbytReply.Length)
-                Console.WriteLine($"BeyondATC feed: client {client.Client.RemoteEndPoint}")
-
-                Using lobjSocket = WebSocketProtocol.CreateFromStream(lobjStream, True, Nothing, TimeSpan.FromSeconds(30))
-                    Dim lstrFile = DataFile("beyondatc", "messages.txt")
-                    For Each lstrLine In If(File.Exists(lstrFile), File.ReadAllLines(lstrFile), {}).Where(Function(x) x.Trim() <> "")
-                        Await Task.Delay(500)
-                        Await lobjSocket.SendAsync(New ArraySegment(Of Byte)(Encoding.UTF8.GetBytes(lstrLine)), WebSocketMessageType.Text, True, CancellationToken.None)
-                    Next
-                    Dim lbytBuffer(4095) As Byte
-                    Do While lobjSocket.State = WebSocketState.Open
-                        If (Await lobjSocket.ReceiveAsync(New ArraySegment(Of Byte)(lbytBuffer), CancellationToken.None)).MessageType = WebSocketMessageType.Close Then
-                            Await lobjSocket.CloseOutputAsync(WebSocketCloseStatus.NormalClosure, "", CancellationToken.None)
-                        End If
-                    Loop
-                End Using
-            End Using
-        Catch ex As Exception
-            Console.WriteLine("BeyondATC feed: " & ex.Message)
-        End Try
-    End Function
+    Private Sub Feed(connection As Fleck.IWebSocketConnection)
+        Console.WriteLine($"BeyondATC feed: client {connection.ConnectionInfo.ClientIpAddress}")
+        Dim lstrFile = DataFile("beyondatc", "messages.txt")
+        Task.Run(Async Function()
+                     For Each lstrLine In If(File.Exists(lstrFile), File.ReadAllLines(lstrFile), {}).Where(Function(x) x.Trim() <> "")
+                         Await Task.Delay(500)
+                         If connection.IsAvailable Then connection.Send(lstrLine)
+                     Next
+                 End Function)
+    End Sub
 End Module
