@@ -374,8 +374,8 @@ namespace GalveVio
                     foreach (var kvp in update)
                     {
                         // A channel that is not in _dataRefs, for example one already
-                        // unregistered, throws KeyNotFoundException on the guard thread.
-                        _dataRefs[kvp.Key].updateFromSystem(kvp.Value);
+                        // unregistered, is skipped.
+                        if (_dataRefs.TryGetValue(kvp.Key, out var dataRef)) dataRef.updateFromSystem(kvp.Value);
                     }
                 }
             }

@@ -81,6 +81,20 @@ public class GalbeRiaConnectTests(StandIn standIn) : IClassFixture<StandIn>
     }
 
     [Fact]
+    public void A_disposed_DataRef_is_no_longer_updated_and_the_others_still_are()
+    {
+        using var connect = Connect();
+        var disposed = new DataRef("mcp.speed", 0, connect);
+        var kept = new DataRef("mcp.speed", 0, connect);
+        Until(() => Equals(disposed.value, 210) && Equals(kept.value, 210));
+        disposed.Dispose();
+        kept.value = 250;
+        Until(() => Equals(kept.value, 250));
+        Assert.True(connect.isConnected);
+        Assert.Equal(210, disposed.value);
+    }
+
+    [Fact]
     public void A_failure_is_armed_pushed_when_triggered_and_reset()
     {
         using var connect = Connect();

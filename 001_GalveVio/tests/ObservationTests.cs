@@ -32,9 +32,15 @@ public class ObservationTests
     }
 
     [Fact]
-    public void A_malformed_wind_is_reported()
+    public void Malformed_and_empty_metars_are_reported_and_patches_recognised()
     {
         Assert.Equal("Surface winds parse error (250KT)", new Observation().Parse("EDDF 121250Z 250KT 9999 Q1015"));
         Assert.Throws<Exception>(() => new Observation("EDDF 121250Z 250KT 9999 Q1015", false));
+        Assert.Equal("Station expected", new Observation().Parse(""));
+        Assert.Equal("Station expected", new Observation().Parse("   "));
+
+        var observation = new Observation("EGLL 121250Z 24005KT 0800 BCFG FEW002 12/11 Q1020", false);
+        Assert.Equal(1020, observation.Altimeter.Millibar);
+        Assert.Equal(Condition.DescriptorEnum.Patches, observation.Conditions.Single().Descriptor);
     }
 }

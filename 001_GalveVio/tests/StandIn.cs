@@ -22,6 +22,7 @@ public sealed class StandIn : IDisposable
             aircraft.longitude = 8.0
             aircraft.altitude = 1000.0
             mcp.altitude = 5000
+            mcp.speed = 210
             fms.origin = EDDF
             activesky.enabled = false
             activesky.running = true

@@ -37,6 +37,8 @@ namespace GalbeRiaSystem
             var uri = "net.tcp://" + Option("host", "127.0.0.1") + ":" + Option("port", "8082") + "/SDK";
             var binding = new NetTcpBinding(SecurityMode.None) { ReceiveTimeout = TimeSpan.MaxValue, MaxReceivedMessageSize = 734003200 };
             var host = new ServiceHost(typeof(Sdk));
+            // Up to 100 client sessions at once, not Mono's default of 10.
+            host.Description.Behaviors.Add(new ServiceThrottlingBehavior { MaxConcurrentSessions = 100 });
             var endpoint = host.AddServiceEndpoint(typeof(ISDK), binding, uri);
             KnownTypesBehavior.Apply(endpoint.Contract);
             host.Open();

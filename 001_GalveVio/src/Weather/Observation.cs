@@ -64,7 +64,7 @@ namespace GalveVio.Weather
 
             // Only the part before any '&' must be four characters long. This check runs on the
             // raw tokens, before the fraction merge below.
-            if (elems[0].Split(new char[] { '&' })[0].Length != 4)
+            if (elems.Length == 0 || elems[0].Split(new char[] { '&' })[0].Length != 4)
                 //only consider (ICAO) station, 
                 return "Station expected";
 
