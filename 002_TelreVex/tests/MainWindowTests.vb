@@ -59,7 +59,7 @@ Public Class MainWindowTests
 
         File.Delete(OpenedLog)
         OnUi(Sub() Press(lfrmMain.LicensesToolStripMenuItem))
-        Assert.True(WaitFor(Function() File.Exists(OpenedLog), 10))
+        Assert.True(WaitFor(Function() File.Exists(OpenedLog) AndAlso File.ReadAllText(OpenedLog).EndsWith(vbLf), 10))
         Assert.Equal(Path.Combine(WorkFolder, "Licenses"), File.ReadAllText(OpenedLog).Trim().TrimEnd("/"c))
 
         Assert.Equal("TelreVex V1.0 Requirements", PressAndRead(lfrmMain.RequirementsToolStripMenuItem, Function(f) f.Text))
@@ -173,7 +173,7 @@ Public Class MainWindowTests
             Assert.Equal($"{lstrUrl}|False|", lstrSeen)
         Else
             Assert.Equal($"{lstrUrl}|True|{lstrUrl}", lstrSeen)
-            Assert.True(WaitFor(Function() File.Exists(OpenedLog), 10))
+            Assert.True(WaitFor(Function() File.Exists(OpenedLog) AndAlso File.ReadAllText(OpenedLog).EndsWith(vbLf), 10))
             Assert.Equal(lstrUrl, File.ReadAllText(OpenedLog).Trim())
         End If
     End Sub

@@ -181,9 +181,9 @@ Public Class TaxiTests
                 Send(lobjSocket, "GSX_RESET")
                 Dim lstrExpected = {"L:FSDT_GSX_MENU_OPEN=1", "L:FSDT_GSX_MENU_CHOICE=1", "L:FSDT_GSX_MENU_CHOICE=-1",
                                     "L:FSDT_GSX_MENU_CHOICE=-1", "L:FSDT_GSX_MENU_OPEN=0", "L:FSDT_GSX_MENU_CHOICE=-2", "L:FSDT_GSX_MENU_OPEN=0"}
-                Assert.True(WaitFor(Function() File.ReadAllText(lstrLog).Contains("L:FSDT_GSX_MENU_CHOICE=-2"), 10))
-                Dim lstrWrites = File.ReadAllLines(lstrLog).Where(Function(l) l.Contains(" SetDataOnSimObject object=0 ")).Select(Function(l) l.Substring(l.LastIndexOf(" "c) + 1))
-                Assert.Equal(lstrExpected, lstrWrites)
+                Dim lfncWrites = Function() File.ReadAllLines(lstrLog).Where(Function(l) l.Contains(" SetDataOnSimObject object=0 ")).Select(Function(l) l.Substring(l.LastIndexOf(" "c) + 1)).ToArray()
+                WaitFor(Function() lfncWrites().Length >= lstrExpected.Length, 10)
+                Assert.Equal(lstrExpected, lfncWrites())
 
                 ' GSX rewrites its menu file: the new menu reaches the tablet unasked.
                 File.WriteAllText(lstrMenu, "Boarding in progress")
