@@ -779,7 +779,7 @@ Partial Public Class frmMain
             Await Get_SimBrief_FlightPlan()
 
             ' Then load the aircraft data from IVAO
-            Await Get_Loading_IVAO_Data()
+            whazzupData = Await Get_Loading_IVAO_Data()
 
             'Some computers need the port for xpconnect so wia mobile app can receing data..
             GSXBridge.StartServer(7070)

@@ -254,8 +254,8 @@ Partial Public Class frmMain
 
     Private fintLastPMDGBelts As Integer
     Private fintLastPMDGSmoking As Integer
-    Private fintIniBuildsSeatbelt As Integer
-    Private fintIniBuildsSmoking As Integer
+    Private fintIniBuildsSeatbelt As Integer = -1
+    Private fintIniBuildsSmoking As Integer = -1
 
     ''' <summary>
     ''' These are Win32 virtual-key codes and must stay at these exact values.
@@ -287,7 +287,7 @@ Partial Public Class frmMain
     Private fbolPrepareTakeoffPlayed As Boolean
     Private fbolPrepareTakeoffPlaying As Boolean
 
-    Private _flightLogic As FlightLogicProcessor
+    Private _flightLogic As New FlightLogicProcessor
     Private fbolFlightLogicRunning As Boolean
 
     Private fbolWelcomeCondition As Boolean

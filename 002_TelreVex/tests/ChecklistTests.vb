@@ -59,8 +59,9 @@ Public Class ChecklistTests
                 Assert.Equal(lintLines, PlayedLines(lintLog).Length)
             Next
             Assert.Equal(TaxiLines.Take(5), PlayedLines(lintLog))
-            Assert.True(WaitFor(Function() OnUi(Function() Task.FromResult(f.lstCheckList.GetItemChecked(Taxi))), 5))
-            Assert.Equal(12, Directory.GetFiles(lstrAudio, "*.wav").Length) ' with the completion call
+            ' With the completion call, which plays after the item is checked.
+            Assert.True(WaitFor(Function() OnUi(Function() Task.FromResult(f.lstCheckList.GetItemChecked(Taxi))) AndAlso Directory.GetFiles(lstrAudio, "*.wav").Length >= 12, 5))
+            Assert.Equal(12, Directory.GetFiles(lstrAudio, "*.wav").Length)
         Finally
             Directory.Delete(lstrAudio, True)
             Environment.SetEnvironmentVariable("TELREVEX_AUDIO_OUT", Nothing)
@@ -106,12 +107,15 @@ Public Class ChecklistTests
         OnUi(Sub() lobjTimer.Stop())
         Try
             Dim lobjWeb = DirectCast(Member(f, "myWebServer"), WebServer)
+            ' A new flight: the rows go forward from here.
+            Http.GetStringAsync("http://127.0.0.1:6060/api/reset").Wait()
             Dim lobjRunway = lobjWeb.CurrentAirport.Runways.First(Function(r) r.Name.Split("/"c).Contains("25C"))
             ' (on ground, moving with taxi lights, at the 25C threshold, flags welcome … doors open) → row;
-            ' the last case (airborne, no flag) keeps the row.
+            ' the last cases (airborne, no flag; taxiing again after the flight) keep the row.
             Dim lobjCases = {(True, False, False, "010000000", 2), (True, True, False, "000000000", 3), (True, True, True, "000000000", 4),
                              (False, False, False, "000100000", 6), (False, False, False, "000001000", 7), (False, False, False, "000000100", 8),
-                             (True, False, False, "000000010", 9), (True, False, False, "000000001", 10), (False, False, False, "000000000", 10)}
+                             (True, False, False, "000000010", 9), (True, False, False, "000000001", 10), (False, False, False, "000000000", 10),
+                             (True, True, False, "000000000", 10)}
             For Each c In lobjCases
                 OnUi(Sub()
                          Member(f, "fdatLastUpdate", Date.MinValue)

@@ -216,7 +216,8 @@ Public Class ServiceTests
     <Fact>
     Public Sub IvaoData_ReadFromSettingAddress_ErrorStatusGivesNothing()
         Dim lfrmMain = StartedMainForm()
-        Dim lobjData = OnUi(Function() lfrmMain.Get_Loading_IVAO_Data())
+        ' The start kept the data where the program reads it.
+        Dim lobjData = CType(Member(lfrmMain, "whazzupData"), JObject)
         Assert.Equal({"EDDF_25C_TWR", "EDDF_GND", "EDDM_26R_TWR", "LOWW_TWR"}, lobjData("controllers").Select(Function(c) CStr(c("callsign"))))
 
         Dim lstrUrl = frmMain.Config("IvaoWhazzupUrl")

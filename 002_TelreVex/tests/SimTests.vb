@@ -84,7 +84,7 @@ Public Class SimTests
             Assert.True(OnUi(Function() Task.FromResult(Ctl(lfrmMain, "cmdConnect").Enabled)))
 
             ' The simulator comes up: the next try connects and the session runs to the quit event.
-            WriteScenario(lstrScenario, 2, 36)
+            WriteScenario(lstrScenario, 2, 39)
             Assert.True(WaitFor(Function() OnUi(Function() Task.FromResult(Not Ctl(lfrmMain, "cmdConnect").Enabled)), 15), "not connected")
             Do
                 OnUi(Sub()
@@ -116,20 +116,25 @@ Public Class SimTests
     <Fact>
     Public Sub FlightLogic_PhasesDriveCabinConditionsAndChecklist_TurbulenceFromMotion()
         Dim lfrmMain = StartedMainForm()
-        Dim lobjPhases As New List(Of String), lobjRows As New HashSet(Of Integer), lobjSeen As New HashSet(Of String)
+        Dim lobjPhases As New List(Of String), lobjRows As New List(Of Integer), lobjSeen As New HashSet(Of String)
         Http.GetStringAsync("http://127.0.0.1:6060/api/reset").Wait()
+        Dim lintLogStart = LogText().Length
+        ' The program reads the simulator's local time once a session; a new minute counts as a change.
+        SetMember(lfrmMain, "fintLastLocalTimeMinute", -1)
+        gdatLocalTime = Date.MinValue
         SetMember(lfrmMain, "fbolCabinAnnouncementChecked", True)
         ' A descent announcement played earlier in the run marks the flight inbound for the program's life.
         Dim lobjDescent = Member(lfrmMain, "fbolDescentFlag")
         SetMember(lfrmMain, "fbolDescentFlag", False)
         Try
-            Fly(lfrmMain, 1, 29,
+            Fly(lfrmMain, 1, 32,
                 Sub()
                     ' The map page asks for the aircraft, which advances the phase.
                     Dim lstrPhase = CStr(JObject.Parse(Http.GetStringAsync("http://127.0.0.1:6060/api/aircraft").Result)("Phase"))
                     If lobjPhases.LastOrDefault() <> lstrPhase Then lobjPhases.Add(lstrPhase)
                     OnUi(Sub()
-                             lobjRows.Add(CType(Ctl(lfrmMain, "lstCheckList"), ListBox).SelectedIndex)
+                             Dim lintRow = CType(Ctl(lfrmMain, "lstCheckList"), ListBox).SelectedIndex
+                             If lobjRows.LastOrDefault() <> lintRow Then lobjRows.Add(lintRow)
                              lobjSeen.Add("Turbulence=" & Ctl(lfrmMain, "lblTurbulence").Text)
                              For Each lstrCondition In {"Safety", "CrewClimb", "Climb", "Cruise", "Descent", "TaxiLanding"}
                                  If CBool(Member(lfrmMain, "fbol" & lstrCondition & "Condition")) Then lobjSeen.Add(lstrCondition)
@@ -143,8 +148,13 @@ Public Class SimTests
 
         Assert.Equal({"DEPARTURE", "CLIMB", "CRUISE", "DESCENT", "ARRIVAL"}, lobjPhases.SkipWhile(Function(p) p <> "DEPARTURE").ToArray())
         Assert.Superset(New HashSet(Of String) From {"Safety", "CrewClimb", "Climb", "Cruise", "Descent"}, lobjSeen)
-        ' Taxi (3) on the taxiway with taxi lights, After Takeoff (6) in climb and cruise, Descent (7).
-        Assert.Superset(New HashSet(Of Integer) From {3, 6, 7}, lobjRows)
+        ' Taxi (3) on the taxiway with taxi lights, Takeoff (5) on the roll, After Takeoff (6) in climb
+        ' and cruise, Descent (7); the rows only go forward (the first is the one the flight found).
+        Assert.Superset(New HashSet(Of Integer) From {3, 5, 6, 7}, lobjRows.ToHashSet())
+        Assert.Equal(lobjRows.Skip(1).OrderBy(Function(r) r), lobjRows.Skip(1))
+        ' The simulator's local time (10:00) was taken over, and no tick of the flight logic failed.
+        Assert.Equal("10:00", gdatLocalTime.ToString("HH:mm"))
+        Assert.DoesNotContain("[FLIGHT LOGIC ERROR]", LogText().Substring(lintLogStart))
         Assert.Contains(lobjSeen, Function(s) {"Turbulence=Light", "Turbulence=Moderate", "Turbulence=Severe"}.Contains(s))
     End Sub
 
@@ -191,7 +201,7 @@ Public Class SimTests
                 frmMain.Config(lstrKey) = "True"
             Next
             OnUi(Sub() Invoke(lfrmMain, "InitializeVibration"))
-            Fly(lfrmMain, 2, 33, Sub() Return)
+            Fly(lfrmMain, 2, 36, Sub() Return)
             Dim lstrLog = LogText().Substring(lintLogStart)
             For Each lstrEffect In {"[TAXI BUMP]", "[TOUCHDOWN EFFECT]", "[FLAPS RESULT]", "Bass Shaker initialized. Device=0"}
                 Assert.Contains(lstrEffect, lstrLog)
@@ -254,7 +264,7 @@ Public Class SimTests
             Assert.Contains("ON/ON", lobjPmdg)
             Assert.Equal("OFF/OFF", lobjPmdg.Last())
 
-            ' iniBuilds: switch position 0 is on.
+            ' iniBuilds: switch position 0 is on, here from the start.
             Dim lobjIni As New List(Of String)
             gstrAircraftProvider = "iniBuilds"
             OnUi(Sub() Invoke(lfrmMain, "InitializeAircraftProvider"))
