@@ -829,7 +829,7 @@ Module modFunction
     Private Function IsPortAllowedInFirewall(ByVal lintPort As Integer) As Boolean
         ' The firewall policy object is used through late binding, so member names are resolved at
         ' run time and a mistake fails only when reached.
-        Dim lobjPolicy = Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FwPolicy2"))
+        Dim lobjPolicy = CreateObject("HNetCfg.FwPolicy2")
         Dim lobjRules = lobjPolicy.Rules
 
         For Each rule In lobjRules

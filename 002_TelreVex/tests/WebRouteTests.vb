@@ -2,6 +2,7 @@ Imports System.Net
 Imports System.Net.Http
 Imports System.Reflection
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports Newtonsoft.Json.Linq
 
@@ -184,6 +185,27 @@ Public Class WebRouteTests
         Assert.Equal("Empty", CStr(JObject.Parse([Get]("/api/taxi").Body)("Status")))
         Assert.Equal("OK", CStr(JObject.Parse(Post("/api/set-flightplan", "{""origin"":""EDDF"",""destination"":""EDDM""}").Body)("Status")))
         Assert.Equal(HttpStatusCode.BadRequest, Post("/api/set-flightplan", "").Status)
+    End Sub
+
+    <Fact>
+    Public Sub Start_AddsTheFirewallRule_NextStartFindsIt()
+        StartedMainForm()
+        Dim lstrRules = Path.Combine(WorkFolder, "firewall-rules-test.txt")
+        File.Delete(lstrRules)
+        Environment.SetEnvironmentVariable("TELREVEX_FIREWALL_RULES", lstrRules)
+        Dim lintLog = LogText().Length
+        Try
+            For i = 1 To 2
+                Dim lobjServer As New WebServer(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                GetType(WebServer).GetField("fintServerPort", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(lobjServer, 6061)
+                lobjServer.Start()
+                lobjServer.Stop()
+            Next
+            Assert.Single(File.ReadAllLines(lstrRules), Function(l) l.Contains("dir=in action=allow protocol=TCP localport=6061"))
+            Assert.Single(Regex.Matches(LogText().Substring(lintLog), "A firewall rule for port 6061 already exists\."))
+        Finally
+            Environment.SetEnvironmentVariable("TELREVEX_FIREWALL_RULES", Nothing)
+        End Try
     End Sub
 
 End Class
