@@ -24,9 +24,7 @@ Public Class ChecklistTests
     <Fact>
     Public Sub PlayByButton_PlaysLinesInOrder_AndWithPlayResponseWaitsForEachPress()
         Dim f = StartedMainForm()
-        Dim lstrAudio = Path.Combine(Path.GetTempPath(), "chk-audio-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(lstrAudio)
-        Environment.SetEnvironmentVariable("TELREVEX_AUDIO_OUT", lstrAudio)
+        Dim lstrAudio = NewAudioOut()
         Environment.SetEnvironmentVariable("TELREVEX_JOYSTICK", Path.Combine(lstrAudio, "joystick.txt"))
         Try
             ' The input card and button as the user saves them on the Input tab, then another tab.

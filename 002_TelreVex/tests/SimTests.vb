@@ -190,9 +190,7 @@ Public Class SimTests
     <Fact>
     Public Sub Vibration_TelemetryDrivesShaker_ToneAndWavTestsPlayOnChosenCard()
         Dim lfrmMain = StartedMainForm()
-        Dim lstrOut = Path.Combine(Path.GetTempPath(), "telrevex-shaker-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(lstrOut)
-        Environment.SetEnvironmentVariable("TELREVEX_AUDIO_OUT", lstrOut)
+        Dim lstrOut = NewAudioOut()
         Dim lintLogStart = LogText().Length
         Dim lobjSettings = {"Vibration", "VibrationBassShaker", "VibrationFlaps", "VibrationTaxiBumps"}
         Try

@@ -118,6 +118,16 @@ Public Module TestHost
     End Function
 
     ''' <summary>
+    ''' A fresh folder for what the audio device plays.
+    ''' </summary>
+    Public Function NewAudioOut() As String
+        Dim lstrFolder = Path.Combine(Path.GetTempPath(), "telrevex-audio-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(lstrFolder)
+        Environment.SetEnvironmentVariable("TELREVEX_AUDIO_OUT", lstrFolder)
+        Return lstrFolder
+    End Function
+
+    ''' <summary>
     ''' The program's log so far.
     ''' </summary>
     Public Function LogText() As String

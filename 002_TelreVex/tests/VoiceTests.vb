@@ -77,16 +77,6 @@ Public Class VoiceTests
         StartedMainForm().BeginInvoke(New Action(Sub() GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lobjButton, {EventArgs.Empty})))
     End Sub
 
-    ''' <summary>
-    ''' A fresh folder for what the audio device plays.
-    ''' </summary>
-    Private Shared Function NewAudioOut() As String
-        Dim lstrFolder = Path.Combine(Path.GetTempPath(), "telrevex-audio-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(lstrFolder)
-        Environment.SetEnvironmentVariable("TELREVEX_AUDIO_OUT", lstrFolder)
-        Return lstrFolder
-    End Function
-
     <Fact>
     Public Sub CreateVoices_SpeaksStaleAnnouncements_ThenFindsAllUpToDate()
         Dim lfrmMain = StartedMainForm()
