@@ -20,12 +20,15 @@ Public Class LicenseTests
         Dim lfrmLicense = ShownLicenseForm()
         Try
             Assert.Equal({"License required", "Expired", "False"}, OnUi(Function() Task.FromResult({lfrmLicense.lblStatus.Text, lfrmLicense.lblRemainingTime.Text, lfrmLicense.cmdContinueTrial.Enabled.ToString()})))
+            ' Mono's file dialog opens in its last folder, else on the desktop, and opens no file while that folder is missing.
+            Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory, Environment.SpecialFolderOption.DoNotVerify))
             Click(lfrmLicense.cmdImportLicense)
             Dim lobjFileDialog = OpenDialog("DialogForm")
             OnUi(Sub()
                      Dim lobjOwner = lobjFileDialog.GetType().GetField("owner", Hidden).GetValue(lobjFileDialog)
                      CType(GetType(FileDialog).GetField("fileNameComboBox", Hidden).GetValue(lobjOwner), ComboBox).Text = lstrMadeUp
-                     CType(GetType(FileDialog).GetField("openSaveButton", Hidden).GetValue(lobjOwner), Button).PerformClick()
+                     Dim lcmdOpen = CType(GetType(FileDialog).GetField("openSaveButton", Hidden).GetValue(lobjOwner), Button)
+                     lcmdOpen.BeginInvoke(New Action(AddressOf lcmdOpen.PerformClick))
                  End Sub)
             Assert.Equal("License import failed: The license is invalid or does not match this computer.", CloseMessageBox())
             Assert.Equal("the licence that was there before", File.ReadAllText(fstrKey))
