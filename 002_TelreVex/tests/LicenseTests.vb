@@ -24,12 +24,11 @@ Public Class LicenseTests
             Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory, Environment.SpecialFolderOption.DoNotVerify))
             Click(lfrmLicense.cmdImportLicense)
             Dim lobjFileDialog = OpenDialog("DialogForm")
-            OnUi(Sub()
-                     Dim lobjOwner = lobjFileDialog.GetType().GetField("owner", Hidden).GetValue(lobjFileDialog)
-                     CType(GetType(FileDialog).GetField("fileNameComboBox", Hidden).GetValue(lobjOwner), ComboBox).Text = lstrMadeUp
-                     Dim lcmdOpen = CType(GetType(FileDialog).GetField("openSaveButton", Hidden).GetValue(lobjOwner), Button)
-                     lcmdOpen.BeginInvoke(New Action(AddressOf lcmdOpen.PerformClick))
-                 End Sub)
+            Click(OnUi(Function()
+                           Dim lobjOwner = lobjFileDialog.GetType().GetField("owner", Hidden).GetValue(lobjFileDialog)
+                           CType(GetType(FileDialog).GetField("fileNameComboBox", Hidden).GetValue(lobjOwner), ComboBox).Text = lstrMadeUp
+                           Return Task.FromResult(CType(GetType(FileDialog).GetField("openSaveButton", Hidden).GetValue(lobjOwner), Button))
+                       End Function))
             Assert.Equal("License import failed: The license is invalid or does not match this computer.", CloseMessageBox())
             Assert.Equal("the licence that was there before", File.ReadAllText(fstrKey))
             Assert.True(WaitFor(Function() Not File.Exists(fstrKey & ".import-backup"), 10))
