@@ -144,7 +144,7 @@ Public Class ChecklistTests
                      gbolIsProgrammaticChange = False
                      f.lstCheckPhrase.SetItemChecked(1, lbolChecked)
                  End Sub)
-            Assert.True(WaitFor(Function() File.ReadAllText(Path.Combine(WorkFolder, "appsettings.json")).Contains($"""Flight Controls, Checked"": ""{lbolChecked}""")))
+            Assert.True(WaitFor(Function() SharedText(Path.Combine(WorkFolder, "appsettings.json")).Contains($"""Flight Controls, Checked"": ""{lbolChecked}""")))
         Next
     End Sub
 

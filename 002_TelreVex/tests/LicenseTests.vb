@@ -150,7 +150,7 @@ Public Class LicenseTests
                     Click(lfrmReminder.btnRenew)
                 End Sub)
             Assert.Equal("https://www.product-site.example/#download", lstrOpened.Trim())
-            Assert.True(WaitFor(Function() File.ReadAllText(lstrSettings).Contains($"""UpdateReminderLastShown"": ""{Date.Today:yyyy-MM-dd}"""), 10))
+            Assert.True(WaitFor(Function() SharedText(lstrSettings).Contains($"""UpdateReminderLastShown"": ""{Date.Today:yyyy-MM-dd}"""), 10))
         Finally
             lobjValidUntil.SetValue(Nothing, Nothing)
             File.WriteAllText(lstrSettings, lstrSettingsBefore)

@@ -176,12 +176,12 @@ Public Class TaxiTests
                 ' Entry 2 is choice 1; 250 ms later the choice is reset and the toggle event sent.
                 Send(lobjSocket, "OPEN_GSX")
                 Send(lobjSocket, "GSX_SELECT:2")
-                Assert.True(WaitFor(Function() File.Exists(lstrLog) AndAlso File.ReadAllText(lstrLog).Contains("-> EXTERNAL_SYSTEM_TOGGLE data=2"), 10))
+                Assert.True(WaitFor(Function() File.Exists(lstrLog) AndAlso SharedText(lstrLog).Contains("-> EXTERNAL_SYSTEM_TOGGLE data=2"), 10))
                 Send(lobjSocket, "GSX_CLOSE")
                 Send(lobjSocket, "GSX_RESET")
                 Dim lstrExpected = {"L:FSDT_GSX_MENU_OPEN=1", "L:FSDT_GSX_MENU_CHOICE=1", "L:FSDT_GSX_MENU_CHOICE=-1",
                                     "L:FSDT_GSX_MENU_CHOICE=-1", "L:FSDT_GSX_MENU_OPEN=0", "L:FSDT_GSX_MENU_CHOICE=-2", "L:FSDT_GSX_MENU_OPEN=0"}
-                Dim lfncWrites = Function() File.ReadAllLines(lstrLog).Where(Function(l) l.Contains(" SetDataOnSimObject object=0 ")).Select(Function(l) l.Substring(l.LastIndexOf(" "c) + 1)).ToArray()
+                Dim lfncWrites = Function() SharedText(lstrLog).Split(ControlChars.Lf).Where(Function(l) l.Contains(" SetDataOnSimObject object=0 ")).Select(Function(l) l.Substring(l.LastIndexOf(" "c) + 1)).ToArray()
                 WaitFor(Function() lfncWrites().Length >= lstrExpected.Length, 10)
                 Assert.Equal(lstrExpected, lfncWrites())
 

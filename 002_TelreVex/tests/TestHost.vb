@@ -131,8 +131,15 @@ Public Module TestHost
     ''' The program's log so far.
     ''' </summary>
     Public Function LogText() As String
-        Dim lstrLog = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Log", "ApplicationLog.log")
-        Using lobjStream As New FileStream(lstrLog, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), lobjReader As New StreamReader(lobjStream)
+        Return SharedText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Log", "ApplicationLog.log"))
+    End Function
+
+    ''' <summary>
+    ''' Reads a file that the program may be writing at that moment. Mono checks file sharing within
+    ''' the process, so a plain read (FileShare.Read) would make the program's own write fail.
+    ''' </summary>
+    Public Function SharedText(lstrFile As String) As String
+        Using lobjStream As New FileStream(lstrFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), lobjReader As New StreamReader(lobjStream)
             Return lobjReader.ReadToEnd()
         End Using
     End Function
