@@ -72,13 +72,11 @@ namespace GalveVio.Weather
         /// <inheritdoc />
         public string ToString(MetarFormat format)
         {
-            // Plain METAR output keeps '-' for negatives, so "-5/-10" is not re-read as
-            // M-notation.
-            string norm = string.Format("{0:00}/{1:00}", Temp, DewPoint);
+            // METAR output writes negatives with an 'M' prefix, so -5/-10 becomes "M05/M10".
+            string norm = string.Format("{0:00}/{1:00}", Temp, DewPoint).Replace("-", "M");
             if (format == MetarFormat.Metar)
                 return norm;
 
-            norm = norm.Replace("-", "M");
             if (AltitudeFt.HasValue)
             {
                 double meters = (AltitudeFt.Value / UnitMFt);
