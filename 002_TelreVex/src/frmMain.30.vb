@@ -6,17 +6,17 @@ Imports TelreVex.modFunction
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-#Region "Ground Vehicles Script Functions"
+#Region "Safety Briefing Script Functions"
     'Cabin Announcements Script - asynchronous function to play cabin announcements based on flight state and progress.
     Private Async Function Set_Play_Script_SafetyBriefing(worker As BackgroundWorker, e As DoWorkEventArgs) As Task(Of Boolean)
-        Dim toGateVehicleFile As String
-        Dim toSafetyInstructionsFile As String
+        Dim strCabinAmbientFile As String
+        Dim strAirlineFolder As String
         Dim paxSignFile As String
 
         ' The ambience loop is read from the application folder, not from fstrSoundFilePath.
-        toGateVehicleFile = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
+        strCabinAmbientFile = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' Airline-specific briefings are looked up in a folder named by the upper-cased airline.
-        toSafetyInstructionsFile = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin",
+        strAirlineFolder = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin",
              Plan.Airline.ToUpperInvariant)
         ' These paths are built outside the Try, so an exception from building them reaches the
         ' caller instead of the error handlers below.
@@ -63,7 +63,7 @@ Partial Public Class frmMain
                     If File.Exists(safetyfile) Then
                         ' The briefing plays at cockpit volume over the ambience loop at
                         ' background volume.
-                        Await PlayWavWithMixerAsync(safetyfile, toGateVehicleFile, fsngCabinCockpitVolume, fsngCabinBackgroundVolume).ConfigureAwait(False)
+                        Await PlayWavWithMixerAsync(safetyfile, strCabinAmbientFile, fsngCabinCockpitVolume, fsngCabinBackgroundVolume).ConfigureAwait(False)
                         Await WriteLogAsync($"TelreVex SafetyBriefing played.").ConfigureAwait(False)
                     Else
                         Await WriteLogAsync($"TelreVex SafetyBriefing not found: {safetyfile}").ConfigureAwait(False)
@@ -86,11 +86,11 @@ Partial Public Class frmMain
                         Return False
                     End If
 
-                    Dim Preboardingfile As String = Await FindFileInFolderAsync(toSafetyInstructionsFile, "PreSafetyBriefing", "ogg").ConfigureAwait(False)
+                    Dim Preboardingfile As String = Await FindFileInFolderAsync(strAirlineFolder, "PreSafetyBriefing", "ogg").ConfigureAwait(False)
                     ' No matching file means this part is skipped with a log entry, and the script
                     ' goes on.
                     If Not String.IsNullOrWhiteSpace(Preboardingfile) Then
-                        Await PlayOggWithMixerAsync(Preboardingfile, toGateVehicleFile, fsngCabinCockpitVolume, fsngCabinBackgroundVolume).ConfigureAwait(False)
+                        Await PlayOggWithMixerAsync(Preboardingfile, strCabinAmbientFile, fsngCabinCockpitVolume, fsngCabinBackgroundVolume).ConfigureAwait(False)
                         Await WriteLogAsync($"Fenix PreSafetyBriefing played.").ConfigureAwait(False)
                     Else
                         Await WriteLogAsync($"Fenix PreSafetyBriefing not found.").ConfigureAwait(False)
@@ -119,9 +119,9 @@ Partial Public Class frmMain
                         Return False
                     End If
 
-                    Dim strSafetyFile As String = Await FindFileInFolderAsync(toSafetyInstructionsFile, "SafetyBriefing", "ogg").ConfigureAwait(False)
+                    Dim strSafetyFile As String = Await FindFileInFolderAsync(strAirlineFolder, "SafetyBriefing", "ogg").ConfigureAwait(False)
                     If Not String.IsNullOrWhiteSpace(strSafetyFile) Then
-                        Await PlayOggWithMixerAsync(strSafetyFile, toGateVehicleFile, fsngCabinCockpitVolume, fsngCabinBackgroundVolume).ConfigureAwait(False)
+                        Await PlayOggWithMixerAsync(strSafetyFile, strCabinAmbientFile, fsngCabinCockpitVolume, fsngCabinBackgroundVolume).ConfigureAwait(False)
                         Await WriteLogAsync($"Fenix SafetyBriefing played.").ConfigureAwait(False)
                     Else
                         Await WriteLogAsync($"Fenix SafetyBriefing not found.").ConfigureAwait(False)

@@ -32,7 +32,7 @@ Partial Public Class frmMain
         ' Airline recordings are looked up in a folder named by the upper-cased airline code.
         Dim strAirlineFolderPath As String = IO.Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
         ' paxsign.wav is the chime played before each briefing, not a briefing fallback.
-        Dim strDefaultPreSafetyBriefing As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
+        Dim strPaxSignFile As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try
 
@@ -45,7 +45,7 @@ Partial Public Class frmMain
 
             If IsWorkerCancelled(worker, e) Then Return False
 
-            Await AudioService.PlayWavAsync(strDefaultPreSafetyBriefing, 1.0F).ConfigureAwait(False)
+            Await AudioService.PlayWavAsync(strPaxSignFile, 1.0F).ConfigureAwait(False)
 
             Await Task.Delay(1000).ConfigureAwait(False)
 
@@ -69,7 +69,7 @@ Partial Public Class frmMain
 
             If IsWorkerCancelled(worker, e) Then Return False
 
-            Await AudioService.PlayWavAsync(strDefaultPreSafetyBriefing, 1.0F).ConfigureAwait(False)
+            Await AudioService.PlayWavAsync(strPaxSignFile, 1.0F).ConfigureAwait(False)
 
             Await Task.Delay(1000).ConfigureAwait(False)
 

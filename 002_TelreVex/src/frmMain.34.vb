@@ -26,7 +26,7 @@ Partial Public Class frmMain
         Dim Cabin_BackgroundFile As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' The paths are built before the Try, so an error while building them is not logged or
         ' shown by the handlers below. The airline name is upper-cased to form the folder name.
-        Dim Cockpit_Path As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
+        Dim Airline_Folder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
         Dim Pax_Sign_Source As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try
@@ -68,7 +68,7 @@ Partial Public Class frmMain
                 End If
             Else
                 ' for Fenix
-                Dim AfterTakeoffFile As String = Await FindFileInFolderAsync(Cockpit_Path, "AfterTakeoff", "ogg").ConfigureAwait(False)
+                Dim AfterTakeoffFile As String = Await FindFileInFolderAsync(Airline_Folder, "AfterTakeoff", "ogg").ConfigureAwait(False)
                 ' An empty or whitespace-only result counts as not found.
                 If Not String.IsNullOrWhiteSpace(AfterTakeoffFile) Then
                     ' Unlike the bundled path, the announcement volume here comes from the cockpit

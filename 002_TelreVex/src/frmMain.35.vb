@@ -32,11 +32,11 @@ Partial Public Class frmMain
                 Return True
             End If
 
-            Dim fltCabinSource As String = Config("CabinSource")
-            Await WriteLogAsync("[CRUISE] Set_Play_Script_Cruise started | CabinSource=" & fltCabinSource).ConfigureAwait(False)
+            Dim strCabinSource As String = Config("CabinSource")
+            Await WriteLogAsync("[CRUISE] Set_Play_Script_Cruise started | CabinSource=" & strCabinSource).ConfigureAwait(False)
 
             ' Only "0" plays the announcements; any other value goes to the skip branch.
-            If fltCabinSource = "0" Then
+            If strCabinSource = "0" Then
                 Dim flightMinutes As Integer = GetFlightTimeMinutes(Plan.FlightTime)
                 Await WriteLogAsync(String.Format("[CRUISE] FlightTime={0} min.", flightMinutes)).ConfigureAwait(False)
                 Dim filePath As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")

@@ -20,8 +20,8 @@ Partial Public Class frmMain
 #Region "Set Script for Cruise"
     Private Async Function Set_Play_Script_Cruise_V3(worker As BackgroundWorker, e As DoWorkEventArgs) As Task(Of Boolean)
         Dim cabinSource As String
-        Dim audioEPFile As String
-        Dim electricalPoweronSoundFile As String
+        Dim paxSignFile As String
+        Dim electronicDevicesFile As String
         Dim FlightTime As Integer
         Dim CabinAmbientLoopFile As String
 
@@ -49,12 +49,12 @@ Partial Public Class frmMain
                 FlightTime = GetFlightTimeMinutes(Plan.FlightTime)
                 Await WriteLogAsync($"[CRUISE] FlightTime={FlightTime} min.").ConfigureAwait(False)
 
-                audioEPFile = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
+                paxSignFile = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
                 ' A missing file is only logged; the sequence carries on.
-                If File.Exists(audioEPFile) Then
-                    Await AudioService.PlayWavAsync(audioEPFile, 1.0F).ConfigureAwait(False)
+                If File.Exists(paxSignFile) Then
+                    Await AudioService.PlayWavAsync(paxSignFile, 1.0F).ConfigureAwait(False)
                 Else
-                    Await WriteLogAsync("Pax Sign WAV not found: " & audioEPFile).ConfigureAwait(False)
+                    Await WriteLogAsync("Pax Sign WAV not found: " & paxSignFile).ConfigureAwait(False)
                 End If
 
                 ' Pause 1 Sekunde
@@ -94,20 +94,20 @@ Partial Public Class frmMain
                 ' ELECTRONIC DEVICES ANNOUNCEMENT
                 If IsWorkerCancelled(worker, e) Then Return False
                 ' This announcement plays regardless of flight time.
-                electricalPoweronSoundFile = Path.Combine(
+                electronicDevicesFile = Path.Combine(
                     fstrSoundFilePath, "Sounds", "Cabin", "Announcements",
                     "electronicdevices.wav")
 
-                If File.Exists(electricalPoweronSoundFile) Then
+                If File.Exists(electronicDevicesFile) Then
                     Await AudioService.PlayWavWithMixerAsync(
-                        electricalPoweronSoundFile, CabinAmbientLoopFile,
+                        electronicDevicesFile, CabinAmbientLoopFile,
                         1.0F, fsngCabinBackgroundVolume).ConfigureAwait(False)
                     Await WriteLogAsync(
                         "TelreVex Electronic Devices Announcement played.").ConfigureAwait(False)
                 Else
                     Await WriteLogAsync(
                         "TelreVex Electronic Devices Announcement not found: " &
-                        electricalPoweronSoundFile).ConfigureAwait(False)
+                        electronicDevicesFile).ConfigureAwait(False)
                 End If
 
             Else

@@ -18,7 +18,7 @@ Partial Public Class frmMain
     ''' errors are logged here, never rethrown.
     ''' </summary>
     Private Async Function Set_Play_Script_Descent_V2(ByVal worker As System.ComponentModel.BackgroundWorker, ByVal e As System.ComponentModel.DoWorkEventArgs) As Task(Of Boolean)
-        Dim dbbing As String
+        Dim paxSignPath As String
         Dim cabinambientpath As String
         Dim seatpath As String
 
@@ -27,7 +27,7 @@ Partial Public Class frmMain
         ' The seatbelt recordings sit in a folder named after the airline in upper case, so
         ' Plan.Airline must match that folder name.
         seatpath = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
-        dbbing = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
+        paxSignPath = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try
 
@@ -37,7 +37,7 @@ Partial Public Class frmMain
             If IsWorkerCancelled(worker, e) Then Return False
             Await Task.Delay(1000).ConfigureAwait(False)
             If IsWorkerCancelled(worker, e) Then Return False
-            Await AudioService.PlayWavAsync(dbbing, 1.0F).ConfigureAwait(False)
+            Await AudioService.PlayWavAsync(paxSignPath, 1.0F).ConfigureAwait(False)
             Await Task.Delay(1000).ConfigureAwait(False)
             If IsWorkerCancelled(worker, e) Then Return False
 
@@ -67,11 +67,11 @@ Partial Public Class frmMain
                 End If
             Else
                 ' Fenix PA
-                Dim su As String = Await FindFileInFolderAsync(seatpath, "DescentSeatbelts", "ogg").ConfigureAwait(False)
-                If String.IsNullOrWhiteSpace(su) Then
+                Dim seatbeltsFile As String = Await FindFileInFolderAsync(seatpath, "DescentSeatbelts", "ogg").ConfigureAwait(False)
+                If String.IsNullOrWhiteSpace(seatbeltsFile) Then
                     Await WriteLogAsync("Fenix DescentSeatbelts not found.").ConfigureAwait(False)
                 Else
-                    Await AudioService.PlayOggWithMixerAsync(su, cabinambientpath, fsngCabinCockpitVolume, fsngCabinBackgroundVolume).ConfigureAwait(False)
+                    Await AudioService.PlayOggWithMixerAsync(seatbeltsFile, cabinambientpath, fsngCabinCockpitVolume, fsngCabinBackgroundVolume).ConfigureAwait(False)
                     Await WriteLogAsync("Fenix Descent played.").ConfigureAwait(False)
                 End If
             End If

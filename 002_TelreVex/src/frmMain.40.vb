@@ -17,7 +17,7 @@ Partial Public Class frmMain
         ' fstrSoundFilePath.
         Dim cabinAmbientLoop As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' Folder named by the upper-cased airline.
-        Dim DescentSeatbeltsOGG As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
+        Dim strAirlineFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
         Dim PAXSign As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try
@@ -34,7 +34,7 @@ Partial Public Class frmMain
             If IsWorkerCancelled(worker, e) Then Return False
 
             ' Try to find an airline-specific seatbelts OGG file
-            Dim strSeatbeltsOGG As String = Await modFunction.FindFileInFolderAsync(DescentSeatbeltsOGG, "DescentSeatbelts", "ogg").ConfigureAwait(False)
+            Dim strSeatbeltsOGG As String = Await modFunction.FindFileInFolderAsync(strAirlineFolder, "DescentSeatbelts", "ogg").ConfigureAwait(False)
             ' An empty or whitespace result means no airline file, so the default WAV plays
             ' instead.
             If Not String.IsNullOrWhiteSpace(strSeatbeltsOGG) Then
@@ -54,7 +54,7 @@ Partial Public Class frmMain
             fbolDescentFlag = True
 
             ' Step 3: Wait 90 intervals, checking for cancellation each time
-            Dim minuteCounter As Integer = 1
+            Dim secondCounter As Integer = 1
             ' Runs 90 times, since the counter goes from 1 to 90 before the check fails; at 1000
             ' ms each this waits about 90 seconds, checking for cancellation once a second.
             Do
@@ -62,8 +62,8 @@ Partial Public Class frmMain
 
                 Await Task.Delay(1000).ConfigureAwait(False)
 
-                minuteCounter += 1
-            Loop While minuteCounter <= 90
+                secondCounter += 1
+            Loop While secondCounter <= 90
 
             If IsWorkerCancelled(worker, e) Then Return False
 

@@ -26,7 +26,7 @@ Partial Public Class frmMain
         ' fstrSoundFilePath.
         Dim strcabinAmbientLoop As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         Dim AudioFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
-        Dim strCallCabinSeatsforLanding As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
+        Dim strPaxSignFile As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
         Try
             If IsWorkerCancelled(worker, e) Then
                 Return False
@@ -37,7 +37,7 @@ Partial Public Class frmMain
                 Return False
             End If
             ' The seatbelt chime plays at full volume whatever the cabin source setting is.
-            Await AudioService.PlayWavAsync(strCallCabinSeatsforLanding, 1).ConfigureAwait(False)
+            Await AudioService.PlayWavAsync(strPaxSignFile, 1).ConfigureAwait(False)
             Await Task.Delay(1000).ConfigureAwait(False)
             If IsWorkerCancelled(worker, e) Then
                 Return False

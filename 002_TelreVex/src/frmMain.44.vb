@@ -3,7 +3,7 @@ Imports System.IO
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-#Region "Confirmed Ready: Cf206 Cabin Announcements Status"
+#Region "Cabin Announcements Status"
     ''' <summary>
     ''' Returns True whenever the script runs to the end without cancellation, even if announcement
     ''' files were missing or cockpit announcements are off.

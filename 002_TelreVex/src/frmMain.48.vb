@@ -15,7 +15,7 @@ Partial Public Class frmMain
 
     Private Async Function Set_Play_Script_Turbulence_V1(worker As BackgroundWorker, e As DoWorkEventArgs) As Task(Of Boolean)
 
-        Dim lstrCockpitSoundPath As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
+        Dim lstrCabinAmbientPath As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         Dim lstrCabinSoundPath As String = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
         Dim lstrPASign As String = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
@@ -38,7 +38,7 @@ Partial Public Class frmMain
             ' An airline-specific turbulence OGG is mixed with the cockpit ambient loop; the
             ' generic WAV is played alone.
             If Not String.IsNullOrWhiteSpace(lstrTurbulencePath) Then
-                Await AudioService.PlayOggWithMixerAsync(lstrTurbulencePath, lstrCockpitSoundPath, Me.fsngCabinCockpitVolume, Me.fsngCabinBackgroundVolume).ConfigureAwait(False)
+                Await AudioService.PlayOggWithMixerAsync(lstrTurbulencePath, lstrCabinAmbientPath, Me.fsngCabinCockpitVolume, Me.fsngCabinBackgroundVolume).ConfigureAwait(False)
             Else
                 Dim lstrFallbackWav = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", "turbulence.wav")
                 If File.Exists(lstrFallbackWav) Then
@@ -133,7 +133,7 @@ Partial Public Class frmMain
     Private Async Function Get_SimBrief_FlightPlan() As Task(Of Boolean)
         Try
             Dim lobjSimBrief As New SimBriefClient
-            Dim lCboBoxLanguage As String
+            Dim lstrLanguage As String
 
             If Await lobjSimBrief.LoadSimBriefFlightPlanRoute(Me.fstrSimBriefID) Then
 
@@ -151,11 +151,11 @@ Partial Public Class frmMain
 
                 ' A missing airline language falls back to "en". The value is trimmed and
                 ' lower-cased before lookup.
-                lCboBoxLanguage = If(Plan.AirlineLanguage IsNot Nothing, Plan.AirlineLanguage.Trim().ToLowerInvariant(), "en")
+                lstrLanguage = If(Plan.AirlineLanguage IsNot Nothing, Plan.AirlineLanguage.Trim().ToLowerInvariant(), "en")
 
                 ' Look for the Language for the Airline
                 Dim lRole = PilotRole.Captain
-                Dim lText As String = PilotPAEngine.BuildTextByLanguage(Plan, lCboBoxLanguage, lRole, Plan.CaptainName)
+                Dim lText As String = PilotPAEngine.BuildTextByLanguage(Plan, lstrLanguage, lRole, Plan.CaptainName)
 
                 If Not String.IsNullOrWhiteSpace(lText) Then
                     Me.txtCaptainWelcome.Text = lText
@@ -168,13 +168,13 @@ Partial Public Class frmMain
                 Me.lblSimBriefOrigin.Text = Plan.DepartureICAO
                 Me.lblSimBriefDestination.Text = Plan.ArrivalICAO
                 Me.lblSimBriefCruiseAltitude.Text = Plan.CruiseAltitude
-                Me.lblSimBriefDepartureName.Text = CityNameDatabase.GetName(Plan.DepartureNameEN, lCboBoxLanguage)
-                Me.lblSimBriefDestinationName.Text = CityNameDatabase.GetName(Plan.DestinationNameEN, lCboBoxLanguage)
+                Me.lblSimBriefDepartureName.Text = CityNameDatabase.GetName(Plan.DepartureNameEN, lstrLanguage)
+                Me.lblSimBriefDestinationName.Text = CityNameDatabase.GetName(Plan.DestinationNameEN, lstrLanguage)
                 Me.lblSimBriefFlightTime.Text = Plan.FlightTime
                 Me.lblSimBriefArrivalTime.Text = Plan.ArrivalTime
                 Me.txtPilotName.Text = Plan.CaptainName
 
-                WriteLog($"FlightPlan successfully loaded: {Plan.Airline} {Plan.FlightNumber} | Language={lCboBoxLanguage}")
+                WriteLog($"FlightPlan successfully loaded: {Plan.Airline} {Plan.FlightNumber} | Language={lstrLanguage}")
 
                 ' The generation task is stored, not awaited, so the plan load returns while cabin
                 ' announcements are still being prepared.

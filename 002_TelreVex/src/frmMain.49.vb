@@ -73,23 +73,23 @@ Partial Public Class frmMain
 
                 Dim strAnnouncement As String = fileEntry.Item1
                 Dim strWavFile As String = Path.Combine(strSoundsDir, fileEntry.Item2)
-                ' When useGerman is True, only one text is built, with "en" passed, and the second
+                ' When blnForceEnglish is True, only one text is built, with "en" passed, and the second
                 ' text stays empty. These entries are then generated as a single-language file,
                 ' and the other entries become two-language files.
-                Dim useGerman As Boolean =
+                Dim blnForceEnglish As Boolean =
                     (strAnnouncement = "boardingcomplete" OrElse strAnnouncement = "doorsautomatic" OrElse
                strAnnouncement = "doorsmanual" OrElse strAnnouncement = "preparetakeoff" OrElse
                strAnnouncement = "preparelanding")
 
-                Dim strEnglishText As String
-                Dim strGermanText As String
+                Dim strText As String
+                Dim strTextEnglish As String
 
-                If useGerman Then
-                    strEnglishText = CabinAnnouncementBuilder.BuildAnnouncement(strAnnouncement, Plan, strAirlineName, strCrewChief, "en")
-                    strGermanText = String.Empty
+                If blnForceEnglish Then
+                    strText = CabinAnnouncementBuilder.BuildAnnouncement(strAnnouncement, Plan, strAirlineName, strCrewChief, "en")
+                    strTextEnglish = String.Empty
                 Else
-                    strEnglishText = CabinAnnouncementBuilder.BuildAnnouncement(strAnnouncement, Plan, strAirlineName, strCrewChief, Nothing)
-                    strGermanText = CabinAnnouncementBuilder.BuildAnnouncement(strAnnouncement, Plan, strAirlineName, strCrewChief, "en")
+                    strText = CabinAnnouncementBuilder.BuildAnnouncement(strAnnouncement, Plan, strAirlineName, strCrewChief, Nothing)
+                    strTextEnglish = CabinAnnouncementBuilder.BuildAnnouncement(strAnnouncement, Plan, strAirlineName, strCrewChief, "en")
                 End If
 
 
@@ -107,14 +107,14 @@ Partial Public Class frmMain
                 ' 3 gives 1.06, and a captain ID of 12 is clamped to 5 and gives 1.08.
                 Dim sngSpeedForHash As Single = If(intSpeakerForHash >= 5 AndAlso intSpeakerForHash <= 9, 1.08F, 1.06F)
                 ' The hash covers both texts, the language, the speaker and the speed, so changing
-                ' any of them makes the cached WAV stale. Entries with useGerman hash with "en"
+                ' any of them makes the cached WAV stale. Entries with blnForceEnglish hash with "en"
                 ' whatever the airline language is.
-                Dim strHash As String = CreateCabinCacheHash(strEnglishText, strGermanText, If(useGerman, "en", strCabinLanguage),
+                Dim strHash As String = CreateCabinCacheHash(strText, strTextEnglish, If(blnForceEnglish, "en", strCabinLanguage),
                                                   intSpeakerForHash,
                                                   sngSpeedForHash)
 
                 If Not IsCabinWavCacheValid(strWavFile, strHash) Then
-                    listMissing.Add((fileEntry.Item1, fileEntry.Item2, strWavFile, strEnglishText, strGermanText, strHash, useGerman,
+                    listMissing.Add((fileEntry.Item1, fileEntry.Item2, strWavFile, strText, strTextEnglish, strHash, blnForceEnglish,
                             intSpeakerForHash, sngSpeedForHash))
                 End If
 
@@ -153,16 +153,16 @@ Partial Public Class frmMain
                 ToolStripStatusLabel.Text = $"Generating Cabin Audio... {intIndex + 1}/{intTotal}"
                 Await Task.Yield()
 
-                Dim useGerman As Boolean = item.Item7
+                Dim blnForceEnglish As Boolean = item.Item7
 
                 ' --- Captain overwrite fix (only for English sentence, not bilingual DE) ---
-                If Not useGerman AndAlso strCabinLanguage = "de" Then
+                If Not blnForceEnglish AndAlso strCabinLanguage = "de" Then
                     item.Item4 = item.Item4.Replace("Maître de Cabine", "Mätre de Kabin")
                 End If
 
                 ' Generate: EN by default, EN+DE when the capatin makes DE welcome speech
                 Dim ok As Boolean
-                If useGerman Then
+                If blnForceEnglish Then
                     ok = Await manager.GenerateCabinAnnouncementAsync(item.Item4, item.Item3, "en", item.Item8, item.Item9, 8)
                 Else
                     ok = Await manager.GenerateCabinBilingualAnnouncementAsync(item.Item4, item.Item5, item.Item3, strCabinLanguage, item.Item8, item.Item9, 8)
