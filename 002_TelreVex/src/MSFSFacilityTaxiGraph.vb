@@ -1628,12 +1628,12 @@ Public Class MSFSFacilityTaxiGraph
         While True
 
             Dim lintBestIndex As Integer = -1
-            Dim lintBestDist As Double = Double.PositiveInfinity
+            Dim ldblBestDist As Double = Double.PositiveInfinity
 
             For i = 0 To nodeCount - 1
                 If larrVisited(i) Then Continue For
-                If larrDist(i) < lintBestDist Then
-                    lintBestDist = larrDist(i)
+                If larrDist(i) < ldblBestDist Then
+                    ldblBestDist = larrDist(i)
                     lintBestIndex = i
                 End If
             Next
@@ -1641,7 +1641,7 @@ Public Class MSFSFacilityTaxiGraph
             If lintBestIndex < 0 Then Exit While
             ' An infinite best distance means the rest of the graph is unreachable past the
             ' blocked or missing edges.
-            If Double.IsPositiveInfinity(lintBestDist) Then Exit While
+            If Double.IsPositiveInfinity(ldblBestDist) Then Exit While
             ' Stopping when the target is selected is safe because its distance is final once it
             ' is the cheapest unvisited node.
             If lintBestIndex = targetIndex Then Exit While
@@ -3345,8 +3345,8 @@ Public Class MSFSFacilityTaxiGraph
                 ' The four entries are the near and far runway ends (along ±halfLen) and the two
                 ' sides (lateral ±halfWid). Each q is the start point's distance inside that
                 ' boundary, so a negative q means the start is outside it.
-                Dim lintP() As Double = {-ldblDeltaA, ldblDeltaA, -ldblDeltaL, ldblDeltaL}
-                Dim lintQ() As Double = {
+                Dim ldblP() As Double = {-ldblDeltaA, ldblDeltaA, -ldblDeltaL, ldblDeltaL}
+                Dim ldblQ() As Double = {
                 ldblAlong1 + dblHalfLen,
                 dblHalfLen - ldblAlong1,
                 ldblLateral1 + dblHalfWid,
@@ -3364,15 +3364,15 @@ Public Class MSFSFacilityTaxiGraph
                     ' A p this close to zero means the edge runs parallel to that side. It then
                     ' lies wholly outside when q is negative and gives no bound otherwise.
                     ' Dividing by such a p would blow r up instead.
-                    If Math.Abs(lintP(iIndex)) < 0.000001 Then
-                        If lintQ(iIndex) < 0 Then
+                    If Math.Abs(ldblP(iIndex)) < 0.000001 Then
+                        If ldblQ(iIndex) < 0 Then
                             lblnIntersects = False
                             Exit For
                         End If
                     Else
-                        Dim r As Double = lintQ(iIndex) / lintP(iIndex)
+                        Dim r As Double = ldblQ(iIndex) / ldblP(iIndex)
 
-                        If lintP(iIndex) < 0 Then
+                        If ldblP(iIndex) < 0 Then
                             t0 = Math.Max(t0, r)
                         Else
                             t1 = Math.Min(t1, r)
@@ -3393,12 +3393,12 @@ Public Class MSFSFacilityTaxiGraph
                 ' give the same key and the set keeps one. Every routing method that takes
                 ' blockedEdges rebuilds the key the same way, e.g. nodes 140 and 122 give
                 ' "122:140". A change to this format must be made at every site.
-                Dim ldblMinInd As Integer = laryNode.Index
-                Dim ldblMaxInd As Integer = larrOtherNode.Index
+                Dim lintFrom As Integer = laryNode.Index
+                Dim lintTo As Integer = larrOtherNode.Index
 
                 Dim larrEdgeKey As String =
-                Math.Min(ldblMinInd, ldblMaxInd).ToString & ":" &
-                Math.Max(ldblMinInd, ldblMaxInd).ToString
+                Math.Min(lintFrom, lintTo).ToString & ":" &
+                Math.Max(lintFrom, lintTo).ToString
 
                 larrBlocked.Add(larrEdgeKey)
 
@@ -3426,15 +3426,15 @@ Public Class MSFSFacilityTaxiGraph
 
         If startNode.Index = targetNode.Index Then Return New List(Of Node) From {startNode}
 
-        Dim larrDist As New PriorityQueue(Of Node, Double)
+        Dim lobjQueue As New PriorityQueue(Of Node, Double)
         Dim larrCost As New Dictionary(Of Integer, Double)
         Dim larrPrev As New Dictionary(Of Integer, Integer)
 
         larrCost(startNode.Index) = 0
-        larrDist.Enqueue(startNode, 0)
+        lobjQueue.Enqueue(startNode, 0)
 
-        While larrDist.Count > 0
-            Dim lobjCurrent = larrDist.Dequeue
+        While lobjQueue.Count > 0
+            Dim lobjCurrent = lobjQueue.Dequeue
 
             If lobjCurrent.Index = targetNode.Index Then
 
@@ -3491,7 +3491,7 @@ Public Class MSFSFacilityTaxiGraph
                 If Not larrCost.ContainsKey(larrNext.Index) OrElse alt < larrCost(larrNext.Index) Then
                     larrCost(larrNext.Index) = alt
                     larrPrev(larrNext.Index) = lobjCurrent.Index
-                    larrDist.Enqueue(larrNext, alt)
+                    lobjQueue.Enqueue(larrNext, alt)
                 End If
 
             Next

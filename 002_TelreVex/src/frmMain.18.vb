@@ -270,15 +270,15 @@ Partial Public Class frmMain
             DebugFacilityArrivalEdges(lstrArrivalHoldingRoute)
 
             ' The GeoJSON export receives the coordinates of the last node of the assembled route.
-            Dim lobjExportedArrivalRoute = lstrArrivalHoldingRoute.Last()
+            Dim lobjLastArrivalNode = lstrArrivalHoldingRoute.Last()
 
             Dim lstrExportedArrivalRoute =
                 ExportFacilityArrivalRouteToGeoJson(
                     lstrArrivalHoldingRoute,
                     fdblAirportRefLatitude,
                     fdblAirportRefLongitude,
-                    lobjExportedArrivalRoute.BiasX,
-                    lobjExportedArrivalRoute.BiasZ)
+                    lobjLastArrivalNode.BiasX,
+                    lobjLastArrivalNode.BiasZ)
 
             ' The file name uses the lower-cased ICAO, so each airport has one file that is
             ' overwritten on every call. The webroot folder must exist; otherwise the write throws
@@ -524,10 +524,10 @@ Partial Public Class frmMain
             Return Nothing
         End If
 
-        Dim lstrRunwayBiasX As Double =
+        Dim lstrDeltaLatitude As Double =
         (lobjFacilityRunway.Value.Latitude - fdblAirportRefLatitude) * Math.PI / 180.0 * 6371000
 
-        Dim lstrRunwayBiasZ As Double =
+        Dim lstrDeltaLongitude As Double =
         (lobjFacilityRunway.Value.Longitude - fdblAirportRefLongitude) * Math.PI / 180.0 * 6371000 *
         Math.Cos(fdblAirportRefLatitude * Math.PI / 180.0)
 
@@ -566,10 +566,10 @@ Partial Public Class frmMain
         If(lbolIsPrimarySide, -1.0, 1.0)
 
         Dim lstrThresholdBiasX As Double =
-        lstrRunwayBiasZ + Math.Sin(lstrHeadingRad) * lstrHalfLength * lstrDirectionFactor
+        lstrDeltaLongitude + Math.Sin(lstrHeadingRad) * lstrHalfLength * lstrDirectionFactor
 
         Dim lstrThresholdBiasZ As Double =
-        lstrRunwayBiasX + Math.Cos(lstrHeadingRad) * lstrHalfLength * lstrDirectionFactor
+        lstrDeltaLatitude + Math.Cos(lstrHeadingRad) * lstrHalfLength * lstrDirectionFactor
 
         ' ------------------------------------------------------------
         ' Recherche du candidate le plus proche du threshold
@@ -676,26 +676,26 @@ Partial Public Class frmMain
         Dim lstrHeadingRad As Double =
         lobjFacilityRunway.Value.Heading * Math.PI / 180.0
 
-        Dim lobjFacilityRunwayLatitude As Double
-        Dim lobjFacilityRunwayLongitude As Double
+        Dim ldblAirportRefLatitude As Double
+        Dim ldblAirportRefLongitude As Double
 
-        lobjFacilityRunwayLatitude = fdblAirportRefLatitude
-        lobjFacilityRunwayLongitude = fdblAirportRefLongitude
+        ldblAirportRefLatitude = fdblAirportRefLatitude
+        ldblAirportRefLongitude = fdblAirportRefLongitude
 
         ' ------------------------------------------------------------
         ' Conversion Lat/Lon -> Bias X/Z local (m)
         ' ------------------------------------------------------------
-        If lobjFacilityRunwayLatitude = 0 OrElse lobjFacilityRunwayLongitude = 0 Then
+        If ldblAirportRefLatitude = 0 OrElse ldblAirportRefLongitude = 0 Then
             TaxiLog.Info("[FACILITY HOLD DIAG] Airport reference missing.")
             Return
         End If
 
         Dim lstrDeltaLatitude As Double =
-        (lobjFacilityRunway.Value.Latitude - lobjFacilityRunwayLatitude) * Math.PI / 180.0 * 6371000
+        (lobjFacilityRunway.Value.Latitude - ldblAirportRefLatitude) * Math.PI / 180.0 * 6371000
 
         Dim lstrDeltaLongitude As Double =
-        (lobjFacilityRunway.Value.Longitude - lobjFacilityRunwayLongitude) * Math.PI / 180.0 * 6371000 *
-        Math.Cos(lobjFacilityRunwayLatitude * Math.PI / 180.0)
+        (lobjFacilityRunway.Value.Longitude - ldblAirportRefLongitude) * Math.PI / 180.0 * 6371000 *
+        Math.Cos(ldblAirportRefLatitude * Math.PI / 180.0)
 
         Dim lstrHalfLength As Double =
         lobjFacilityRunway.Value.Length / 2.0
