@@ -243,13 +243,13 @@ Public Class WebServer
                 Dim lat As Double = CDbl(parts(4).Trim().ToString)
                 Dim lon As Double = CDbl(parts(5).Trim().ToString)
 
-                Dim Gatesserialized = New List(Of Object)()
+                Dim emptyRunways = New List(Of Object)()
 
                 Return New With {
                 .CurrentAirportICAO = lstrIcao,
                 .AirportLat = lat,
                 .AirportLon = lon,
-                .Runways = Gatesserialized,
+                .Runways = emptyRunways,
                 .Gates = New List(Of Gate)()
             }
             End If
@@ -496,8 +496,8 @@ Public Class WebServer
         End Try
     End Function
 
-    Private Function ReadRequestBody(res As HttpListenerContext) As String
-        Using reader As New IO.StreamReader(res.Request.InputStream, res.Request.ContentEncoding)
+    Private Function ReadRequestBody(context As HttpListenerContext) As String
+        Using reader As New IO.StreamReader(context.Request.InputStream, context.Request.ContentEncoding)
             Return reader.ReadToEnd()
         End Using
     End Function
@@ -671,10 +671,10 @@ Public Class WebServer
     End Sub
 
     Private Async Sub HandleRequest(context As HttpListenerContext)
-        Dim ctx As System.Net.HttpListenerRequest = context.Request
+        Dim request As System.Net.HttpListenerRequest = context.Request
         Dim res = context.Response
-        Dim mode As String = ctx.QueryString("query")?.ToLower()
-        Dim requestPath As String = ctx.Url.AbsolutePath.ToLower()
+        Dim mode As String = request.QueryString("query")?.ToLower()
+        Dim requestPath As String = request.Url.AbsolutePath.ToLower()
 
         Select Case requestPath
             Case "/xml"
@@ -697,12 +697,12 @@ Public Class WebServer
             Case "/getchecklists"
                 Try
                     Dim cachedData = frmMain.MainForm.UI(Function()
-                                                             Dim aircraftName = If(frmMain.MainForm.lstCheckList.Items, Nothing)
+                                                             Dim checklistItems = If(frmMain.MainForm.lstCheckList.Items, Nothing)
                                                              Dim phraseItems = If(frmMain.MainForm.lstCheckPhrase.Items, Nothing)
                                                              Return New With {
                                                                     .Combo1Index = frmMain.MainForm.lstCheckList.SelectedIndex,
                                                                     .Combo2Index = frmMain.MainForm.lstCheckPhrase.SelectedIndex,
-                                                                    .Combo1Items = If(aircraftName Is Nothing, New List(Of String), aircraftName.Cast(Of Object)().Select(Function(x) x.ToString()).ToList()),
+                                                                    .Combo1Items = If(checklistItems Is Nothing, New List(Of String), checklistItems.Cast(Of Object)().Select(Function(x) x.ToString()).ToList()),
                                                                     .Combo2Items = If(phraseItems Is Nothing, New List(Of String), phraseItems.Cast(Of Object)().Select(Function(x) x.ToString()).ToList())
                                                                 }
                                                          End Function)
@@ -885,33 +885,33 @@ Public Class WebServer
 
                             lstrAircraftJson = Newtonsoft.Json.JsonConvert.SerializeObject(Me.Aircraft, jsonSettings)
 
-                            Dim jsonObimp = Newtonsoft.Json.Linq.JObject.Parse(lstrAircraftJson)
-                            jsonObimp("FlightSessionId") = fstrFlightSessionId
-                            jsonObimp("DepartureRunway") = If(String.IsNullOrWhiteSpace(gstrDepartureRunway), "---", gstrDepartureRunway)
-                            jsonObimp("ArrivalRunway") = If(String.IsNullOrWhiteSpace(gstrArrivalRunway), "---", gstrArrivalRunway)
-                            jsonObimp("SID") = If(String.IsNullOrWhiteSpace(gstrBeyondATCSID), "---", gstrBeyondATCSID)
-                            jsonObimp("STAR") = If(String.IsNullOrWhiteSpace(gstrBeyondATCSTAR), "---", gstrBeyondATCSTAR)
-                            jsonObimp("Transition") = If(String.IsNullOrWhiteSpace(gstrBeyondATCTransition), "---", gstrBeyondATCTransition)
-                            jsonObimp("QNH") = If(String.IsNullOrWhiteSpace(gstrBeyondATCQnh), "---", gstrBeyondATCQnh)
-                            jsonObimp("ClearedAltitude") = If(String.IsNullOrWhiteSpace(gstrBeyondATCClearedAltitude), "---", gstrBeyondATCClearedAltitude)
-                            jsonObimp("PushbackApproved") = gbolPushbackApproved
-                            jsonObimp("PushbackStarted") = gbolPushbackStarted
-                            jsonObimp("GSXAvailable") = (gbolGSXProChecked AndAlso gbolSimConnect)
-                            jsonObimp("AITrafficMap") = gbolAITrafficMap
-                            jsonObimp("GroundTrafficMap") = gbolGroundTrafficMap
+                            Dim jsonObj = Newtonsoft.Json.Linq.JObject.Parse(lstrAircraftJson)
+                            jsonObj("FlightSessionId") = fstrFlightSessionId
+                            jsonObj("DepartureRunway") = If(String.IsNullOrWhiteSpace(gstrDepartureRunway), "---", gstrDepartureRunway)
+                            jsonObj("ArrivalRunway") = If(String.IsNullOrWhiteSpace(gstrArrivalRunway), "---", gstrArrivalRunway)
+                            jsonObj("SID") = If(String.IsNullOrWhiteSpace(gstrBeyondATCSID), "---", gstrBeyondATCSID)
+                            jsonObj("STAR") = If(String.IsNullOrWhiteSpace(gstrBeyondATCSTAR), "---", gstrBeyondATCSTAR)
+                            jsonObj("Transition") = If(String.IsNullOrWhiteSpace(gstrBeyondATCTransition), "---", gstrBeyondATCTransition)
+                            jsonObj("QNH") = If(String.IsNullOrWhiteSpace(gstrBeyondATCQnh), "---", gstrBeyondATCQnh)
+                            jsonObj("ClearedAltitude") = If(String.IsNullOrWhiteSpace(gstrBeyondATCClearedAltitude), "---", gstrBeyondATCClearedAltitude)
+                            jsonObj("PushbackApproved") = gbolPushbackApproved
+                            jsonObj("PushbackStarted") = gbolPushbackStarted
+                            jsonObj("GSXAvailable") = (gbolGSXProChecked AndAlso gbolSimConnect)
+                            jsonObj("AITrafficMap") = gbolAITrafficMap
+                            jsonObj("GroundTrafficMap") = gbolGroundTrafficMap
 
                             Dim detectedRunway As String = gstrBeyondATCRunway
                             If Not String.IsNullOrWhiteSpace(detectedRunway) AndAlso detectedRunway <> "---" Then
-                                jsonObimp("Runway") = detectedRunway
-                                jsonObimp("LastDetectedRunway") = detectedRunway
+                                jsonObj("Runway") = detectedRunway
+                                jsonObj("LastDetectedRunway") = detectedRunway
                             End If
 
                             Dim detectedGate As String = gstrBeyondATCGate
                             If Not String.IsNullOrWhiteSpace(detectedGate) AndAlso detectedGate <> "---" Then
-                                jsonObimp("LastDetectedGate") = detectedGate
+                                jsonObj("LastDetectedGate") = detectedGate
                             End If
 
-                            lstrAircraftJson = jsonObimp.ToString(Newtonsoft.Json.Formatting.None)
+                            lstrAircraftJson = jsonObj.ToString(Newtonsoft.Json.Formatting.None)
                         Catch ex As Exception
                             Throw
                         End Try
@@ -1116,11 +1116,11 @@ Public Class WebServer
                 End Try
 
             Case "/api/atc"
-                If ctx.HttpMethod.ToUpper() <> "POST" Then Return
+                If request.HttpMethod.ToUpper() <> "POST" Then Return
                 Dim handled As Boolean = False
                 Try
                     Dim requestBody As String = ""
-                    Using reader As New IO.StreamReader(ctx.InputStream, ctx.ContentEncoding)
+                    Using reader As New IO.StreamReader(request.InputStream, request.ContentEncoding)
                         requestBody = reader.ReadToEnd()
                     End Using
                     If String.IsNullOrWhiteSpace(requestBody) OrElse requestBody = "{}" Then
