@@ -143,9 +143,9 @@ Public Class GSXBridge
             ElseIf lstrMessage = "GSX_WAKEUP" Then
                 ' --- STEP 1: GSX_WakeUP Hotkey (CTRL+SHIFT+F12) ---
                 Try
-                    Dim gsxProcesses() As Process = Process.GetProcesses()
+                    Dim larrProcesses() As Process = Process.GetProcesses()
                     ' Find Flight Sim by Title Startswith (allows language independent detection)
-                    Dim flightSimProcess As Process = gsxProcesses.FirstOrDefault(Function(p) p.MainWindowTitle.StartsWith("Microsoft Flight Simulator"))
+                    Dim flightSimProcess As Process = larrProcesses.FirstOrDefault(Function(p) p.MainWindowTitle.StartsWith("Microsoft Flight Simulator"))
                     If flightSimProcess IsNot Nothing Then
                         AppActivate(flightSimProcess.Id)
                         Thread.Sleep(200)
@@ -301,19 +301,19 @@ Public Class GSXBridge
                                                                         Dim lstrCurrentText As String = lForm.txtLogEntrys.Text
 
                                                                         ' Zielposition ist 40 KB vom Ende nach oben
-                                                                        Dim ldblTargetPosition As Integer = Math.Max(0, lstrCurrentText.Length - const_buffer_size)
+                                                                        Dim lintTargetPosition As Integer = Math.Max(0, lstrCurrentText.Length - const_buffer_size)
 
                                                                         ' Finde die erste NewLine (Zeilenumbruch) nach der Ziel-Position
-                                                                        Dim iNewLinePos As Integer = lstrCurrentText.IndexOf(Environment.NewLine, ldblTargetPosition)
+                                                                        Dim iNewLinePos As Integer = lstrCurrentText.IndexOf(Environment.NewLine, lintTargetPosition)
 
                                                                         ' Wenn ein Zeilenumbruch gefunden wurde, schneiden wir alles ab diesem Punkt
                                                                         ' Wenn keiner gefunden wird, schneiden wir an der Ziel-Position
                                                                         If iNewLinePos >= 0 Then
-                                                                            ldblTargetPosition = iNewLinePos + Environment.NewLine.Length
+                                                                            lintTargetPosition = iNewLinePos + Environment.NewLine.Length
                                                                         End If
 
                                                                         ' Kürzen des Textes
-                                                                        lForm.txtLogEntrys.Text = lstrCurrentText.Substring(ldblTargetPosition)
+                                                                        lForm.txtLogEntrys.Text = lstrCurrentText.Substring(lintTargetPosition)
                                                                     End If
 
                                                                     ' 2. Den neuen Log-Eintrag anhängen und scrollen

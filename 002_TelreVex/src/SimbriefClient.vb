@@ -64,7 +64,7 @@ Public Class SimBriefClient
     ''' False. Plan fields assigned before the failure keep their new values.
     ''' </summary>
     Public Async Function LoadSimBriefFlightPlanRoute(lstrUserid As String) As Task(Of Boolean)
-        Dim brsultat As Boolean
+        Dim lbolResult As Boolean
         Dim lstrSimbriefAPIURL As String
         lstrSimbriefAPIURL = $"{If(frmMain.Config?("SimBriefUrl"), "https://www.simbrief.com/api/xml.fetcher.php")}?userid={lstrUserid}"
         Try
@@ -128,23 +128,23 @@ Public Class SimBriefClient
                     Plan.ArrivalTime = convertedTime.ToString("HH:mm")
 
 
-                    Dim lintDepartureLatNode As XmlNode = xmlDoc.SelectSingleNode("//origin/pos_lat")
+                    Dim lobjDepartureLatNode As XmlNode = xmlDoc.SelectSingleNode("//origin/pos_lat")
                     Dim latNode = xmlDoc.SelectSingleNode("//origin/pos_lat")
-                    Dim lintDepartureLonNode As XmlNode = xmlDoc.SelectSingleNode("//origin/pos_long")
+                    Dim lobjDepartureLonNode As XmlNode = xmlDoc.SelectSingleNode("//origin/pos_long")
                     Dim lonNode = xmlDoc.SelectSingleNode("//origin/pos_long")
-                    Dim lintArrivalLatNode As XmlNode = xmlDoc.SelectSingleNode("//destination/pos_lat")
+                    Dim lobjArrivalLatNode As XmlNode = xmlDoc.SelectSingleNode("//destination/pos_lat")
                     Dim destLatNode = xmlDoc.SelectSingleNode("//destination/pos_lat")
-                    Dim lintArrivalLonNode As XmlNode = xmlDoc.SelectSingleNode("//destination/pos_long")
+                    Dim lobjArrivalLonNode As XmlNode = xmlDoc.SelectSingleNode("//destination/pos_long")
                     Dim destLonNode = xmlDoc.SelectSingleNode("//destination/pos_long")
 
                     ' The coordinates change only when both nodes exist and the latitude parses.
                     ' Otherwise the values from an earlier load stay. An unparsable longitude
                     ' still throws and fails the load.
                     If latNode IsNot Nothing AndAlso lonNode IsNot Nothing Then
-                        Dim lintDepartureLatTestValue As Double
-                        If Double.TryParse(lintDepartureLatNode.InnerText, NumberStyles.Any, CultureInfo.InvariantCulture, lintDepartureLatTestValue) Then
-                            Plan.DepartureLat = Double.Parse(lintDepartureLatNode.InnerText, CultureInfo.InvariantCulture)
-                            Plan.DepartureLon = Double.Parse(lintDepartureLonNode.InnerText, CultureInfo.InvariantCulture)
+                        Dim ldblDepartureLatTestValue As Double
+                        If Double.TryParse(lobjDepartureLatNode.InnerText, NumberStyles.Any, CultureInfo.InvariantCulture, ldblDepartureLatTestValue) Then
+                            Plan.DepartureLat = Double.Parse(lobjDepartureLatNode.InnerText, CultureInfo.InvariantCulture)
+                            Plan.DepartureLon = Double.Parse(lobjDepartureLonNode.InnerText, CultureInfo.InvariantCulture)
                         End If
                     End If
 
@@ -164,24 +164,24 @@ Public Class SimBriefClient
                     ' This uses the same rule as the departure block: a missing or unparsable
                     ' latitude leaves the previous arrival coordinates in place.
                     If destLatNode IsNot Nothing AndAlso destLonNode IsNot Nothing Then
-                        Dim lintArrivalLatTestValue As Double
-                        If Double.TryParse(lintArrivalLatNode.InnerText, NumberStyles.Any, CultureInfo.InvariantCulture, lintArrivalLatTestValue) Then
-                            Plan.ArrivalLat = Double.Parse(lintArrivalLatNode.InnerText, CultureInfo.InvariantCulture)
-                            Plan.ArrivalLon = Double.Parse(lintArrivalLonNode.InnerText, CultureInfo.InvariantCulture)
+                        Dim ldblArrivalLatTestValue As Double
+                        If Double.TryParse(lobjArrivalLatNode.InnerText, NumberStyles.Any, CultureInfo.InvariantCulture, ldblArrivalLatTestValue) Then
+                            Plan.ArrivalLat = Double.Parse(lobjArrivalLatNode.InnerText, CultureInfo.InvariantCulture)
+                            Plan.ArrivalLon = Double.Parse(lobjArrivalLonNode.InnerText, CultureInfo.InvariantCulture)
                         End If
                     End If
 
-                    brsultat = True
+                    lbolResult = True
                 End Using
             End Using
 
         Catch ex As Exception
             ' The error is shown to the user and not rethrown, so callers only see False.
             MessageBox.Show("Error loading SimBrief Flight Plan: " & ex.Message, "Warning", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-            brsultat = False
+            lbolResult = False
         End Try
 
-        Return brsultat
+        Return lbolResult
     End Function
 
     ''' <summary>
@@ -189,7 +189,7 @@ Public Class SimBriefClient
     ''' caught and reach the caller.
     ''' </summary>
     Public Shared Async Function Google_Translate(lstrInputText As String, lstrFromLangID As String, lstrToLangID As String) As Task(Of String)
-        Dim brsultat As String
+        Dim lstrResult As String
         Dim translationUrl As String = $"https://translate.googleapis.com/translate_a/single?client=gtx&sl=auto&tl={lstrToLangID}&hl={lstrFromLangID}&dt=t&dt=bd&dj=1&source=icon&q={WebUtility.UrlEncode(lstrInputText)}"
         Dim request = New HttpRequestMessage(HttpMethod.Get, translationUrl)
         Using response = Await _simbriefClient.SendAsync(request, HttpCompletionOption.ResponseHeadersRead)
@@ -198,13 +198,13 @@ Public Class SimBriefClient
             Using doc = JsonDocument.Parse(jsonResponse)
                 ' Only the first sentence's translation is returned, so multi-sentence input
                 ' yields just its first part.
-                brsultat = doc.RootElement _
+                lstrResult = doc.RootElement _
                     .GetProperty("sentences")(0) _
                     .GetProperty("trans") _
                     .GetString()
             End Using
         End Using
-        Return brsultat
+        Return lstrResult
     End Function
     ''' <summary>
     ''' Returns Nothing for blank input, an empty result list, or any failure. Otherwise it returns

@@ -36,11 +36,11 @@ Module TrackIRBridge
     End Function
 
     Public Sub SendTrackIRData(data As TRACKIRDATA)
-        Dim lprtData As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(data))
+        Dim lptrData As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(data))
         Try
-            Marshal.StructureToPtr(data, lprtData, False)
+            Marshal.StructureToPtr(data, lptrData, False)
         Finally
-            Marshal.FreeHGlobal(lprtData)
+            Marshal.FreeHGlobal(lptrData)
         End Try
     End Sub
 

@@ -417,9 +417,9 @@ Public Class VibrationManager
     ''' </summary>
     Public Sub CalculateFlapsBuffeting_V1(flapsIndex As Double, ias As Double, ByRef camX As Double, ByRef camY As Double, ByRef audioAmp As Single, ByRef audioFreq As Single)
         If flapsIndex = 0 OrElse ias < 100 Then Exit Sub
-        Dim asymmetryFactor As Double = (ias / 200.0) ^ 2
+        Dim speedFactor As Double = (ias / 200.0) ^ 2
         Dim flapsFactor As Double = flapsIndex * 0.3
-        Dim shakeAmount As Double = 0.003 * asymmetryFactor * flapsFactor
+        Dim shakeAmount As Double = 0.003 * speedFactor * flapsFactor
         camX = ((rand.NextDouble() * 2 - 1) * shakeAmount)
         camY = ((rand.NextDouble() * 2 - 1) * shakeAmount)
         ' Frequenz-Offset abhängig vom Shaker-Modus
@@ -429,7 +429,7 @@ Public Class VibrationManager
             ' Für normale Kopfhörer höher in den Hörbereich verschieben
             audioFreq = CSng(55.0 + (flapsIndex * 5.0))
         End If
-        audioAmp = CSng(0.1F * asymmetryFactor * flapsFactor)
+        audioAmp = CSng(0.1F * speedFactor * flapsFactor)
     End Sub
 
     Public Sub ApplyAirCameraShake(flapsX As Double, flapsY As Double)

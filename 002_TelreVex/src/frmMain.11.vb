@@ -231,9 +231,9 @@ Partial Public Class frmMain
             WriteLog("Telemetry worker error: " & e.Error.Message)
             ToolStripStatusLabel.Text = "Telemetry Error: " & e.Error.Message
         ElseIf e.Result IsNot Nothing AndAlso TypeOf e.Result Is Exception Then
-            Dim laendEx As Exception = CType(e.Result, Exception)
-            WriteLog("Telemetry worker stopped: " & laendEx.Message)
-            ToolStripStatusLabel.Text = "Telemetry stopped: " & laendEx.Message
+            Dim lobjEx As Exception = CType(e.Result, Exception)
+            WriteLog("Telemetry worker stopped: " & lobjEx.Message)
+            ToolStripStatusLabel.Text = "Telemetry stopped: " & lobjEx.Message
         Else
             WriteLog("Telemetry worker completed.")
         End If

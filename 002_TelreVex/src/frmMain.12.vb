@@ -550,22 +550,22 @@ Partial Public Class frmMain
             '========================================================================
             ' FLUGZEUGEIGENE SCHWINGUNGEN (SimConnect Air Camera Shake System)
             '========================================================================
-            Dim vdblRawPitchLifted As Double = 0.0
+            Dim vdblFlapsCamX As Double = 0.0
             ' These stay 0 when flaps vibration is off, so the camera shake and the audio
             ' vibration receive zero flaps input.
-            Dim vdblRawRollLifted As Double = 0.0
-            Dim vsngFlapsImpactPitch As Single = 0.0
-            Dim vsngFlapsImpactSpeed As Single = 0.0
+            Dim vdblFlapsCamY As Double = 0.0
+            Dim vsngFlapsAudioAmp As Single = 0.0
+            Dim vsngFlapsAudioFreq As Single = 0.0
 
             ' Flaps Buffeting ist jetzt direkt in CalculateFlapsBuffeting() integriert
             ' Es wird berechnet basierend auf Flaps-Position und Geschwindigkeit
             ' Die Flaps-Rüttlung variiert je nach Flugzeug (vsngFlapsMaxAmplitudes)
             If fbolVibrationFlaps Then
-                vibManager.CalculateFlapsBuffeting(intFlapsPos, telemetry.IndicatedAirspeed, vdblRawPitchLifted, vdblRawRollLifted, vsngFlapsImpactPitch, vsngFlapsImpactSpeed)
+                vibManager.CalculateFlapsBuffeting(intFlapsPos, telemetry.IndicatedAirspeed, vdblFlapsCamX, vdblFlapsCamY, vsngFlapsAudioAmp, vsngFlapsAudioFreq)
             End If
 
             If fbolTrackIRConnected Then
-                vibManager.ApplyAirCameraShake(vdblRawPitchLifted, vdblRawRollLifted)
+                vibManager.ApplyAirCameraShake(vdblFlapsCamX, vdblFlapsCamY)
             End If
 
             '========================================================================
@@ -628,7 +628,7 @@ Partial Public Class frmMain
                     fdblLastAirborneVerticalSpeed = 0.0
                 End If
                 If fbolVibrationBassShaker Then
-                    vibManager.ApplyAudioVibration(dblGroundSpeed, dblAccelerationBodyY, dblRumbleEngineOn, vsngFlapsImpactPitch, vsngFlapsImpactSpeed, bolOnGround)
+                    vibManager.ApplyAudioVibration(dblGroundSpeed, dblAccelerationBodyY, dblRumbleEngineOn, vsngFlapsAudioAmp, vsngFlapsAudioFreq, bolOnGround)
                 ElseIf vibManager.waveProvider IsNot Nothing Then
                     ' With the shaker off, the amplitude is forced to 0 so the tone does not keep
                     ' sounding at its last level.
@@ -663,7 +663,7 @@ Partial Public Class frmMain
                 ' Ground effects are stopped on every airborne sample, not only at lift-off.
                 vibManager.StopGroundEffects()
                 If fbolVibrationBassShaker Then
-                    vibManager.ApplyAudioVibration(dblGroundSpeed, dblAccelerationBodyY, dblRumbleEngineOn, vsngFlapsImpactPitch, vsngFlapsImpactSpeed, bolOnGround)
+                    vibManager.ApplyAudioVibration(dblGroundSpeed, dblAccelerationBodyY, dblRumbleEngineOn, vsngFlapsAudioAmp, vsngFlapsAudioFreq, bolOnGround)
                 ElseIf vibManager.waveProvider IsNot Nothing Then
                     vibManager.waveProvider.Amplitude = 0.0F
                 End If

@@ -99,13 +99,13 @@ Partial Public Class frmMain
 
         Try
 
-            Dim strInterfaceCardAlt As String = cmbInputcards.Text.Trim()
+            Dim strInterfaceCard As String = cmbInputcards.Text.Trim()
 
             ' Prüfe, ob ein gültiger Text eingegeben wurde
-            Dim strInputBefore As Single = 0
+            Dim sngInputNumber As Single = 0
             ' The number is only checked when an interface card is entered; with no card, TryParse
             ' is not called and the value stays 0.
-            If Not String.IsNullOrWhiteSpace(strInterfaceCardAlt) AndAlso Not Single.TryParse(txtInputNr.Text, strInputBefore) Then
+            If Not String.IsNullOrWhiteSpace(strInterfaceCard) AndAlso Not Single.TryParse(txtInputNr.Text, sngInputNumber) Then
                 MessageBox.Show("Please enter a valid Input Number!", "Settings", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 txtInputNr.Focus()
                 txtInputNr.SelectAll()
@@ -113,9 +113,9 @@ Partial Public Class frmMain
             End If
 
             ' Alle Setting Werte dauerhaft mit app.xml überschreiben
-            UpdateAppSetting("InterfaceCard", strInterfaceCardAlt)
+            UpdateAppSetting("InterfaceCard", strInterfaceCard)
             ' Saves "0" whenever the card text is blank, whatever the input box holds.
-            UpdateAppSetting("Inputnumber", CStr(strInputBefore))
+            UpdateAppSetting("Inputnumber", CStr(sngInputNumber))
 
             UpdateAppSetting("PlayResponse", chkPlayResponse.Checked.ToString())
 

@@ -220,7 +220,7 @@ Partial Public Class frmMain
         fbolEfisReading = True
 
         Try
-            Dim intRange As Integer = Await Task.Run(Function() bolCode.efisGetRange())
+            Dim intRange As Integer = Await Task.Run(Function() efisClient.efisGetRange())
 
             ' A negative range counts as no reading. Only a change is published, and -1 in
             ' fintLastEfisRange means nothing has been read yet; e.g. 10 then 20 logs "10 -> 20".

@@ -252,8 +252,8 @@ Partial Public Class frmMain
 					End If
 
 			End Select
-		Catch sqlex As COMException
-			WriteLog("Error: " + sqlex.Message.ToString)
+		Catch comEx As COMException
+			WriteLog("Error: " + comEx.Message.ToString)
 		Catch ex As Exception
 			WriteLog("[SIMCONNECT HANDLER ERROR] " & ex.GetType().Name & ": " & ex.Message)
 		Finally

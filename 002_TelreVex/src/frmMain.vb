@@ -403,7 +403,7 @@ Partial Public Class frmMain
 
     Private myGalbeRiaInstance As GalbeRia737
     Private ReadOnly wcfClient As New GalbeRiaSdkClient()
-    Private ReadOnly bolCode As GalbeRiaSdkClient = wcfClient
+    Private ReadOnly efisClient As GalbeRiaSdkClient = wcfClient
 
     Private fstrGalbeRiaVersion As String 'GalbeRia installation path from Windws Registry
 

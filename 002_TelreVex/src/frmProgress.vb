@@ -53,17 +53,17 @@ Public Class frmProgress
         Using lfntMain As New Font("Segoe UI", 15, FontStyle.Bold)
             e.Graphics.TextRenderingHint = TextRenderingHint.AntiAlias
 
-            Dim lintPartWidth As Single
+            Dim lsngPartWidth As Single
 
             Using lbrsWhite As New SolidBrush(Color.White)
                 e.Graphics.DrawString("FS", lfntMain, lbrsWhite, 0, 0, StringFormat.GenericTypographic)
             End Using
             ' Measure with the same typographic format as the drawing, so "SKYBRIDGE" starts right
             ' after "FS" with no padding gap.
-            lintPartWidth = e.Graphics.MeasureString("FS", lfntMain, PointF.Empty, StringFormat.GenericTypographic).Width
+            lsngPartWidth = e.Graphics.MeasureString("FS", lfntMain, PointF.Empty, StringFormat.GenericTypographic).Width
 
             Using lbrsBlue As New SolidBrush(Color.FromArgb(77, 180, 255))
-                e.Graphics.DrawString("SKYBRIDGE", lfntMain, lbrsBlue, lintPartWidth, 0, StringFormat.GenericTypographic)
+                e.Graphics.DrawString("SKYBRIDGE", lfntMain, lbrsBlue, lsngPartWidth, 0, StringFormat.GenericTypographic)
             End Using
         End Using
     End Sub

@@ -238,12 +238,12 @@ Module modFunction
 
     Public Function FormatDurationForTTS_V1(ByVal lstrDuration As String) As String
 
-        Dim lsplitDuration As TimeSpan
-        If TimeSpan.TryParse(lstrDuration, lsplitDuration) Then
+        Dim lspanDuration As TimeSpan
+        If TimeSpan.TryParse(lstrDuration, lspanDuration) Then
             ' Uses the Hours component, so days are dropped: "1.02:30:00" gives two hours thirty.
             ' Output is always German.
-            Dim lintHours = lsplitDuration.Hours
-            Dim lintMinutes = lsplitDuration.Minutes
+            Dim lintHours = lspanDuration.Hours
+            Dim lintMinutes = lspanDuration.Minutes
 
             ' Create the string, respecting zero hours/minutes
             If lintHours = 0 Then
@@ -1148,7 +1148,7 @@ Module modFunction
                                   ' Nothing is returned if the folder is missing or no name
                                   ' matches.
                                   Dim lstrSearchPattern = If(String.IsNullOrEmpty(lstrExtension), "*.*", "*." & lstrExtension)
-                                  Dim lintCurrentTimeOfDay = GetTimeOfDayTag(gintLocalTime_Hour)
+                                  Dim lstrCurrentTimeOfDay = GetTimeOfDayTag(gintLocalTime_Hour)
                                   Dim lstrFirstMatch As String = Nothing
 
                                   For Each lstrFilePath In Directory.EnumerateFiles(lstrFolder, lstrSearchPattern)
@@ -1164,7 +1164,7 @@ Module modFunction
                                           ' once. Otherwise the first untagged or other-tagged
                                           ' match in enumeration order is returned, and that order
                                           ' depends on the file system.
-                                          If lstrFileName.IndexOf($"[{lintCurrentTimeOfDay}]", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                                          If lstrFileName.IndexOf($"[{lstrCurrentTimeOfDay}]", StringComparison.OrdinalIgnoreCase) >= 0 Then
                                               Return lstrFilePath
                                           End If
                                           If lstrFirstMatch Is Nothing Then lstrFirstMatch = lstrFilePath

@@ -56,7 +56,7 @@ Public Module modNetwork
         Dim firstNode = runway.geometry.First()
         Dim lastNode = runway.geometry.Last()
 
-        Const lintHoldShortOffset As Double = 0.0009
+        Const ldblHoldShortOffset As Double = 0.0009
 
         Dim deltaLon As Double = lastNode.lon - firstNode.lon
         Dim deltaLat As Double = lastNode.lat - firstNode.lat
@@ -65,11 +65,11 @@ Public Module modNetwork
         ' Identical end points would divide by zero below, so no markers are made.
         If length = 0 Then Return runwayFeatures
 
-        Dim holdShort1Lon As Double = firstNode.lon + deltaLon * (lintHoldShortOffset / length)
-        Dim holdShort1Lat As Double = firstNode.lat + deltaLat * (lintHoldShortOffset / length)
+        Dim holdShort1Lon As Double = firstNode.lon + deltaLon * (ldblHoldShortOffset / length)
+        Dim holdShort1Lat As Double = firstNode.lat + deltaLat * (ldblHoldShortOffset / length)
 
-        Dim holdShort2Lon As Double = lastNode.lon - deltaLon * (lintHoldShortOffset / length)
-        Dim holdShort2Lat As Double = lastNode.lat - deltaLat * (lintHoldShortOffset / length)
+        Dim holdShort2Lon As Double = lastNode.lon - deltaLon * (ldblHoldShortOffset / length)
+        Dim holdShort2Lat As Double = lastNode.lat - deltaLat * (ldblHoldShortOffset / length)
 
         ' Runways without a ref tag get "unknown_start" and "unknown_end".
         Dim runwayRef As String = "unknown"
