@@ -598,7 +598,7 @@ Public Class SupertonicTtsManager
             End If
 
             If llstSentences.Count = 1 Then
-                Dim lblnResult = Await GenerateAsync(
+                Return Await GenerateAsync(
                     llstSentences(0),
                     lstrOutputFile,
                     lstrLanguage,
@@ -606,8 +606,6 @@ Public Class SupertonicTtsManager
                     fsngSpeed,
                     lintNumSteps
                 )
-
-                Return lblnResult
             End If
 
             Dim lstrTempDirectory = Path.Combine(

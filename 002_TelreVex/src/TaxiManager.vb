@@ -451,8 +451,7 @@ Public Class TaxiManager
                         }
                             ' Keys are 0, 1, 2 in insertion order because the dictionary was
                             ' cleared above.
-                            Dim newNodeID As Integer = Nodes.Count
-                            Nodes.Add(newNodeID, newNode)
+                            Nodes.Add(Nodes.Count, newNode)
                         End If
                     End If
                 End If

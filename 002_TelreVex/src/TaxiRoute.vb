@@ -473,8 +473,7 @@ Public Class TaxiRoute
                       Math.Cos(n1.Latitude * Math.PI / 180.0) * Math.Cos(n2.Latitude * Math.PI / 180.0) *
                       Math.Sin(dLon / 2) * Math.Sin(dLon / 2)
         Dim c As Double = 2 * Math.Atan2(Math.Sqrt(a), Math.Sqrt(1 - a))
-        Dim d As Double = R * c
-        Return d
+        Return R * c
     End Function
 
     Shared Function LoadGates(filePath As String, airportOffset As Integer) As List(Of GateInfo)

@@ -240,8 +240,8 @@ Public Class WebServer
         For Each line In File.ReadAllLines(fstrAirportsCSVPath)
             Dim parts = line.Split(","c)
             If parts(1).Trim().Replace("""", "").ToUpper() = lstrIcao.ToUpper() Then
-                Dim lat As Double = CDbl(parts(4).Trim().ToString)
-                Dim lon As Double = CDbl(parts(5).Trim().ToString)
+                Dim lat As Double = CDbl(parts(4).Trim())
+                Dim lon As Double = CDbl(parts(5).Trim())
 
                 Dim emptyRunways = New List(Of Object)()
 
@@ -742,7 +742,7 @@ Public Class WebServer
 
                 Try
                     Dim command As String =
-                    CStr(context.Request.QueryString("command") & "").
+                    (context.Request.QueryString("command") & "").
                     Trim().
                     ToUpperInvariant()
 
@@ -1081,8 +1081,7 @@ Public Class WebServer
                         emptyResponse.Add("Status", "Disabled")
                         emptyResponse.Add("Count", 0)
                         emptyResponse.Add("Vehicles", New frmMain.GroundVehicleInfo(-1) {})
-                        Dim jsonData = emptyResponse
-                        SendAiTrafficJson(res, jsonData)
+                        SendAiTrafficJson(res, emptyResponse)
                         Return
                     End If
 
@@ -1100,9 +1099,7 @@ Public Class WebServer
                     responseData.Add("Count", currentVehicles.Length)
                     responseData.Add("Vehicles", currentVehicles)
                     responseData.Add("Timestamp", DateTime.Now.ToString("HH:mm:ss"))
-                    Dim json = responseData
-
-                    SendAiTrafficJson(res, json)
+                    SendAiTrafficJson(res, responseData)
 
                 Catch ex As Exception
                     Try

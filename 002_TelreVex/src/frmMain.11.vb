@@ -433,7 +433,7 @@ Partial Public Class frmMain
             ' Hertz is stored as the raw slider value.
             UpdateAppSetting("VibrationVolume", trkVibrationVolume.Value / 100)
             UpdateAppSetting("VibrationCamera", trkVibrationCamera.Value / 100)
-            UpdateAppSetting("VibrationShakerIntensity", CSng(trkVibrationShaker.Value / 100.0F))
+            UpdateAppSetting("VibrationShakerIntensity", trkVibrationShaker.Value / 100.0F)
             UpdateAppSetting("VibrationShakerHertz", CSng(trkVibrationHertz.Value))
 
             'Optional: Reload_Settings() erneut, damit Hauptvariablen updated werden

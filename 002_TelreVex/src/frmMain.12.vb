@@ -218,7 +218,7 @@ Partial Public Class frmMain
     Private Sub trkVibrationShaker_Scroll(sender As Object, e As EventArgs) Handles trkVibrationShaker.Scroll
         Try
             ' Wert an den Manager weiterleiten
-            vibManager.fsngShakerIntensityMultiplier = CSng(trkVibrationShaker.Value / 100.0F)
+            vibManager.fsngShakerIntensityMultiplier = trkVibrationShaker.Value / 100.0F
             lblVibrationShaker.Text = "Shaker Intensity: " & trkVibrationShaker.Value.ToString() & " %"
 
         Catch ex As Exception

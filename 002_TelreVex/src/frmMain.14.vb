@@ -730,7 +730,7 @@ Partial Public Class frmMain
 
             If Not fbolBassTestRunning Then
                 ' Slider percent becomes a fraction: 25 gives 0.25.
-                Dim lsngIntensity As Single = CSng(trkVibrationShaker.Value / 100.0F)
+                Dim lsngIntensity As Single = trkVibrationShaker.Value / 100.0F
 
                 vibManager.fbolBassTestRunning = True
 
@@ -853,7 +853,7 @@ Partial Public Class frmMain
 
             fobjShakerTestReader = New NAudio.Wave.AudioFileReader(lstrFile)
             ' A slider at 100 gives full file volume 1.0, and 50 halves the sample level.
-            fobjShakerTestReader.Volume = CSng(trkVibrationShaker.Value / 100.0F)
+            fobjShakerTestReader.Volume = trkVibrationShaker.Value / 100.0F
 
             ' The tone provider is muted while the file plays, so the two outputs do not sound
             ' together.

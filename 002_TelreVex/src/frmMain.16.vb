@@ -1365,14 +1365,13 @@ lobjExplicitHoldingRoute.Count >= 1 Then
                     If lobjCandidateRoute IsNot Nothing AndAlso
        lobjCandidateRoute.Count >= 2 Then
 
-                        Dim lintExistingIndexInner As Integer = lintExistingIndex
 
                         ' Only nodes before the anchor are collected, and the candidate's first
                         ' node (the anchor itself) is skipped below, so the anchor's own
                         ' repetition does not disqualify it.
                         Dim lobjExistingRouteSet As HashSet(Of Integer) =
            New HashSet(Of Integer)(
-               lobjFinalRoute.Take(lintExistingIndexInner) _
+               lobjFinalRoute.Take(lintExistingIndex) _
                .Select(Function(n) n.Index)
            )
 

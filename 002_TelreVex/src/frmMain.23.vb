@@ -355,7 +355,7 @@ Partial Public Class frmMain
                 WriteLog("[TELEMETRY] Start skipped because worker is still busy.")
             End If
 
-            fstrSoundFilePath = AppContext.BaseDirectory.ToString()
+            fstrSoundFilePath = AppContext.BaseDirectory
 
 
             fdblSettings_VSpeed_Descent = CType(Config("Settings_VSpeed_Descent"), Single)
@@ -798,11 +798,9 @@ Partial Public Class frmMain
             End If
 
             If Not String.IsNullOrWhiteSpace(Plan.CallSign) Then
-                Dim cstrSimbriefCallsign As String = Plan.CallSign
-                Dim cstrSimbriefFlightnumber As String = Plan.FlightNumber
                 ' Example: call sign "DLH" with flight number "123" gives "DLH 123". An empty
                 ' flight number gives "DLH" once Trim removes the trailing space.
-                gstrCallsign = $"{cstrSimbriefCallsign} {cstrSimbriefFlightnumber}".Trim()
+                gstrCallsign = $"{Plan.CallSign} {Plan.FlightNumber}".Trim()
             Else
                 gstrCallsign = String.Empty
             End If
@@ -939,8 +937,8 @@ Partial Public Class frmMain
         Catch ex As Exception
             ' Any exception ends the remaining startup steps after a log entry and a message,
             ' but the form stays open.
-            WriteLog("Error... " + ex.Message.ToString)
-            MessageBox.Show("Error: " & ex.Message.ToString(), "Attention", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            WriteLog("Error... " + ex.Message)
+            MessageBox.Show("Error: " & ex.Message, "Attention", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Function
 

@@ -390,8 +390,8 @@ Partial Public Class frmMain
             System.Windows.Forms.Application.Restart()
 
         Catch ex As Exception
-            WriteLog("Error Settings saved: " & ex.Message.ToString)
-            MessageBox.Show("Error Settings saved: " & ex.Message.ToString, "Attention", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            WriteLog("Error Settings saved: " & ex.Message)
+            MessageBox.Show("Error Settings saved: " & ex.Message, "Attention", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
@@ -432,8 +432,8 @@ Partial Public Class frmMain
 
             Catch ex As COMException
 
-                Console.Write(ex.Message.ToString())
-                WriteLog("Error... " & ex.Message.ToString())
+                Console.Write(ex.Message)
+                WriteLog("Error... " & ex.Message)
                 ToolStripStatusLabel.Text = "Connection to SimConnect failed. New try..."
                 ' gbolSimConnect is cleared only when a COMException occurs, not when ConnectAsync
                 ' simply returns False.

@@ -94,8 +94,8 @@ Partial Public Class frmMain
             Await Task.Delay(100)
 
         Catch ex As Exception
-            WriteLog("Error in OneCore speech output: " & ex.Message.ToString())
-            MessageBox.Show("Error in OneCore speech output: " & ex.Message.ToString(), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            WriteLog("Error in OneCore speech output: " & ex.Message)
+            MessageBox.Show("Error in OneCore speech output: " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Function

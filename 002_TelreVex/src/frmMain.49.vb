@@ -233,7 +233,7 @@ Partial Public Class frmMain
             ' A null Plan or Airline throws here and returns False, even though the route itself
             ' has already loaded.
             lblSimBriefFlight.Text = Plan.Airline.ToUpper & " " & Plan.FlightNumber
-            lblSimBriefAirline.Text = AirlineDatabase.GetAirlineNameByICAO(Plan.Airline.ToString)
+            lblSimBriefAirline.Text = AirlineDatabase.GetAirlineNameByICAO(Plan.Airline)
             lblSimBriefOrigin.Text = Plan.DepartureICAO
             lblSimBriefDestination.Text = Plan.ArrivalICAO
             lblSimBriefCruiseAltitude.Text = Plan.CruiseAltitude
@@ -246,7 +246,7 @@ Partial Public Class frmMain
             WriteLog("FlightPlan successfuly loaded: " & Plan.Airline & " " & Plan.FlightNumber)
             Return True
         Catch ex As Exception
-            WriteLog("Error to load FlightPlan: " & ex.Message.ToString)
+            WriteLog("Error to load FlightPlan: " & ex.Message)
             Return False
         End Try
     End Function
@@ -276,16 +276,14 @@ Partial Public Class frmMain
                         ' A blank body returns Nothing. Invalid JSON throws and also returns
                         ' Nothing through the catch, so callers get Nothing for every failure.
                         If String.IsNullOrWhiteSpace(responseBody) Then Return Nothing
-                        Dim data As JObject = JObject.Parse(responseBody)
-
-                        Return data
+                        Return JObject.Parse(responseBody)
 
 
                     End Using
                 End Using
             End Using
         Catch ex As Exception
-            WriteLog("Error IVAO loading Data: " & ex.Message.ToString())
+            WriteLog("Error IVAO loading Data: " & ex.Message)
             Return Nothing
         End Try
     End Function

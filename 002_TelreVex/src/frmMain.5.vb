@@ -204,7 +204,7 @@ Partial Public Class frmMain
         End If
         ' Empty fields leave the previous value in place instead of clearing it.
         If (String.IsNullOrEmpty(cmbInputcards.Text) = False) Then
-            fstrInterfaceCard = cmbInputcards.Text.ToString()
+            fstrInterfaceCard = cmbInputcards.Text
         End If
         If (String.IsNullOrEmpty(txtPilotName.Text) = False) Then
             fstrCabinPilotName = txtPilotName.Text
@@ -287,8 +287,8 @@ Partial Public Class frmMain
         Catch ex As COMException
 
             ' Only COMException is caught here; any other exception reaches the caller.
-            WriteLog("Error... " & ex.Message.ToString())
-            MessageBox.Show("Error : " & ex.Message.ToString(), "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            WriteLog("Error... " & ex.Message)
+            MessageBox.Show("Error : " & ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
         End Try
 

@@ -206,8 +206,8 @@ Partial Public Class frmMain
         Catch ex As COMException ' see FSX documentation about SimConnect_AddToDataDefinition for the reason why some user may receive an exception here.
             ' Only COMException is caught; any other exception type leaves this method. The
             ' message goes to both the log and the status bar.
-            Call WriteLog("InitDataRequest Error... " & ex.Message.ToString)
-            ToolStripStatusLabel.Text = ex.Message.ToString
+            Call WriteLog("InitDataRequest Error... " & ex.Message)
+            ToolStripStatusLabel.Text = ex.Message
         End Try
     End Sub
 
