@@ -391,7 +391,7 @@ namespace GalveVio.Weather
 
             // A leading digit means the octet form, where the digit is the coverage count and a
             // cloud-type code follows.
-            if (int.TryParse(firstElement, out int intAdjustment))
+            if (int.TryParse(firstElement, out int octets))
             {
                 // 0: Cloud layer is clear covering no measurable amount of sky. Cloud type forecast omitted.
                 // 1: Cloud type forecast with cloud layer covering 1/9 or less of the sky.
@@ -402,16 +402,16 @@ namespace GalveVio.Weather
                 // 6: Cloud type forecast with cloud layer covering 6/9 of the sky.
                 // 7: Cloud type forecast with cloud layer covering 7/9 or more of the sky.
                 // 8: Cloud type forecast with cloud layer covering all the sky despite any obscuration. Cloud type forecast omitted.
-                CoverageOctets = intAdjustment;
+                CoverageOctets = octets;
                 // Collapses 0-8 into the five coverage classes. For example, 4 becomes Scattered
                 // and 7 becomes Broken. A 9 also becomes Overcast.
-                if (intAdjustment == 0)
+                if (octets == 0)
                     Coverage = CoverageEnum.Clear;
-                else if (intAdjustment < 3)
+                else if (octets < 3)
                     Coverage = CoverageEnum.Few;
-                else if (intAdjustment < 5)
+                else if (octets < 5)
                     Coverage = CoverageEnum.Scattered;
-                else if (intAdjustment < 8)
+                else if (octets < 8)
                     Coverage = CoverageEnum.Broken;
                 else
                     Coverage = CoverageEnum.Overcast;
@@ -565,10 +565,10 @@ namespace GalveVio.Weather
                 if (SpecificCondition.HasValue)
                 {
                     // A missing precipitation base is written as 000.
-                    int specificAlt = PrecipitationBase.GetValueOrDefault() / 100;
+                    int precBaseHundreds = PrecipitationBase.GetValueOrDefault() / 100;
                     // The enum bytes are written back as characters, which mirrors Parse's field
                     // layout exactly.
-                    str += string.Format("&{0}000{1}{2}{3}{4}{5:000}{6}", conditions[SpecificCondition.Value], (char)(byte)CloudTop, (char)(byte)Turbulence, (char)(byte)Precipitation, (char)(byte)PrecipitationType, specificAlt, (char)(byte)Icing);
+                    str += string.Format("&{0}000{1}{2}{3}{4}{5:000}{6}", conditions[SpecificCondition.Value], (char)(byte)CloudTop, (char)(byte)Turbulence, (char)(byte)Precipitation, (char)(byte)PrecipitationType, precBaseHundreds, (char)(byte)Icing);
                     if (format == MetarFormat.GalbeRiaExtended)
                     {
                         // These are raw feet, as Parse reads them. Five digits allow up to 99999.

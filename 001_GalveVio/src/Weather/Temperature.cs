@@ -39,8 +39,8 @@ namespace GalveVio.Weather
             string[] parts = element.Split('&');
             // METAR writes negatives with an 'M' prefix. For example, "M05/M10" becomes -5/-10.
             parts[0] = parts[0].Replace('M', '-');
-            string[] snapVal = parts[0].Split('/');
-            if (snapVal.Length == 2 && int.TryParse(snapVal[0], out int temp) && int.TryParse(snapVal[1], out int dewPoint))
+            string[] tempParts = parts[0].Split('/');
+            if (tempParts.Length == 2 && int.TryParse(tempParts[0], out int temp) && int.TryParse(tempParts[1], out int dewPoint))
             {
                 Temp = temp;
                 DewPoint = dewPoint;
