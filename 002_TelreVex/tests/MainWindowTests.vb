@@ -157,19 +157,19 @@ Public Class MainWindowTests
     Public Sub Map_ShowsCopiesAndOpensTheMapAddress()
         Dim lfrmMain = StartedMainForm()
         ' The machine's LAN address: the first adapter that is up with an IPv4 gateway.
-        Dim lstrIP = NetworkInterface.GetAllNetworkInterfaces().
+        Dim lobjIP = NetworkInterface.GetAllNetworkInterfaces().
             Where(Function(n) n.OperationalStatus = OperationalStatus.Up AndAlso n.GetIPProperties().GatewayAddresses.Any(Function(g) g.Address.AddressFamily = AddressFamily.InterNetwork)).
             SelectMany(Function(n) n.GetIPProperties().UnicastAddresses).
             Select(Function(a) a.Address).FirstOrDefault(Function(a) a.AddressFamily = AddressFamily.InterNetwork AndAlso Not Net.IPAddress.IsLoopback(a))
-        Dim lstrUrl = If(lstrIP Is Nothing, "No network connection", $"http://{lstrIP}:6060/")
+        Dim lstrUrl = If(lobjIP Is Nothing, "No network connection", $"http://{lobjIP}:6060/")
         File.Delete(OpenedLog)
         Dim lstrSeen = PressAndRead(lfrmMain.cmdMap, Function(f)
                                                          Dim lfrmMap = DirectCast(f, frmMapConnection)
                                                          Press(lfrmMap.cmdCopyURL)
                                                          Press(lfrmMap.cmdOpenBrowser)
-                                                         Return $"{lfrmMap.lblURL.Text}|{lfrmMap.picQRCode.Image IsNot Nothing}|{If(lstrIP Is Nothing, "", Clipboard.GetText())}"
+                                                         Return $"{lfrmMap.lblURL.Text}|{lfrmMap.picQRCode.Image IsNot Nothing}|{If(lobjIP Is Nothing, "", Clipboard.GetText())}"
                                                      End Function)
-        If lstrIP Is Nothing Then
+        If lobjIP Is Nothing Then
             Assert.Equal($"{lstrUrl}|False|", lstrSeen)
         Else
             Assert.Equal($"{lstrUrl}|True|{lstrUrl}", lstrSeen)

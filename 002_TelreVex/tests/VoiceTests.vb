@@ -247,13 +247,13 @@ Public Class VoiceTests
         Dim lbolStarted As Boolean
         Dim lobjTimer = WatchUi(lobjSeen, Sub(lfrmDialog)
                                               If TypeOf lfrmDialog IsNot frmChecklistWavGenerator Then Exit Sub
-                                              Dim lobjFields = Function(n As String) GetType(frmChecklistWavGenerator).GetField(n, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(lfrmDialog)
+                                              Dim lfncField = Function(n As String) GetType(frmChecklistWavGenerator).GetField(n, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(lfrmDialog)
                                               If Not lbolStarted Then
                                                   lbolStarted = True
-                                                  CType(lobjFields("fobjCmbCoPilotVoice"), ComboBox).SelectedItem = "Female 3"
-                                                  GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lobjFields("fobjBtnGenerateAll"), {EventArgs.Empty})
+                                                  CType(lfncField("fobjCmbCoPilotVoice"), ComboBox).SelectedItem = "Female 3"
+                                                  GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lfncField("fobjBtnGenerateAll"), {EventArgs.Empty})
                                               ElseIf Seen(lobjSeen, "BOX: All checklist WAV files generated successfully!") Then
-                                                  lobjSeen.Add(CType(lobjFields("fobjLog"), TextBox).Text)
+                                                  lobjSeen.Add(CType(lfncField("fobjLog"), TextBox).Text)
                                                   lfrmDialog.Close()
                                               End If
                                           End Sub)
