@@ -5,8 +5,8 @@ set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all PATH="$PWD/stubs/bin:$PATH"
 stubs/machine-guid.sh
-out=002_TelreVex/src/bin/Debug/net48
-[ -f $out/TelreVex.exe ] || dotnet build 002_TelreVex/src
+out=TelreVex/src/bin/Debug/net48
+[ -f $out/TelreVex.exe ] || dotnet build TelreVex/src
 [ -f stubs/Hosts/bin/Debug/net48/Hosts.exe ] || dotnet build stubs/Hosts
 [ -f stubs/GalbeRiaSystem/bin/Debug/net48/GalbeRiaSystem.exe ] || dotnet build stubs/GalbeRiaSystem
 

@@ -19,13 +19,13 @@ export MONO_IOMAP=all PATH="$PWD/stubs/bin:$PATH"
 stubs/machine-guid.sh
 
 dotnet build stubs/GalbeRiaSystem
-dotnet test 001_GalveVio/tests
-dotnet build 001_GalveVio/example
+dotnet test GalveVio/tests
+dotnet build GalveVio/example
 dotnet build stubs/Hosts
-dotnet build 002_TelreVex/tests
+dotnet build TelreVex/tests
 # Each test class runs in its own process: the classes share one started program, and what one
 # flight leaves behind (a descent flag, a connected simulator) must not steer another's.
-cd 002_TelreVex/tests/bin/Debug/net48
+cd TelreVex/tests/bin/Debug/net48
 failed=0
 for class in $(ls ../../../*Tests.vb | xargs -n1 basename | sed 's/\.vb$//'); do
   # Mono can hang at exit after the results are printed, so the printed summary decides, and a

@@ -58,7 +58,7 @@ Public Module TestHost
     ''' the given values on top.
     ''' </summary>
     Public Sub WriteSettings(lobjValues As Dictionary(Of String, String))
-        Dim lobjSettings = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(RepoRoot, "002_TelreVex", "src", "appsettings.json")))
+        Dim lobjSettings = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(RepoRoot, "TelreVex", "src", "appsettings.json")))
         lobjSettings.Merge(Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(RepoRoot, "stubs", "run-settings.json"))))
         For Each lobjPair In lobjValues
             lobjSettings(lobjPair.Key) = lobjPair.Value

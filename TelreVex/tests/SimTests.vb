@@ -36,7 +36,7 @@ Public Class SimTests
     ''' Writes the scenario with the given speed and quit time to lstrPath.
     ''' </summary>
     Private Shared Sub WriteScenario(lstrPath As String, ldblSpeed As Double, ldblQuit As Double)
-        Dim lobjScenario = JObject.Parse(File.ReadAllText(Path.Combine(RepoRoot, "002_TelreVex", "tests", "scenario", "flight.json")))
+        Dim lobjScenario = JObject.Parse(File.ReadAllText(Path.Combine(RepoRoot, "TelreVex", "tests", "scenario", "flight.json")))
         lobjScenario("speed") = ldblSpeed
         lobjScenario("events")(0)("t") = ldblQuit
         File.WriteAllText(lstrPath, lobjScenario.ToString())
