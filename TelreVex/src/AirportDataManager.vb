@@ -155,17 +155,17 @@ $"nwr[""icao""=""{lstrAirportIcao}""]->.airport;" &
                                 ' Tags are copied, so adding the icao key leaves the parsed
                                 ' element unchanged. An element without tags gets an empty
                                 ' property set.
-                                Dim lobjCoordinates As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
+                                Dim lobjTags As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
                                 ' Overwrites any icao tag the element already has, so every
                                 ' feature carries the requested code. This includes features of
                                 ' another airport that falls inside the radius.
-                                lobjCoordinates("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
+                                lobjTags("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
 
                                 ' --- GATE/PARKING NOKTASI DÃ–NÃœÅÃœMÃœ (TAM NOKTA OLARAK KORU) ---
-                                If lobjCoordinates.ContainsKey("aeroway") AndAlso
-                                   (lobjCoordinates("aeroway") = "gate" OrElse
-                                    lobjCoordinates("aeroway") = "parking_position" OrElse
-                                    lobjCoordinates("aeroway") = "stand") Then
+                                If lobjTags.ContainsKey("aeroway") AndAlso
+                                   (lobjTags("aeroway") = "gate" OrElse
+                                    lobjTags("aeroway") = "parking_position" OrElse
+                                    lobjTags("aeroway") = "stand") Then
 
                                     ' Point olarak dÃ¶ndÃ¼r (Tam konum)
                                     Dim centerLon As Double = lobjElement.geometry.Average(Function(n) n.lon)
@@ -177,7 +177,7 @@ $"nwr[""icao""=""{lstrAirportIcao}""]->.airport;" &
                                     Dim centerLat As Double = lobjElement.geometry.Average(Function(n) n.lat)
                                     lobjFeatureCollection.features.Add(New Feature() With {
                                         .type = "Feature",
-                                        .properties = lobjCoordinates,
+                                        .properties = lobjTags,
                                         .geometry = New Geometry() With {
                                             .type = "Point",
                                             .coordinates = New Double() {centerLon, centerLat}
@@ -192,7 +192,7 @@ $"nwr[""icao""=""{lstrAirportIcao}""]->.airport;" &
                                 ' latitude], hence the order in each pair.
                                 lobjFeatureCollection.features.Add(New Feature() With {
                                     .type = "Feature",
-                                    .properties = lobjCoordinates,
+                                    .properties = lobjTags,
                                     .geometry = New Geometry() With {
                                         .type = "LineString",
                                         .coordinates = lobjElement.geometry.Select(Function(n) New Double() {n.lon, n.lat}).ToArray()
@@ -207,12 +207,12 @@ $"nwr[""icao""=""{lstrAirportIcao}""]->.airport;" &
                         ' Nodes, such as gates mapped as single points, keep their own
                         ' coordinates, again in [lon, lat] order.
                         If lobjElement.type = "node" Then
-                            Dim lobjCoordinates As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
-                            lobjCoordinates("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
+                            Dim lobjTags As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
+                            lobjTags("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
 
                             lobjFeatureCollection.features.Add(New Feature() With {
                                 .type = "Feature",
-                                .properties = lobjCoordinates,
+                                .properties = lobjTags,
                                 .geometry = New Geometry() With {
                                     .type = "Point",
                                     .coordinates = New Double() {lobjElement.lon, lobjElement.lat}
@@ -340,21 +340,21 @@ $"nwr[""icao""=""{lstrAirportIcao}""]->.airport;" &
                         If lobjElement.type = "way" OrElse lobjElement.type = "relation" Then
                             ' EÄŸer nokta sayÄ±sÄ± 2 veya daha fazla ise Ã§izgi olarak, deÄŸilse (1 veya 0) iÅŸlemi geÃ§
                             If lobjElement.geometry?.Count >= 2 Then
-                                Dim lobjCoordinates As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
-                                lobjCoordinates("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
+                                Dim lobjTags As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
+                                lobjTags("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
 
                                 ' --- GATE/PARKING NOKTASI DÃ–NÃœÅÃœMÃœ (TAM NOKTA OLARAK KORU) ---
-                                If lobjCoordinates.ContainsKey("aeroway") AndAlso
-                                   (lobjCoordinates("aeroway") = "gate" OrElse
-                                    lobjCoordinates("aeroway") = "parking_position" OrElse
-                                    lobjCoordinates("aeroway") = "stand") Then
+                                If lobjTags.ContainsKey("aeroway") AndAlso
+                                   (lobjTags("aeroway") = "gate" OrElse
+                                    lobjTags("aeroway") = "parking_position" OrElse
+                                    lobjTags("aeroway") = "stand") Then
 
                                     ' Point olarak dÃ¶ndÃ¼r (Tam konum)
                                     Dim centerLon As Double = lobjElement.geometry.Average(Function(n) n.lon)
                                     Dim centerLat As Double = lobjElement.geometry.Average(Function(n) n.lat)
                                     lobjFeatureCollection.features.Add(New Feature() With {
                                         .type = "Feature",
-                                        .properties = lobjCoordinates,
+                                        .properties = lobjTags,
                                         .geometry = New Geometry() With {
                                             .type = "Point",
                                             .coordinates = New Double() {centerLon, centerLat}
@@ -364,7 +364,7 @@ $"nwr[""icao""=""{lstrAirportIcao}""]->.airport;" &
                                 End If
                                 lobjFeatureCollection.features.Add(New Feature() With {
                                     .type = "Feature",
-                                    .properties = lobjCoordinates,
+                                    .properties = lobjTags,
                                     .geometry = New Geometry() With {
                                         .type = "LineString",
                                         .coordinates = lobjElement.geometry.Select(Function(n) New Double() {n.lon, n.lat}).ToArray()
@@ -375,12 +375,12 @@ $"nwr[""icao""=""{lstrAirportIcao}""]->.airport;" &
                         End If
 
                         If lobjElement.type = "node" Then
-                            Dim lobjCoordinates As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
-                            lobjCoordinates("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
+                            Dim lobjTags As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
+                            lobjTags("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
 
                             lobjFeatureCollection.features.Add(New Feature() With {
                                 .type = "Feature",
-                                .properties = lobjCoordinates,
+                                .properties = lobjTags,
                                 .geometry = New Geometry() With {
                                     .type = "Point",
                                     .coordinates = New Double() {lobjElement.lon, lobjElement.lat}
@@ -493,21 +493,21 @@ $"area[""icao""=""{lstrAirportIcao}""]->.a;" &
                         If lobjElement.type = "way" OrElse lobjElement.type = "relation" Then
                             ' EÄŸer nokta sayÄ±sÄ± 2 veya daha fazla ise Ã§izgi olarak, deÄŸilse (1 veya 0) iÅŸlemi geÃ§
                             If lobjElement.geometry?.Count >= 2 Then
-                                Dim lobjCoordinates As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
-                                lobjCoordinates("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
+                                Dim lobjTags As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
+                                lobjTags("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
 
                                 ' --- GATE/PARKING NOKTASI DÃ–NÃœÅÃœMÃœ (TAM NOKTA OLARAK KORU) ---
-                                If lobjCoordinates.ContainsKey("aeroway") AndAlso
-                                   (lobjCoordinates("aeroway") = "gate" OrElse
-                                    lobjCoordinates("aeroway") = "parking_position" OrElse
-                                    lobjCoordinates("aeroway") = "stand") Then
+                                If lobjTags.ContainsKey("aeroway") AndAlso
+                                   (lobjTags("aeroway") = "gate" OrElse
+                                    lobjTags("aeroway") = "parking_position" OrElse
+                                    lobjTags("aeroway") = "stand") Then
 
                                     ' Point olarak dÃ¶ndÃ¼r (Tam konum)
                                     Dim centerLon As Double = lobjElement.geometry.Average(Function(n) n.lon)
                                     Dim centerLat As Double = lobjElement.geometry.Average(Function(n) n.lat)
                                     lobjFeatureCollection.features.Add(New Feature() With {
                                         .type = "Feature",
-                                        .properties = lobjCoordinates,
+                                        .properties = lobjTags,
                                         .geometry = New Geometry() With {
                                             .type = "Point",
                                             .coordinates = New Double() {centerLon, centerLat}
@@ -517,7 +517,7 @@ $"area[""icao""=""{lstrAirportIcao}""]->.a;" &
                                 End If
                                 lobjFeatureCollection.features.Add(New Feature() With {
                                     .type = "Feature",
-                                    .properties = lobjCoordinates,
+                                    .properties = lobjTags,
                                     .geometry = New Geometry() With {
                                         .type = "LineString",
                                         .coordinates = lobjElement.geometry.Select(Function(n) New Double() {n.lon, n.lat}).ToArray()
@@ -528,12 +528,12 @@ $"area[""icao""=""{lstrAirportIcao}""]->.a;" &
                         End If
 
                         If lobjElement.type = "node" Then
-                            Dim lobjCoordinates As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
-                            lobjCoordinates("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
+                            Dim lobjTags As New Dictionary(Of String, String)(If(lobjElement.tags, New Dictionary(Of String, String)()))
+                            lobjTags("icao") = lstrAirportIcao ' ğŸš¨ KRÄ°TÄ°K: Her objeye soyut ICAO kimliÄŸi ekleniyor
 
                             lobjFeatureCollection.features.Add(New Feature() With {
                                 .type = "Feature",
-                                .properties = lobjCoordinates,
+                                .properties = lobjTags,
                                 .geometry = New Geometry() With {
                                     .type = "Point",
                                     .coordinates = New Double() {lobjElement.lon, lobjElement.lat}

@@ -13,7 +13,7 @@ Public Class AirportMapLoader
         Dim lstFeatures As New List(Of Feature)
         Dim p1 = runway.geometry.First()
         Dim p2 = runway.geometry.Last()
-        Dim extendMeters As Double = 0.0009
+        Dim holdShortOffset As Double = 0.0009
 
         Dim deltaX = p2.lon - p1.lon
         Dim deltaY = p2.lat - p1.lat
@@ -24,7 +24,7 @@ Public Class AirportMapLoader
 
         ' The offset along the axis is always 0.0009 coordinate units. For a delta of (0.03,
         ' 0.04), length is 0.05 and ratio is 0.018, giving an offset of (0.00054, 0.00072).
-        Dim ratio = extendMeters / length
+        Dim ratio = holdShortOffset / length
         Dim runwayRef = If(runway.tags IsNot Nothing AndAlso runway.tags.ContainsKey("ref"), runway.tags("ref"), "unknown")
 
         ' 起始延长

@@ -275,13 +275,13 @@ Public Class BeyondATCMobileRouter
 
             ' The end piece has no preferred name. Edges off the final taxiway, such as the stub
             ' to the hold line, are then only penalized when their PathType is 2.
-            Dim holdRouteFinalNode = FindRouteToNode(
+            Dim holdRoute = FindRouteToNode(
             currentNode,
             targetNode,
             ""
         )
 
-            If holdRouteFinalNode Is Nothing OrElse holdRouteFinalNode.Nodes.Count = 0 Then
+            If holdRoute Is Nothing OrElse holdRoute.Nodes.Count = 0 Then
                 TaxiLog.Info(
                 $"MobileRouter: Endstück zum Holding Point " &
                 $"{clearance.HoldingPoint} nicht erreichbar."
@@ -289,14 +289,14 @@ Public Class BeyondATCMobileRouter
                 Return Nothing
             End If
 
-            AppendRoute(route, holdRouteFinalNode)
+            AppendRoute(route, holdRoute)
 
             TaxiLog.Info(
                 $"MobileRouter END -> HOLDING " &
                 $"{clearance.HoldingPoint}/RWY{clearance.Runway}: " &
-                $"{holdRouteFinalNode.Nodes.Count} Nodes | " &
-                $"{holdRouteFinalNode.Nodes(0).Guid} -> " &
-                $"{holdRouteFinalNode.Nodes(holdRouteFinalNode.Nodes.Count - 1).Guid}"
+                $"{holdRoute.Nodes.Count} Nodes | " &
+                $"{holdRoute.Nodes(0).Guid} -> " &
+                $"{holdRoute.Nodes(holdRoute.Nodes.Count - 1).Guid}"
             )
         End If
 

@@ -17,9 +17,7 @@ Public Class BeyondATCParser
             Throw New IO.FileNotFoundException(jsonFile)
         End If
 
-        Dim jsonText As String = IO.File.ReadAllText(jsonFile)
-
-        Return LoadFromString(jsonText)
+        Return LoadFromString(IO.File.ReadAllText(jsonFile))
 
     End Function
 

@@ -182,13 +182,13 @@ Public Class CabinAnnouncementBuilder
                 End If
 
             Case Else
-                Return lstrValueFromTime(lintHours, lintMinutes)
+                Return FormatClockTime(lintHours, lintMinutes)
         End Select
 
     End Function
 
 
-    Private Shared Function lstrValueFromTime(
+    Private Shared Function FormatClockTime(
                         lintHours As Integer,
                         lintMinutes As Integer
                     ) As String

@@ -253,7 +253,7 @@ Public Class CabinManager
                                                                                                     Await Me.GalbeRiaListenerAsync(Me._cts.Token).ConfigureAwait(False)
                                                                                                 Catch generatedExceptionName As System.OperationCanceledException
                                                                                                 Catch ex As System.Exception
-                                                                                                    TelreVex.modFunction.WriteLog("GalbeRiaListenerAsync Fehler: " & CStr(ex.Message))
+                                                                                                    TelreVex.modFunction.WriteLog("GalbeRiaListenerAsync Fehler: " & ex.Message)
                                                                                                 End Try
 
                                                                                             End Function

@@ -1543,9 +1543,9 @@ Public Class FlightLogicProcessor
             ' Sucht gezielt nach der Zahl (sowohl "7" als auch "07" aus dem GeoJSON)
             If Not String.IsNullOrEmpty(lstrNumberOnly) Then
 
-                Dim lstrAirlineWord As String = ""
+                Dim lstrGatePrefix As String = ""
                 Dim lstrLetterMatch As Match = Regex.Match(lstrSearchSpecific, "^[A-Z]+")
-                If lstrLetterMatch.Success Then lstrAirlineWord = lstrLetterMatch.Value
+                If lstrLetterMatch.Success Then lstrGatePrefix = lstrLetterMatch.Value
 
                 ' nur gate/parking_position/stand berücksichtigen
                 Dim lstrNumericTargets = geoData.features.Where(Function(f)
@@ -1556,7 +1556,7 @@ Public Class FlightLogicProcessor
                                                                                                     Dim lstrGateName = If(f.properties.ContainsKey("ref"),
                                                                                                                           f.properties("ref").ToString().ToUpper(), "")
 
-                                                                                                    If lstrAirlineWord <> "" AndAlso lstrGateName.StartsWith(lstrAirlineWord) Then
+                                                                                                    If lstrGatePrefix <> "" AndAlso lstrGateName.StartsWith(lstrGatePrefix) Then
                                                                                                         Return 1
                                                                                                     End If
 
