@@ -206,7 +206,7 @@ Public Class GSXBridge
                                                                  ' Safeguard: Erzwingt CLOSED-Status, falls der Klick ignoriert wurde.
                                                                  ' SetGsxLVar (Wert -1)
                                                                  lfrmMainForm.SetGsxLVar(frmMain.DEFINITIONS.GSX_LVAR_MENU_CHOICE, -1.0)
-                                                                 lfrmMainForm.my_SimConnect.TransmitClientEvent(SimConnect.SIMCONNECT_OBJECT_ID_USER, frmMain.EVENT_ID.EXTERNAL_SYSTEM_TOGGLE, 2, frmMain.EVENT_ID.EXTERNAL_SYSTEM_TOGGLE, SIMCONNECT_EVENT_FLAG.DEFAULT)
+                                                                 lfrmMainForm.my_SimConnect.TransmitClientEvent(0, frmMain.EVENT_ID.EXTERNAL_SYSTEM_TOGGLE, 2, frmMain.EVENT_ID.EXTERNAL_SYSTEM_TOGGLE, SIMCONNECT_EVENT_FLAG.DEFAULT)
                                                              End Sub)
                                      End Function)
                         Catch ex As Exception

@@ -18,7 +18,7 @@ Partial Public Class frmMain
             If data.Data Is Nothing OrElse data.Data.Length = 0 Then Return
 
             ' ==================== Taxi Graph Track ====================
-            If data.UserRequestId = FACILITY_REQUESTS.FACILITY_TAXI_POINTS AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.TAXI_POINT Then
+            If data.UserRequestId = 5001 AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.TAXI_POINT Then
                 ' A payload of any other type is dropped here without a log entry, unlike the
                 ' other tracks.
                 If Not TypeOf data.Data(0) Is TaxiPointFacilityData Then
@@ -40,7 +40,7 @@ Partial Public Class frmMain
                 End If
                 Return
             End If
-            If data.UserRequestId = FACILITY_REQUESTS.FACILITY_TAXI_NAMES AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.TAXI_NAME Then
+            If data.UserRequestId = 5002 AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.TAXI_NAME Then
                 If TypeOf data.Data(0) Is TaxiNameFacilityData Then
                     Dim obj As TaxiNameFacilityData
                     obj = CType(data.Data(0), TaxiNameFacilityData)
@@ -51,7 +51,7 @@ Partial Public Class frmMain
                 End If
                 Return
             End If
-            If data.UserRequestId = FACILITY_REQUESTS.FACILITY_TAXI_PATHS AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.TAXI_PATH Then
+            If data.UserRequestId = 5003 AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.TAXI_PATH Then
                 If TypeOf data.Data(0) Is frmMain.TaxiPathFacilityData Then
                     Dim obj As frmMain.TaxiPathFacilityData
                     obj = CType(data.Data(0), TaxiPathFacilityData)
@@ -67,7 +67,7 @@ Partial Public Class frmMain
             End If
 
             ' ==================== Airport Reference Track ====================
-            If data.UserRequestId = FACILITY_REQUESTS.FACILITY_TAXI_REFERENCE AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.AIRPORT Then
+            If data.UserRequestId = 5005 AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.AIRPORT Then
                 If data.Data IsNot Nothing AndAlso data.Data.Length > 0 AndAlso TypeOf data.Data(0) Is AirportReferenceFacilityData Then
                     Dim objAirportRef As AirportReferenceFacilityData = CType(data.Data(0), AirportReferenceFacilityData)
                     ' These stay at their previous values when no matching reference record
@@ -82,7 +82,7 @@ Partial Public Class frmMain
             End If
 
             ' ==================== Runway Track ====================
-            If data.UserRequestId = FACILITY_REQUESTS.FACILITY_TAXI_RUNWAY AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.RUNWAY Then
+            If data.UserRequestId = 5006 AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.RUNWAY Then
                 If TypeOf data.Data(0) Is RunwayFacilityData Then
                     Dim objRunway As RunwayFacilityData = CType(data.Data(0), RunwayFacilityData)
                     ' Runways are keyed by ItemIndex, so a repeated index replaces the earlier
@@ -96,7 +96,7 @@ Partial Public Class frmMain
             End If
 
             ' ==================== Taxi Parking Track ====================
-            If data.UserRequestId = FACILITY_REQUESTS.FACILITY_TAXI_PARKING AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.TAXI_PARKING Then
+            If data.UserRequestId = 5004 AndAlso data.Type = SIMCONNECT_FACILITY_DATA_TYPE.TAXI_PARKING Then
                 If TypeOf data.Data(0) Is TaxiParkingFacilityData Then
                     Dim obj As TaxiParkingFacilityData
                     obj = CType(data.Data(0), TaxiParkingFacilityData)
@@ -135,22 +135,22 @@ Partial Public Class frmMain
                 ' ================================================================================
 
                 ' ==================== Taxi Graph Track ====================
-                Case FACILITY_REQUESTS.FACILITY_TAXI_POINTS
+                Case 5001
                     TaxiLog.Info("[FACILITY] Taxi Points completed. Count=" & fobjFacilityTaxiPoints.Count.ToString())
                     InitTaxiNameDefinition()
                     RequestTaxiNames(fstrFacilityICAO)
 
-                Case FACILITY_REQUESTS.FACILITY_TAXI_NAMES
+                Case 5002
                     TaxiLog.Info("[FACILITY] Taxi Names completed. Count=" & fobjFacilityTaxiNames.Count.ToString())
                     InitTaxiPathDefinition()
                     RequestTaxiPaths(fstrFacilityICAO)
 
-                Case FACILITY_REQUESTS.FACILITY_TAXI_PATHS
+                Case 5003
                     TaxiLog.Info("[FACILITY] Taxi Paths completed. Count=" & fobjFacilityTaxiPaths.Count.ToString())
                     InitTaxiParkingDefinition()
                     RequestTaxiParking(fstrFacilityICAO)
 
-                Case FACILITY_REQUESTS.FACILITY_TAXI_PARKING
+                Case 5004
                     TaxiLog.Info("[FACILITY] Taxi Parking completed. Count=" & fobjFacilityTaxiParking.Count.ToString())
                     TaxiLog.Info("[FACILITY] " & fstrFacilityICAO & " Taxi Graph data complete. Points=" & fobjFacilityTaxiPoints.Count.ToString() & " | Names=" & fobjFacilityTaxiNames.Count.ToString() & " | Paths=" & fobjFacilityTaxiPaths.Count.ToString() & " | Parking=" & fobjFacilityTaxiParking.Count.ToString())
                     ' The taxi data counts as complete only after parking, the last request in the
@@ -171,14 +171,14 @@ Partial Public Class frmMain
                         End If
                     End If
 
-                Case FACILITY_REQUESTS.FACILITY_TAXI_REFERENCE
+                Case 5005
                     ' Valid only when both coordinates are non-zero; a zero in either one counts
                     ' as not received.
                     fbolFacilityReferenceComplete = (fdblAirportRefLatitude <> 0 AndAlso fdblAirportRefLongitude <> 0)
                     TaxiLog.Info("[FACILITY] Airport Reference completed. Valid=" & fbolFacilityReferenceComplete.ToString())
                     TryExportFacilityTaxiData()
 
-                Case FACILITY_REQUESTS.FACILITY_TAXI_RUNWAY
+                Case 5006
                     ' The runway track counts as complete only when at least one runway arrived.
                     fbolFacilityRunwaysComplete = (fobjFacilityRunways.Count > 0)
                     TaxiLog.Info("[FACILITY] Runways completed. Count=" & fobjFacilityRunways.Count.ToString())
@@ -343,7 +343,7 @@ Partial Public Class frmMain
 
         Try
             If TypeOf data Is SIMCONNECT_RECV_EVENT_OBJECT_ADDREMOVE Then
-                Dim evt As SIMCONNECT_RECV_EVENT_OBJECT_ADDREMOVE = data
+                Dim evt As SIMCONNECT_RECV_EVENT_OBJECT_ADDREMOVE = CType(data, SIMCONNECT_RECV_EVENT_OBJECT_ADDREMOVE)
                 Dim eventId As EVENT_ID = CType(CInt(evt.uEventID), EVENT_ID)
 
                 Select Case eventId
@@ -384,8 +384,8 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub SimConnect_OnRecvEvent(sender As SimConnect, data As SIMCONNECT_RECV_EVENT)
-        ' Only the SimStop event stops the taxi sound; every other event is ignored here.
-        If data.uEventID = SIM_SYSTEM_EVENT.SIM_STOP Then
+        ' Only event 1040 stops the taxi sound; every other event is ignored here.
+        If data.uEventID = 1040 Then
             If vibManager IsNot Nothing Then vibManager.StopTaxiWavPlayer()
             WriteLog("[SIMCONNECT] Taxi WAV stopped - simulation stopped.")
         End If
@@ -393,7 +393,7 @@ Partial Public Class frmMain
 
     Private Sub SimConnect_OnRecvPMDGData(sender As SimConnect, data As SIMCONNECT_RECV_CLIENT_DATA)
         ' Client data from any other request ID is ignored.
-        If data.dwRequestID <> PMDG_CLIENT_REQUEST.NG3_DATA Then Exit Sub
+        If data.dwRequestID <> 2001 Then Exit Sub
 
         Try
             Dim raw As Object = data.dwData(0)

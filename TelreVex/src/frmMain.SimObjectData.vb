@@ -30,12 +30,13 @@ Partial Public Class frmMain
 			' Stored after the gap check, so the first reply for each request never logs a gap.
 			fobjLastRequestTicks(requestId) = currentTicks
 
-			Select Case requestId
+			Dim eRequest As DATA_REQUESTS = CType(CType(data.dwRequestID, Integer), DATA_REQUESTS)
+			Select Case eRequest
 				Case DATA_REQUESTS.REQUEST_1
 					Dim _Struct1 As Struct1 = CType(data.dwData(0), Struct1)
 					Dim strAircraftName As String
 
-					strAircraftName = _Struct1.Aircraft.Trim
+					strAircraftName = _Struct1.Aircraft.ToString.Trim
 
 					If Not gstrAircraftName = strAircraftName Then gstrAircraftName = strAircraftName
 
@@ -169,7 +170,8 @@ Partial Public Class frmMain
 				Case DATA_REQUESTS.REQUEST_VERTICAL_SPEED
 					Dim structVerticalSpeed As StructVerticalSpeed = CType(data.dwData(0), StructVerticalSpeed)
 					' Scaled by 60. For example, 25 becomes 1500.
-					fdblVerticalSpeed = structVerticalSpeed.VerticalSpeed * 60
+					Dim dblVerticalSpeed As Double = structVerticalSpeed.VerticalSpeed * 60
+					fdblVerticalSpeed = dblVerticalSpeed
 					TurbulenceDetector.Update(structVerticalSpeed.VerticalAccel)
 
 				Case DATA_REQUESTS.REQUEST_CRUISE_ALT
@@ -250,8 +252,8 @@ Partial Public Class frmMain
 					End If
 
 			End Select
-		Catch comEx As COMException
-			WriteLog("Error: " + comEx.Message)
+		Catch sqlex As COMException
+			WriteLog("Error: " + sqlex.Message.ToString)
 		Catch ex As Exception
 			WriteLog("[SIMCONNECT HANDLER ERROR] " & ex.GetType().Name & ": " & ex.Message)
 		Finally
@@ -307,13 +309,14 @@ Partial Public Class frmMain
 
 	Private Sub SimConnect_OnRecvSimobjectDataBytype(sender As Microsoft.FlightSimulator.SimConnect.SimConnect, data As Microsoft.FlightSimulator.SimConnect.SIMCONNECT_RECV_SIMOBJECT_DATA_BYTYPE)
 		Try
-			Dim enumRequest As DATA_REQUESTS = CType(CInt(data.dwRequestID), DATA_REQUESTS)
+			' The request ID lives on the base reply type, so the reply is cast to read it.
+			Dim enumRequest As DATA_REQUESTS = CType(CInt(CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwRequestID), DATA_REQUESTS)
 			Select Case enumRequest
 				Case DATA_REQUESTS.REQUEST_AITRAFFIC
-					Dim _AiTraffic As AiTrafficStruct = CType(data.dwData(0), AiTrafficStruct)
+					Dim _AiTraffic As AiTrafficStruct = CType(CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwData(0), AiTrafficStruct)
 					SyncLock trafficLock
 						' Entry 1 starts a new batch and drops any partial earlier batch.
-						If data.dwentrynumber = 1 Then tempTrafficList.Clear()
+						If CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwentrynumber = 1 Then tempTrafficList.Clear()
 						Dim aiTitle As String = If(_AiTraffic.AircraftTitle, String.Empty)
 						' Helper objects are left out of the list but still pass through the
 						' logging below.
@@ -322,9 +325,9 @@ Partial Public Class frmMain
 						End If
 						' The set's Add returns False for a known ID, so each object is logged
 						' once.
-						If fobjLoggedAiAircraft.Add(data.dwObjectID) Then
+						If fobjLoggedAiAircraft.Add(CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwObjectID) Then
 							WriteLog("[AI AIRCRAFT] " &
-									 "ObjectID=" & data.dwObjectID &
+									 "ObjectID=" & CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwObjectID &
 									 " | Title=" & _AiTraffic.AircraftTitle &
 									 " | Airline=" & _AiTraffic.AtcAirline &
 									 " | AtcId=" & _AiTraffic.AtcId &
@@ -338,7 +341,7 @@ Partial Public Class frmMain
 						End If
 						' The last entry publishes a fresh copy as a new list reference. Clearing
 						' the pending flag lets the next request go out.
-						If data.dwentrynumber = data.dwoutof Then
+						If CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwentrynumber = CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwoutof Then
 							finalTrafficList = New List(Of AiTrafficStruct)(tempTrafficList)
 							tempTrafficList.Clear()
 							Interlocked.Exchange(fintAiTrafficRequestPending, 0)
@@ -349,15 +352,15 @@ Partial Public Class frmMain
 						SyncLock groundVehicleLock
 							' When zero vehicles are reported, no entry is parsed, but the >=
 							' check below still publishes an empty list.
-							If data.dwentrynumber = 1 Then tempGroundVehicleList.Clear()
-							If data.dwoutof > 0 Then
-								Dim _GroundVehicle As GroundVehicleStruct = CType(data.dwData(0), GroundVehicleStruct)
+							If CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwentrynumber = 1 Then tempGroundVehicleList.Clear()
+							If CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwoutof > 0 Then
+								Dim _GroundVehicle As GroundVehicleStruct = CType(CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwData(0), GroundVehicleStruct)
 								Dim vehicleType As String = GetGroundVehicleType(_GroundVehicle.VehicleTitle)
 								' Vehicles with an unknown type or more than 10 below ground are
 								' dropped.
 								If Not String.IsNullOrEmpty(vehicleType) AndAlso _GroundVehicle.AltitudeAGL >= -10.0 Then
 									Dim vehicleInfo As New GroundVehicleInfo With {
-										.ObjectID = data.dwObjectID,
+										.ObjectID = CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwObjectID,
 										.Latitude = _GroundVehicle.Latitude,
 										.Longitude = _GroundVehicle.Longitude,
 										.Heading = _GroundVehicle.Heading,
@@ -366,7 +369,7 @@ Partial Public Class frmMain
 										.VehicleType = vehicleType
 									}
 									tempGroundVehicleList.Add(vehicleInfo)
-									If fobjLoggedGroundVehicles.Add(data.dwObjectID) Then
+									If fobjLoggedGroundVehicles.Add(CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwObjectID) Then
 										WriteLog("[GROUND VEHICLE] " &
 												 "ObjectID=" & vehicleInfo.ObjectID &
 												 " | Type=" & vehicleInfo.VehicleType &
@@ -381,7 +384,7 @@ Partial Public Class frmMain
 									End If
 								End If
 							End If
-							If data.dwentrynumber >= data.dwoutof Then
+							If CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwentrynumber >= CType(data, SIMCONNECT_RECV_SIMOBJECT_DATA).dwoutof Then
 								finalGroundVehicleList = New List(Of GroundVehicleInfo)(tempGroundVehicleList)
 								tempGroundVehicleList.Clear()
 								Interlocked.Exchange(fintGroundVehicleRequestPending, 0)
@@ -428,8 +431,8 @@ Partial Public Class frmMain
 			lblRAASPro_Master.Text = If(onOff, "ON", "OFF")
 			lblRAASPro_Master.ForeColor = If(onOff, Drawing.Color.Green, Drawing.Color.Red)
 		Catch ex As Exception
-			Console.WriteLine("Fehler beim Setzen der LVAR: " & ex.Message)
-			WriteLog("Error setting LVAR: " & ex.Message)
+			Console.WriteLine("Fehler beim Setzen der LVAR: " & ex.Message.ToString)
+			WriteLog("Error setting LVAR: " & ex.Message.ToString)
 		End Try
 
 	End Sub

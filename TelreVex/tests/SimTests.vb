@@ -262,12 +262,11 @@ Public Class SimTests
             Assert.Contains("ON/ON", lobjPmdg)
             Assert.Equal("OFF/OFF", lobjPmdg.Last())
 
-            ' iniBuilds: switch position 0 is on, here from the start. The flight lasts long enough
-            ' for the first reading to arrive on a slow machine.
+            ' iniBuilds: switch position 0 is on, here from the start.
             Dim lobjIni As New List(Of String)
             gstrAircraftProvider = "iniBuilds"
             OnUi(Sub() Invoke(lfrmMain, "InitializeAircraftProvider"))
-            Fly(lfrmMain, 1, 8, Sub() lobjIni.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
+            Fly(lfrmMain, 1, 4, Sub() lobjIni.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
             Assert.Equal("ON/ON", lobjIni.Last())
         Finally
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", lstrConfigHome)
