@@ -12,11 +12,15 @@ public class ObservationTests
     [InlineData("UUEE 121230Z 18005MPS 9999 -SHRA SCT020 M02/M05 Q0998", 180, 10, null, "UUEE METAR 121230Z 18010KT 9999 -SHRA SCT020 M02/M05 Q0998")]
     [InlineData("LFPG 121230Z VRB02KT 9999 FEW040 21/07 Q1016", null, 2, null, "LFPG METAR 121230Z VRB02KT 9999 FEW040 21/07 Q1016")]
     [InlineData("EGLL 121250Z AUTO 24015G28KT 200V270 4000 R27L/2600FT +RA BKN012 OVC025 14/13 Q0993", 240, 15, 28, "EGLL METAR 121250Z 24015G28KT 200V270 4000 R27L/2600FT +RA BKN012 OVC025 14/13 Q0993")]
+    [InlineData("EDDF 121250Z 25012KT CAVOK 18/09 Q1025", 250, 12, null, "EDDF METAR 121250Z 25012KT SKC 18/09 Q1025")]
+    [InlineData("KBVO 251353Z AUTO 25014KT 10SM FEW000 BKN035 01/M02 A3011", 250, 14, null, "KBVO METAR 251353Z 25014KT 9999 FEW/// BKN035 01/M02 Q1020")]
+    [InlineData("KBOS 121254Z 05008KT M1/4SM FG OVC001 08/08 A2970", 50, 8, null, "KBOS METAR 121254Z 05008KT 0402 FG OVC001 08/08 Q1006")]
     public void A_metar_is_parsed_and_written_back(string metar, int? direction, int speedKts, int? gustKts, string written)
     {
         var observation = new Observation(metar, false);
         Assert.Equal((direction, speedKts, gustKts), (observation.SurfaceWind.Direction, observation.SurfaceWind.SpeedKts, observation.SurfaceWind.GustKts));
         Assert.Equal(written, observation.ToString(MetarFormat.Metar));
+        Assert.Equal(written, new Observation(written, false).ToString(MetarFormat.Metar));
     }
 
     [Fact]

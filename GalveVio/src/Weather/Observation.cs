@@ -140,10 +140,9 @@ namespace GalveVio.Weather
                 windsAloft = new WindsAloft();
             }
 
-            // CAVOK right after the winds returns at once, leaving visibility, weather and sky
-            // empty.
+            // CAVOK right after the winds is skipped and parsing continues.
             if (currElem < elems.Length && elems[currElem] == "CAVOK")
-                return null;
+                currElem++;
 
             //VISIBILITY
             var visibility = new Visibility();

@@ -33,13 +33,13 @@ namespace GalveVio.Weather
         #region METAR Serializing
 
         /// <summary>
-        /// Ignores the parsed cover and always writes "///", overwriting Type with that value.
+        /// Writes the parsed cover followed by "///".
         /// </summary>
         public string ToString(MetarFormat format)
         {
             //use "///" --- not implemented in FS2004, but it does not matter, becaused PO is only for visualization and not for engine...
             return
-                Type = "///";
+                Type + "///";
         }
 
         #endregion

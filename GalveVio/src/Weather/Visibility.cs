@@ -77,11 +77,11 @@ namespace GalveVio.Weather
                                 
                 if (parts[0].StartsWith("M") || parts[0].StartsWith("<"))
                 {
-                    // Any "M" or "<" prefix ("less than") is stored as 200 miles, not as a small
-                    // value.
-                    miles = 200f;
+                    // An "M" or "<" prefix ("less than") is read as the bound it names: M1/4SM as
+                    // a quarter mile.
+                    parts[0] = parts[0].Substring(1);
                 }
-                else
+
                 {
                     string fraction = null;
                     string wholeMile = null;
