@@ -398,10 +398,9 @@ Public Class BeyondATCService
                             Dim info As String = infoElem.GetString()
 
                             If Not String.IsNullOrWhiteSpace(title) AndAlso Not String.IsNullOrWhiteSpace(info) Then
-                                ' The title test also accepts "Takeoff", "Landing" and "Taxi to",
-                                ' so a gate box can match when its info holds a number from 1 to
-                                ' 36.
-                                If Regex.IsMatch(title, "Runway|Takeoff|Landing|Taxi to", RegexOptions.IgnoreCase) Then
+                                ' The title test also accepts "Takeoff" and "Landing"; gate and
+                                ' stand boxes are left to GetBeyondATCGate.
+                                If Regex.IsMatch(title, "Runway|Takeoff|Landing", RegexOptions.IgnoreCase) Then
                                     ' "RWY"/"Runway" is optional, so the first standalone number
                                     ' from 1 to 36 in the info is taken.
                                     Dim runwayMatch = Regex.Match(info, "\b(?:RWY|Runway)?\s*(0?[1-9]|[12][0-9]|3[0-6])([LRC])?\b",

@@ -170,7 +170,7 @@ Public Class FlightLogicProcessor
 
             ' 2. Regex: Suche nach 'runway', 'rwy' etc. gefolgt von der Zahl.
 
-            Dim pattern As String = "\b(?:runway|rwy)\s*(?:[\w\s]{0,20})?\b(?<rwy>\d{1,2}[lrc]?)\b"
+            Dim pattern As String = "\b(?:runway|rwy)\s*(?:[\w\s]{0,20}?)\b(?<rwy>\d{1,2}[lrc]?)\b"
 
             ' (?<rwy>\d{1,2}[lrc]?)\b  > Pflicht: Zahl (1-2 Ziffern) + opt. L/R/C, Wortgrenze
             ' Ergebnis: "cleared to land on runway 28L" --- rwy="28L"
@@ -181,9 +181,8 @@ Public Class FlightLogicProcessor
             Dim negativeVerbs = New String() {"cross", "across", "holding short", "hold short", "behind", "vacate", "exit"}
 
             ' Matches come in text order, and the first that passes both the range and context
-            ' checks is returned. The filler between keyword and number is greedy, so within its
-            ' 20 word or space characters the regex captures the last standalone one- or two-digit
-            ' token, not the first.
+            ' checks is returned. The filler between keyword and number is lazy, so the regex
+            ' captures the first standalone one- or two-digit token after the keyword.
             For Each match As Match In matches
 
                 Dim rawRwy As String = match.Groups("rwy").Value.ToUpper()

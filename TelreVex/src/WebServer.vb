@@ -1068,7 +1068,7 @@ Public Class WebServer
                 Catch ex As Exception
                     Try
                         Dim jsonResponseError As String = "{""Status"":""Error"",""Message"":""Server Error"",""Traffic"":[]}"
-                        SendAiTrafficJson(res, jsonResponseError)
+                        WriteJson(context, jsonResponseError)
                     Catch
                     End Try
                 End Try

@@ -416,10 +416,10 @@ Partial Public Class frmMain
 
         ' Prüfung auf die spezifischen Versionsnummern je nach Simulator (Direktvergleich ohne .ToString())
         If lintAppVersion = 12 Then
-            ' Only the major version is compared: 12, 1, 2 to 6, and 10. Any other major, for
-            ' example 7 or 11, yields Unknown.
+            ' Only the major version is compared: 12, 11, 2 to 6, and 10. Any other major, for
+            ' example 7, yields Unknown.
             Return SimulatorType.MSFS2024
-        ElseIf lintAppVersion = 1 Then
+        ElseIf lintAppVersion = 11 Then
             Return SimulatorType.MSFS2020
         ElseIf lintAppVersion >= 2 AndAlso lintAppVersion <= 6 Then
 

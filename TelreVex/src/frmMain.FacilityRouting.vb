@@ -503,9 +503,9 @@ Partial Public Class frmMain
         End If
 
         ' Taxiway bestimmen
-        If Not String.IsNullOrWhiteSpace(lobjInfo.Runway) Then
-            ' Unlike V2, a "cross runway" in the text does not skip this block, so both via blocks
-            ' may add taxiways and the list can hold duplicates.
+        ' As in V2, a "cross runway" in the text skips this block; the crossing block below reads
+        ' those taxiways.
+        If Not String.IsNullOrWhiteSpace(lobjInfo.Runway) AndAlso Not Regex.IsMatch(lstrText, "\bcross\s+runway\b", RegexOptions.IgnoreCase) Then
             If Regex.IsMatch(lstrText, "\btaxi\b", RegexOptions.IgnoreCase) OrElse
             Regex.IsMatch(lstrText, "\btaxiing\b", RegexOptions.IgnoreCase) Then
 
@@ -565,14 +565,14 @@ Partial Public Class frmMain
 
         Dim lmatContinue As Match = Regex.Match(
     lstrText,
-    "\bcontinue\s+taxi(?:ing)?\s+via\s+(.+?)(?=,\s*hold\s+short\s+of\s+runway\b|$)",
+    "\bcontinue\s+taxi(?:ing)?\s+via\s+(.+?)(?=,\s*hold\s+short\s+of\s+runway\b|[.]|$)",
     RegexOptions.IgnoreCase)
 
         If lmatContinue.Success Then
             Dim larrWays() As String = lmatContinue.Groups(1).Value.Split(","c)
 
             For Each lstrWay In larrWays
-                Dim lstrCleanWay As String = lstrWay.Trim().ToUpperInvariant()
+                Dim lstrCleanWay As String = lstrWay.Trim().TrimEnd("."c).ToUpperInvariant()
 
                 If Not String.IsNullOrWhiteSpace(lstrCleanWay) Then
                     lobjInfo.Taxiways.Add(lstrCleanWay)

@@ -224,9 +224,8 @@ Partial Public Class frmMain
 
 					myWebServer.Aircraft.Latitude = aircraftPosition.Latitude
 					myWebServer.Aircraft.Longitude = aircraftPosition.Longitude
-					' Feet per second to knots (100 ft/s gives 59.2 kn). Negative speeds are
-					' clamped to 0.
-					myWebServer.Aircraft.GroundSpeed = CSng(Math.Max(0, Math.Round(aircraftPosition.GroundSpeed * 0.592484, 1)))
+					' Already in knots. Negative speeds are clamped to 0.
+					myWebServer.Aircraft.GroundSpeed = CSng(Math.Max(0, Math.Round(aircraftPosition.GroundSpeed, 1)))
 					myWebServer.Aircraft.TrueHeading = fdblLastSentHeading
 					myWebServer.Aircraft.OnGround = aircraftPosition.OnGround <> 0
 					myWebServer.Aircraft.SimBriefID = fstrSimBriefID

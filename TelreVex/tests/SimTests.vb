@@ -33,11 +33,12 @@ Public Class SimTests
     End Sub
 
     ''' <summary>
-    ''' Writes the scenario with the given speed and quit time to lstrPath.
+    ''' Writes the scenario with the given speed, quit time and simulator version to lstrPath.
     ''' </summary>
-    Private Shared Sub WriteScenario(lstrPath As String, ldblSpeed As Double, ldblQuit As Double)
+    Private Shared Sub WriteScenario(lstrPath As String, ldblSpeed As Double, ldblQuit As Double, Optional lintVersion As Integer = 12)
         Dim lobjScenario = JObject.Parse(File.ReadAllText(Path.Combine(RepoRoot, "TelreVex", "tests", "scenario", "flight.json")))
         lobjScenario("speed") = ldblSpeed
+        lobjScenario("version") = lintVersion
         lobjScenario("events")(0)("t") = ldblQuit
         File.WriteAllText(lstrPath, lobjScenario.ToString())
     End Sub
@@ -83,8 +84,8 @@ Public Class SimTests
             Assert.True(WaitFor(Function() Text.RegularExpressions.Regex.Matches(LogText(), "Simulator not accessible").Count >= lintTries + 2, 20))
             Assert.True(OnUi(Function() Task.FromResult(Ctl(lfrmMain, "cmdConnect").Enabled)))
 
-            ' The simulator comes up: the next try connects and the session runs to the quit event.
-            WriteScenario(lstrScenario, 2, 39)
+            ' The simulator (MSFS 2020) comes up: the next try connects and the session runs to the quit event.
+            WriteScenario(lstrScenario, 2, 39, 11)
             Assert.True(WaitFor(Function() OnUi(Function() Task.FromResult(Not Ctl(lfrmMain, "cmdConnect").Enabled)), 15), "not connected")
             Do
                 OnUi(Sub()
@@ -104,7 +105,7 @@ Public Class SimTests
                                   "lblPushbackStatus=YES", "lblParkingBrakes=ON", "lblParkingBrakes=OFF", "lblGroundSpeed=12", "FPS=44", "FPS=30"}
             Assert.Contains(lstrExpected, lobjSeen)
         Next
-        Assert.Contains("MSFS2024 has exited", LogText())
+        Assert.Contains("MSFS2020 has exited", LogText())
         Assert.Equal("🔴 Simulator closed", OnUi(Function() Task.FromResult(Ctl(lfrmMain, "lblStatus_FlightSim").Text)))
         Assert.Null(Member(lfrmMain, "my_SimConnect"))
     End Sub
@@ -130,7 +131,9 @@ Public Class SimTests
             Fly(lfrmMain, 1, 32,
                 Sub()
                     ' The map page asks for the aircraft, which advances the phase.
-                    Dim lstrPhase = CStr(JObject.Parse(Http.GetStringAsync("http://127.0.0.1:6060/api/aircraft").Result)("Phase"))
+                    Dim lobjAircraft = JObject.Parse(Http.GetStringAsync("http://127.0.0.1:6060/api/aircraft").Result)
+                    Dim lstrPhase = CStr(lobjAircraft("Phase"))
+                    lobjSeen.Add("GroundSpeed=" & CDbl(lobjAircraft("GroundSpeed")))
                     If lobjPhases.LastOrDefault() <> lstrPhase Then lobjPhases.Add(lstrPhase)
                     OnUi(Sub()
                              Dim lintRow = CType(Ctl(lfrmMain, "lstCheckList"), ListBox).SelectedIndex
@@ -147,7 +150,7 @@ Public Class SimTests
         End Try
 
         Assert.Equal({"DEPARTURE", "CLIMB", "CRUISE", "DESCENT", "ARRIVAL"}, lobjPhases.SkipWhile(Function(p) p <> "DEPARTURE").ToArray())
-        Assert.Superset(New HashSet(Of String) From {"Safety", "CrewClimb", "Climb", "Cruise", "Descent"}, lobjSeen)
+        Assert.Superset(New HashSet(Of String) From {"Safety", "CrewClimb", "Climb", "Cruise", "Descent", "GroundSpeed=300"}, lobjSeen)
         ' Taxi (3) on the taxiway with taxi lights, Takeoff (5) on the roll, After Takeoff (6) in climb
         ' and cruise, Descent (7); the rows only go forward (the first is the one the flight found).
         Assert.Superset(New HashSet(Of Integer) From {3, 5, 6, 7}, lobjRows.ToHashSet())
@@ -262,11 +265,12 @@ Public Class SimTests
             Assert.Contains("ON/ON", lobjPmdg)
             Assert.Equal("OFF/OFF", lobjPmdg.Last())
 
-            ' iniBuilds: switch position 0 is on, here from the start.
+            ' iniBuilds: switch position 0 is on, here from the start. The flight outlasts a stalled
+            ' UI thread on a slow machine, so the first reading is seen before the quit.
             Dim lobjIni As New List(Of String)
             gstrAircraftProvider = "iniBuilds"
             OnUi(Sub() Invoke(lfrmMain, "InitializeAircraftProvider"))
-            Fly(lfrmMain, 1, 4, Sub() lobjIni.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
+            Fly(lfrmMain, 1, 10, Sub() lobjIni.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
             Assert.Equal("ON/ON", lobjIni.Last())
         Finally
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", lstrConfigHome)

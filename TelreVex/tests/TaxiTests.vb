@@ -93,6 +93,10 @@ Public Class TaxiTests
              End Sub)
         Dim lstrRanked = File.ReadAllLines(Path.Combine(WorkFolder, "Log", "TaxiRouterLog.log")).Where(Function(l) l.Contains("[FACILITY HOLD ROUTE TEST] Node=")).Reverse().Take(2).Reverse()
         Assert.Equal({"Node=10", "Node=6"}, lstrRanked.Select(Function(l) l.Split("|"c)(0).Split("]"c)(1).Trim()))
+
+        ' A runway crossing: the taxiways before it, then those after "continue taxi via".
+        PostTaxi("{""Airport"":""EDDF"",""RawText"":""Lufthansa 100, taxi to runway 25C via N, cross runway 18, continue taxi via L.""}")
+        Assert.Contains("[FACILITY DEPARTURE] ROUTE START | RWY=25C | Taxiways=N,L", SharedText(Path.Combine(WorkFolder, "Log", "TaxiRouterLog.log")))
     End Sub
 
     <Fact>

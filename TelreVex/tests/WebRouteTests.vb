@@ -143,6 +143,7 @@ Public Class WebRouteTests
                  Dim lobjSavedTraffic = frmMain.finalTrafficList
                  Dim lobjSavedVehicles = frmMain.finalGroundVehicleList
                  Dim lbolGroundMap = gbolGroundTrafficMap
+                 Dim lobjSavedLock = frmMain.trafficLock
                  frmMain.finalTrafficList = New List(Of frmMain.AiTrafficStruct) From {
                      New frmMain.AiTrafficStruct With {.AtcId = "DLH456", .Latitude = 50.04, .Longitude = 8.57},
                      New frmMain.AiTrafficStruct With {.AircraftTitle = "GalbeRia 737", .AtcId = "OWN1"}}
@@ -152,12 +153,16 @@ Public Class WebRouteTests
                      Dim lobjTraffic = JObject.Parse([Get]("/aitraffic").Body)
                      Assert.Equal(1, CInt(lobjTraffic("Count")))
                      Assert.Equal("DLH456", CStr(lobjTraffic("Traffic")(0)("DisplayLabel")))
+                     ' Without its lock the route fails and answers its error object.
+                     frmMain.trafficLock = Nothing
+                     Assert.Equal("Error", CStr(JObject.Parse([Get]("/aitraffic").Body)("Status")))
 
                      gbolGroundTrafficMap = False
                      Assert.Equal("Disabled", CStr(JObject.Parse([Get]("/api/groundvehicles").Body)("Status")))
                      gbolGroundTrafficMap = True
                      Assert.Equal("FUEL", CStr(JObject.Parse([Get]("/api/groundvehicles").Body)("Vehicles")(0)("VehicleType")))
                  Finally
+                     frmMain.trafficLock = lobjSavedLock
                      gbolGroundTrafficMap = lbolGroundMap
                      frmMain.finalTrafficList = lobjSavedTraffic
                      frmMain.finalGroundVehicleList = lobjSavedVehicles
@@ -172,6 +177,7 @@ Public Class WebRouteTests
         Dim lobjAtc = JObject.Parse(Post("/api/atc", "{""Airport"":""eddf"",""RawText"":""Lufthansa 100, taxi to runway 25C via L""}").Body)
         Assert.Equal("EDDF", CStr(lobjAtc("Airport")))
         Assert.Equal("OK", CStr(lobjAtc("Status")))
+        Assert.Equal("25C", CStr(JObject.Parse(Post("/api/atc", "{""Airport"":""EDDF"",""RawText"":""Lufthansa 100, cleared to land runway 25C wind 240 at 8""}").Body)("Runway")))
 
         Assert.Equal("Waiting", CStr(JObject.Parse(Post("/api/taxi", "{}").Body)("Status")))
         Assert.Equal(HttpStatusCode.BadRequest, Post("/api/taxi", "null").Status)

@@ -11,7 +11,7 @@
 ' scenario seconds since the connection, datum names as the program writes them, values in the units it
 ' asks for, null where a row has no keyframe of a datum. Numbers run linearly to the datum's next
 ' keyframe, true/false and text step, the first and last keyframes hold, a datum never given reads 0 or "".
-'   "version": 12           dwApplicationVersionMajor of the open reply (12 MSFS2024, 1 MSFS2020)
+'   "version": 12           dwApplicationVersionMajor of the open reply (12 MSFS2024, 11 MSFS2020)
 '   "speed": 1              scenario seconds per real second
 '   "user": [table, …]      the user aircraft; "FRAME RATE" feeds the "Frame" event (ten a second).
 '                           SetDataOnSimObject overrides a datum until its next keyframe.
