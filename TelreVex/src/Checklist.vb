@@ -219,13 +219,13 @@ Public Class Checklist
 
             Dim lstrAircraftType As String
 
-            ' This mapping ignores gstrAircraftVersion, unlike GetChecklistAudioAircraftName. Keep
-            ' the two in step when adding providers. A Nothing provider throws here and ends up in
-            ' the log.
+            ' GalbeRia and PMDG take their aircraft from GetChecklistAudioAircraftName, so the list
+            ' and the audio agree. Keep the two in step when adding providers. A Nothing provider
+            ' throws here and ends up in the log.
             Select Case gstrAircraftProvider.Trim().ToUpperInvariant()
 
                 Case "GALBERIA", "PMDG"
-                    lstrAircraftType = "Boeing - 737-800"
+                    lstrAircraftType = GetChecklistAudioAircraftName()
 
                 Case "INIBUILDS"
                     lstrAircraftType = "Airbus - A320neo"

@@ -122,8 +122,8 @@ Public Class SimBriefClient
                     ' The unformatted seconds are kept here alongside the HH:mm text.
                     gdblFlightTime = lintFlightTimeSeconds
                     Dim unixTime As Long = Long.Parse(xmlDoc.SelectSingleNode("//times/est_on")?.InnerText)
-                    ' The arrival time is computed with the origin timezone value.
-                    Dim timeZone As Integer = Integer.Parse(xmlDoc.SelectSingleNode("//times/orig_timezone")?.InnerText)
+                    ' The arrival time is computed with the destination timezone value.
+                    Dim timeZone As Integer = Integer.Parse(xmlDoc.SelectSingleNode("//times/dest_timezone")?.InnerText)
                     Dim convertedTime As DateTime = UnixTimeToDateTime(unixTime, timeZone)
                     Plan.ArrivalTime = convertedTime.ToString("HH:mm")
 

@@ -43,6 +43,7 @@ Partial Public Class frmMain
         ' Captain IDs 5 to 9 map onto list entries 0 to 4. For example, CaptainVoice = 7 selects
         ' "Male 3".
         cmbCaptainKIVoice.SelectedIndex = lintCaptainVoice - 5
+        fintCaptainSpeakerID = lintCaptainVoice
 
 
     End Sub

@@ -374,10 +374,10 @@ Partial Public Class frmMain
             ' 2. Final approach vertical speed
             ' -------------------------------------------------
             fdblSettings_VSpeed_Final = CType(Config("Settings_VSpeed_Final"), Single)
-            ' A stored 0 counts as unset and becomes -800 ft/min.
+            ' A stored 0 counts as unset and becomes -700 ft/min.
             If fdblSettings_VSpeed_Final = 0 Then
-                fdblSettings_VSpeed_Final = -800
-                txtSetting_VSpeed_Final.Text = "-800"
+                fdblSettings_VSpeed_Final = -700
+                txtSetting_VSpeed_Final.Text = "-700"
             Else
                 fdblSettings_VSpeed_Final = CType(Config("Settings_VSpeed_Final"), Single)
                 txtSetting_VSpeed_Final.Text = CStr(fdblSettings_VSpeed_Final)
@@ -401,10 +401,10 @@ Partial Public Class frmMain
             fstrBATCRenderer = Config("BATCRenderer")
 
             ' The saved renderer must match one of the five items above exactly. Anything
-            ' else, including an empty value, is replaced.
+            ' else, including an empty value, is replaced with "Automatic".
             If String.IsNullOrWhiteSpace(fstrBATCRenderer) OrElse
                Not cmbBATCRenderer.Items.Contains(fstrBATCRenderer) Then
-                fstrBATCRenderer = "Automatic (Default)"
+                fstrBATCRenderer = "Automatic"
             End If
 
             cmbBATCRenderer.SelectedItem = fstrBATCRenderer

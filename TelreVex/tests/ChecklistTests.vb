@@ -157,6 +157,17 @@ Public Class ChecklistTests
                  Assert.Equal(12, f.lstCheckList.Items.Count)
                  Assert.Equal("Before Start", f.lstCheckList.SelectedItem)
                  Assert.Equal(3, f.lstCheckPhrase.Items.Count)
+
+                 ' The GalbeRia A320 gets the Airbus lists, as its checklist audio does.
+                 Dim lstrVersion = gstrAircraftVersion
+                 gstrAircraftVersion = "GalbeRiaA320"
+                 Try
+                     Click(f.cmdXMLLoad)
+                     Assert.StartsWith("Windows and Doors", CStr(f.lstCheckPhrase.Items(2)))
+                 Finally
+                     gstrAircraftVersion = lstrVersion
+                     Click(f.cmdXMLLoad)
+                 End Try
              End Sub)
     End Sub
 

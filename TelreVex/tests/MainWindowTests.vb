@@ -124,7 +124,7 @@ Public Class MainWindowTests
                  End Sub)
             Assert.Equal("Settings", PressAndRead(lfrmMain.cmdSaveSettings_Settings, Function(f) f.Text))
             lobjSaved = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(lstrFile))
-            Assert.Equal({"-1500", "-800"}, {CStr(lobjSaved("Settings_VSpeed_Descent")), CStr(lobjSaved("Settings_VSpeed_Final"))})
+            Assert.Equal({"-1500", "-700"}, {CStr(lobjSaved("Settings_VSpeed_Descent")), CStr(lobjSaved("Settings_VSpeed_Final"))})
         Finally
             OnUi(Sub()
                      File.WriteAllText(lstrFile, lstrBefore)

@@ -60,9 +60,11 @@ Public Class ServiceTests
                      Assert.Equal("AUA 112", Shown(lfrmMain, "lblSimBriefFlight"))
                      Assert.Equal("Austrian Airlines", Shown(lfrmMain, "lblSimBriefAirline"))
                      Assert.Equal("EDDM", Shown(lfrmMain, "lblSimBriefOrigin"))
-                     Assert.Equal("LOWW", Shown(lfrmMain, "lblSimBriefDestination"))
+                     Assert.Equal("EGLL", Shown(lfrmMain, "lblSimBriefDestination"))
                      Assert.Equal("27000", Shown(lfrmMain, "lblSimBriefCruiseAltitude"))
-                     Assert.Equal("00:50", Shown(lfrmMain, "lblSimBriefFlightTime"))
+                     Assert.Equal("01:30", Shown(lfrmMain, "lblSimBriefFlightTime"))
+                     ' Landing at 14:00 UTC, shown on London's clock.
+                     Assert.Equal("14:00", Shown(lfrmMain, "lblSimBriefArrivalTime"))
                      Assert.Contains(Shown(lfrmMain, "lblSimBriefDestinationName"), lfrmMain.txtCaptainWelcome.Text)
                  End Sub)
             Assert.NotEqual("", CabinCrewManager.CabinName)

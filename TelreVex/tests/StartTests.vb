@@ -7,11 +7,17 @@ Public Class StartTests
 
     <Fact>
     Public Sub StartBehindGate_ReachesReady()
+        ' Saved: captain voice 7, no BeyondATC renderer, no final approach rate.
+        EnsureStarted()
+        WriteSettings(New Dictionary(Of String, String) From {{"CaptainVoice", "7"}, {"BATCRenderer", ""}, {"Settings_VSpeed_Final", "0"}})
         Dim lfrmMain = StartedMainForm()
         Dim lstrStatus = OnUi(Function() Task.FromResult(lfrmMain.ToolStripStatusLabel.Text))
         Assert.Equal("Ready...", lstrStatus)
         Dim lstrLog = LogText()
         Assert.Contains("FlightPlan successfully loaded: DLH 100", lstrLog)
+
+        Assert.Equal(7, GetType(frmMain).GetField("fintCaptainSpeakerID", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(lfrmMain))
+        Assert.Equal({"Automatic", "-700"}, OnUi(Function() Task.FromResult({CStr(lfrmMain.cmbBATCRenderer.SelectedItem), lfrmMain.txtSetting_VSpeed_Final.Text})))
     End Sub
 
 End Class
