@@ -266,11 +266,12 @@ Public Class SimTests
             Assert.Equal("OFF/OFF", lobjPmdg.Last())
 
             ' iniBuilds: switch position 0 is on, here from the start. The flight outlasts a stalled
-            ' UI thread on a slow machine, so the first reading is seen before the quit.
+            ' UI thread on a slow machine, so the first reading is seen before the quit, and ends
+            ' before the take-off roll.
             Dim lobjIni As New List(Of String)
             gstrAircraftProvider = "iniBuilds"
             OnUi(Sub() Invoke(lfrmMain, "InitializeAircraftProvider"))
-            Fly(lfrmMain, 1, 10, Sub() lobjIni.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
+            Fly(lfrmMain, 1, 7.5, Sub() lobjIni.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
             Assert.Equal("ON/ON", lobjIni.Last())
         Finally
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", lstrConfigHome)
