@@ -219,16 +219,12 @@ Public Class Checklist
 
             Dim lstrAircraftType As String
 
-            ' GalbeRia and PMDG take their aircraft from GetChecklistAudioAircraftName, so the list
-            ' and the audio agree. Keep the two in step when adding providers. A Nothing provider
-            ' throws here and ends up in the log.
+            ' The known providers take their aircraft from GetChecklistAudioAircraftName, so the
+            ' list and the audio agree. A Nothing provider throws here and ends up in the log.
             Select Case gstrAircraftProvider.Trim().ToUpperInvariant()
 
-                Case "GALBERIA", "PMDG"
+                Case "GALBERIA", "PMDG", "INIBUILDS"
                     lstrAircraftType = GetChecklistAudioAircraftName()
-
-                Case "INIBUILDS"
-                    lstrAircraftType = "Airbus - A320neo"
 
                 Case Else
 
