@@ -257,21 +257,22 @@ Public Class SimTests
             File.WriteAllText(lstrIni, "[SDK]" & vbLf & "EnableDataBroadcast=1 ; on" & vbLf)
             Assert.True(OnUi(Function() Task.FromResult(CBool(Invoke(lfrmMain, "CheckPMDGDataBroadcast")))))
 
-            ' Belts selector 2 and no-smoking 1 switch the signs on, 0 switches them off again.
+            ' Belts selector 2 and no-smoking 1 switch the signs on, 0 switches them off again. Both
+            ' flights run at a quarter of real time, so a stalled UI thread on a slow machine still
+            ' registers the requests and shows each reading before the next one or the quit.
             Dim lobjPmdg As New List(Of String)
             gstrAircraftProvider = "PMDG"
             OnUi(Sub() Invoke(lfrmMain, "InitializeAircraftProvider"))
-            Fly(lfrmMain, 1, 5, Sub() lobjPmdg.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
+            Fly(lfrmMain, 0.25, 5, Sub() lobjPmdg.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
             Assert.Contains("ON/ON", lobjPmdg)
             Assert.Equal("OFF/OFF", lobjPmdg.Last())
 
-            ' iniBuilds: switch position 0 is on, here from the start. The flight outlasts a stalled
-            ' UI thread on a slow machine, so the first reading is seen before the quit, and ends
-            ' before the take-off roll.
+            ' iniBuilds: switch position 0 is on, here from the start. The flight ends before the
+            ' take-off roll.
             Dim lobjIni As New List(Of String)
             gstrAircraftProvider = "iniBuilds"
             OnUi(Sub() Invoke(lfrmMain, "InitializeAircraftProvider"))
-            Fly(lfrmMain, 1, 7.5, Sub() lobjIni.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
+            Fly(lfrmMain, 0.25, 7.5, Sub() lobjIni.Add(UiText(lfrmMain, "lblSeatbeltSign") & "/" & UiText(lfrmMain, "lblSmokingSign")))
             Assert.Equal("ON/ON", lobjIni.Last())
         Finally
             Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", lstrConfigHome)
