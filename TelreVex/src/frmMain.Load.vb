@@ -581,13 +581,15 @@ Partial Public Class frmMain
             'Populate combobox...
             cmbAircraftProvider.Items.Clear()
             ' Clear drops the current selection, so the provider is selected again after the
-            ' list is refilled.
+            ' list is refilled. That selection resets the version list to its first entry, so the
+            ' version is selected again after it.
             cmbAircraftProvider.Items.AddRange(New Object() {
                 "GalbeRia",
                 "PMDG", 'in development
                 "iniBuilds"
             })
             cmbAircraftProvider.SelectedItem = gstrAircraftProvider
+            cmbGalbeRiaVersion.SelectedItem = gstrAircraftVersion
 
             'Cabin Announcement Checkbox dev mode only activated..Cabin Announcement..
             Dim cstrCabinAnnouncement As String = Config("CabinAnnouncement")
