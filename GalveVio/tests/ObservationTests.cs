@@ -47,4 +47,12 @@ public class ObservationTests
         Assert.Equal(1020, observation.Altimeter.Millibar);
         Assert.Equal(Condition.DescriptorEnum.Patches, observation.Conditions.Single().Descriptor);
     }
+
+    [Fact]
+    public void Freezing_rain_is_embedded_in_the_lowest_layer_as_freezing_rain()
+    {
+        var layer = new Observation("EDDF 121250Z 25012KT 4000 -FZRA OVC008 M01/M02 Q1015", false).SkyConditions[0];
+        Assert.Equal(SkyCondition.PrecipitationTypeEnum.Freezing_Rain, layer.PrecipitationType);
+        Assert.Equal(Condition.DescriptorEnum.Freezing, layer.GetCondition().Descriptor);
+    }
 }

@@ -358,7 +358,9 @@ namespace GalveVio.Weather
                 case GalveVio.Weather.Condition.ConditionEnum.Drizzle:
                 case GalveVio.Weather.Condition.ConditionEnum.Rain:
                 case GalveVio.Weather.Condition.ConditionEnum.Spray:
-                    PrecipitationType = PrecipitationTypeEnum.Rain;
+                    PrecipitationType = condition.Descriptor == GalveVio.Weather.Condition.DescriptorEnum.Freezing
+                        ? PrecipitationTypeEnum.Freezing_Rain
+                        : PrecipitationTypeEnum.Rain;
                     break;
                 case GalveVio.Weather.Condition.ConditionEnum.Snow:
                 case GalveVio.Weather.Condition.ConditionEnum.Snow_Grains:
@@ -622,8 +624,8 @@ namespace GalveVio.Weather
                     cond.ConditionInfo = GalveVio.Weather.Condition.ConditionEnum.Snow;
                     break;
                 case PrecipitationTypeEnum.Freezing_Rain:
-                    // Freezing rain becomes Rain with the Freezing descriptor. Embed maps Rain
-                    // back to plain Rain, so freezing is lost on round-trip.
+                    // Freezing rain becomes Rain with the Freezing descriptor. Embed maps that
+                    // back to Freezing_Rain.
                     cond.ConditionInfo = GalveVio.Weather.Condition.ConditionEnum.Rain;
                     cond.Descriptor = GalveVio.Weather.Condition.DescriptorEnum.Freezing;
                     break;
