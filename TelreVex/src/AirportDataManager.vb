@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Http
+Imports System.Text.RegularExpressions
 Imports Newtonsoft.Json
 
 ''' <summary>
@@ -24,10 +25,9 @@ Public Class AirportDataManager
         ' The code is used as an exact tag value, as the file name and as a property, so its case
         ' and surrounding blanks are normalised: " abcd " becomes "ABCD". A null code throws here,
         ' before the Try, so the caller gets the exception instead of False.
-        lstrAirportIcao = lstrAirportIcao.ToUpper().Trim()
-        ' The folder is resolved from the executable's directory on every call, not from the path
-        ' given to the constructor.
-        Dim lstrWebRootPathForUpdate As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "webroot")
+        lstrAirportIcao = lstrAirportIcao.ToUpperInvariant().Trim()
+        ' The folder is the path given to the constructor.
+        Dim lstrWebRootPathForUpdate As String = Me._webRootPath
         Dim lstrFilePath As String = Path.Combine(lstrWebRootPathForUpdate, $"{lstrAirportIcao}.geojson")
 
         ' This is a process-wide static setting, not scoped to the client created below.
@@ -98,15 +98,13 @@ $"nwr[""icao""=""{lstrAirportIcao}""]->.airport;" &
                         response = Await client.PostAsync(lstrServer, stringContent)
 
                         If response.IsSuccessStatusCode Then
-                            ' A 2xx reply containing "elements": [] or "elements":[] counts as
-                            ' empty, and the next server is tried. Only those two exact spellings
-                            ' are recognised. An empty array written with other whitespace is
-                            ' accepted here and yields a file with no features.
+                            ' A 2xx reply whose "elements" array is empty, with any whitespace
+                            ' around the colon or between the brackets, counts as empty, and the
+                            ' next server is tried.
                             Dim lstrData As String = Await response.Content.ReadAsStringAsync()
                             ' Sadece doluysa ve elements 0 deÄŸilse baÅŸarÄ±lÄ± say
                             If Not String.IsNullOrEmpty(lstrData) AndAlso
-                               Not lstrData.Contains("""elements"": []") AndAlso
-                               Not lstrData.Contains("""elements"":[]") Then
+                               Not Regex.IsMatch(lstrData, """elements""\s*:\s*\[\s*\]") Then
                                 lstrSuccessfulData = lstrData
                                 lblnSuccess = True
                                 WriteLog($"[OSM-SUCCESS] Successfully received data from: {lstrServer}")
@@ -248,8 +246,8 @@ $"nwr[""icao""=""{lstrAirportIcao}""]->.airport;" &
         ' This method uses the same query, headers, server loop and conversion as
         ' UpdateAirportGeoJson, and a change to one does not reach the other. Its failure log also
         ' reads "UpdateAirportGeoJson", so log lines do not tell the two apart.
-        lstrAirportIcao = lstrAirportIcao.ToUpper().Trim()
-        Dim lstrWebRootPathForUpdate As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "webroot")
+        lstrAirportIcao = lstrAirportIcao.ToUpperInvariant().Trim()
+        Dim lstrWebRootPathForUpdate As String = Me._webRootPath
         Dim lstrFilePath As String = Path.Combine(lstrWebRootPathForUpdate, $"{lstrAirportIcao}.geojson")
 
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls13
@@ -300,8 +298,7 @@ $"nwr[""icao""=""{lstrAirportIcao}""]->.airport;" &
                             Dim lstrData As String = Await response.Content.ReadAsStringAsync()
                             ' Sadece doluysa ve elements 0 deÄŸilse baÅŸarÄ±lÄ± say
                             If Not String.IsNullOrEmpty(lstrData) AndAlso
-                               Not lstrData.Contains("""elements"": []") AndAlso
-                               Not lstrData.Contains("""elements"":[]") Then
+                               Not Regex.IsMatch(lstrData, """elements""\s*:\s*\[\s*\]") Then
                                 lstrSuccessfulData = lstrData
                                 lblnSuccess = True
                                 WriteLog($"[OSM-SUCCESS] Successfully received data from: {lstrServer}")
@@ -409,8 +406,8 @@ $"nwr[""icao""=""{lstrAirportIcao}""]->.airport;" &
     Public Async Function UpdateAirportGeoJson_V1(lstrAirportIcao As String) As Task(Of Boolean)
         ' This method keeps features inside the airport's outline rather than within a 6 km
         ' radius. It also accepts any 2xx reply without checking for an empty element list.
-        lstrAirportIcao = lstrAirportIcao.ToUpper().Trim()
-        Dim lstrWebRootPathForUpdate As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "webroot")
+        lstrAirportIcao = lstrAirportIcao.ToUpperInvariant().Trim()
+        Dim lstrWebRootPathForUpdate As String = Me._webRootPath
         Dim lstrFilePath As String = Path.Combine(lstrWebRootPathForUpdate, $"{lstrAirportIcao}.geojson")
 
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls13

@@ -76,7 +76,7 @@ Public Class AirportMapLoader
     ''' <returns>True if the file exists and contains a valid ICAO node; otherwise, False.</returns>
     Public Shared Function IsAirportGeoJsonValid(lstrAirportIcao As String, lstrWebRoot As String) As Boolean
         ' The file name is upper-cased, and a Nothing ICAO throws here, outside the Try.
-        Dim lstrFilePath = Path.Combine(lstrWebRoot, $"{lstrAirportIcao.ToUpper()}.geojson")
+        Dim lstrFilePath = Path.Combine(lstrWebRoot, $"{lstrAirportIcao.ToUpperInvariant()}.geojson")
 
         ' 如果文件不存在，视为无效
         If Not File.Exists(lstrFilePath) Then

@@ -1509,7 +1509,7 @@ Public Class FlightLogicProcessor
     ''' </summary>
     Public Function MatchGateWithGeoJson(lstrSearchGate As String, lstrIcao As String) As String
         Try
-            Dim geoJsonPath As String = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "webroot", lstrIcao.ToUpper() & ".geojson")
+            Dim geoJsonPath As String = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "webroot", lstrIcao.ToUpperInvariant() & ".geojson")
             If Not System.IO.File.Exists(geoJsonPath) Then Return lstrSearchGate
 
             ' 1. LESEN UND PARSEN

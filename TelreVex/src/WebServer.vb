@@ -466,7 +466,7 @@ Public Class WebServer
 
     Public Sub SendAirportGeoJsonFromFile(context As HttpListenerContext, webRoot As String, lstrICAO As String)
         Dim response = context.Response
-        Dim lstrPath = IO.Path.Combine(webRoot, $"{lstrICAO.ToUpper()}.geojson")
+        Dim lstrPath = IO.Path.Combine(webRoot, $"{lstrICAO.ToUpperInvariant()}.geojson")
 
         If Not IsPathInsideFolder(webRoot, lstrPath) OrElse Not IO.File.Exists(lstrPath) Then
             response.StatusCode = 404

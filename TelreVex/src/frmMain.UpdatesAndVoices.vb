@@ -89,7 +89,7 @@ Partial Public Class frmMain
             ' "LSZH.geojson".
             Dim baseFolder = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "webroot")
 
-            Dim airportFileName = lstrICAO.ToUpper() & ".geojson"
+            Dim airportFileName = lstrICAO.ToUpperInvariant() & ".geojson"
             Dim airportFilePath = System.IO.Path.Combine(baseFolder, airportFileName)
 
             ' The file is downloaded only when it is missing. An existing file is never refreshed

@@ -1062,7 +1062,7 @@ Module modFunction
         For Each lstrRawICAO In lstrIcaos
             ' Neither ICAO may be Nothing, since Trim would throw. Empty values and the "---"
             ' placeholder are skipped.
-            Dim lstrICAO As String = lstrRawICAO.Trim().ToUpper()
+            Dim lstrICAO As String = lstrRawICAO.Trim().ToUpperInvariant()
 
             If lstrICAO = "" OrElse lstrICAO = "---" Then Continue For
 
@@ -1115,7 +1115,7 @@ Module modFunction
         Dim lstrIcaos As String() = New String() {lstrDepICAO, lstrArrICAO}
 
         For Each lstrRawICAO In lstrIcaos
-            Dim lstrICAO As String = lstrRawICAO.Trim().ToUpper()
+            Dim lstrICAO As String = lstrRawICAO.Trim().ToUpperInvariant()
 
             If lstrICAO = "" OrElse lstrICAO = "---" Then Continue For
 

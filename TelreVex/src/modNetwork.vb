@@ -178,7 +178,7 @@ Public Module modNetwork
             "(   nwr[""aeroway""~""^(gate|parking_position|stand)$""](area.a);   way[""aeroway""~""^(taxiway|taxilane|runway|apron)$""](area.a);   way[""aeroway""=""hold_short""](area.a); ); out geom;"
 
         Try
-            If Not IsInsideFolder(lstrWebRootPath, Path.Combine(lstrWebRootPath, lstrAirportIcao.ToUpper() & ".geojson")) Then
+            If Not IsInsideFolder(lstrWebRootPath, Path.Combine(lstrWebRootPath, lstrAirportIcao.ToUpperInvariant() & ".geojson")) Then
                 modFunction.WriteLog("Error in UpdateAirportGeoJson: invalid airport code.")
                 Return Nothing
             End If
@@ -212,7 +212,7 @@ Public Module modNetwork
                             ' Copies the tags so the source element stays unchanged. The icao
                             ' value overwrites any icao tag the element already had.
                             Dim enhancedTags As New Dictionary(Of String, String)(If(element.tags, New Dictionary(Of String, String)()))
-                            enhancedTags("icao") = lstrAirportIcao.ToUpper()
+                            enhancedTags("icao") = lstrAirportIcao.ToUpperInvariant()
 
                             If enhancedTags.ContainsKey("aeroway") Then
                                 ' Convert gates and parking positions to points at center
@@ -244,24 +244,24 @@ Public Module modNetwork
                                 Dim holdShortFeatures As List(Of Feature) = GenerateHoldShorts(element)
                                 For Each holdShort In holdShortFeatures
                                     If holdShort.properties Is Nothing Then holdShort.properties = New Dictionary(Of String, String)()
-                                    holdShort.properties("icao") = lstrAirportIcao.ToUpper()
+                                    holdShort.properties("icao") = lstrAirportIcao.ToUpperInvariant()
                                     geoJsonFeatures.features.Add(holdShort)
                                 Next
                             End If
                         ElseIf element.type = "node" Then
 
                             Dim enhancedNodeTags As New Dictionary(Of String, String)(If(element.tags, New Dictionary(Of String, String)()))
-                            enhancedNodeTags("icao") = lstrAirportIcao.ToUpper()
+                            enhancedNodeTags("icao") = lstrAirportIcao.ToUpperInvariant()
 
                             geoJsonFeatures.features.Add(New Feature With {.type = "Feature", .properties = enhancedNodeTags, .geometry = New Geometry With {.type = "Point", .coordinates = New Double() {element.lon, element.lat}}})
                         End If
                     Next
 
                     Dim geoJsonString As String = JsonConvert.SerializeObject(geoJsonFeatures, Formatting.Indented)
-                    Dim filePath As String = Path.Combine(lstrWebRootPath, lstrAirportIcao.ToUpper() & ".geojson")
+                    Dim filePath As String = Path.Combine(lstrWebRootPath, lstrAirportIcao.ToUpperInvariant() & ".geojson")
                     File.WriteAllText(filePath, geoJsonString, System.Text.Encoding.UTF8)
 
-                    Await modFunction.WriteLogAsync(lstrAirportIcao.ToUpper() & ".geojson was created successfully!")
+                    Await modFunction.WriteLogAsync(lstrAirportIcao.ToUpperInvariant() & ".geojson was created successfully!")
                 End If
             End If
         Catch ex As TaskCanceledException
