@@ -98,7 +98,8 @@ Public NotInheritable Class AirportDatabase
                     Dim lat, lon As Double
                     ' Invariant culture keeps "47.5" parsing as 47.5 on systems that use a comma
                     ' as the decimal separator.
-                    If Double.TryParse(fields(6), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, lat) AndAlso
+                    If fields.Length >= 8 AndAlso
+                       Double.TryParse(fields(6), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, lat) AndAlso
                        Double.TryParse(fields(7), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, lon) Then
                         If Not String.IsNullOrEmpty(code) Then
                             AirportCoordinates(code) = New LatLon With {.Latitude = lat, .Longitude = lon}
