@@ -117,9 +117,11 @@ Public Class AudioService
                 End If
 
                 If looped.WaveFormat.Channels <> targetFormat.Channels Then
-                    ' Convert mono to stereo if needed
+                    ' Convert mono to stereo or stereo to mono if needed
                     If looped.WaveFormat.Channels = 1 AndAlso targetFormat.Channels = 2 Then
                         looped = New MonoToStereoSampleProvider(looped)
+                    ElseIf looped.WaveFormat.Channels = 2 AndAlso targetFormat.Channels = 1 Then
+                        looped = New StereoToMonoSampleProvider(looped)
                     End If
                 End If
                 mixerInputs.Add(looped)
@@ -194,10 +196,12 @@ Public Class AudioService
                     backgroundProvider = New WdlResamplingSampleProvider(backgroundProvider, oggFormat.SampleRate)
                 End If
 
-                ' Fix channel mismatch (mono to stereo)
+                ' Fix channel mismatch (mono to stereo, stereo to mono)
                 If backgroundProvider.WaveFormat.Channels <> oggFormat.Channels Then
                     If backgroundProvider.WaveFormat.Channels = 1 AndAlso oggFormat.Channels = 2 Then
                         backgroundProvider = New MonoToStereoSampleProvider(backgroundProvider)
+                    ElseIf backgroundProvider.WaveFormat.Channels = 2 AndAlso oggFormat.Channels = 1 Then
+                        backgroundProvider = New StereoToMonoSampleProvider(backgroundProvider)
                     End If
                 End If
 
