@@ -176,6 +176,8 @@ Public Class BeyondATCTaxiInstructionParser
                 Dim lobjMatch As Match = lobjVia(lobjVia.Count - 1)
 
                 Dim lstrTaxiwayPart As String = lstrATCText.Substring(lobjMatch.Index + lobjMatch.Length).Trim
+                ' Nur den Satz mit der Taxiway-Liste verwenden (Frequenzen wie 123.150 bleiben unberührt).
+                lstrTaxiwayPart = Regex.Replace(lstrTaxiwayPart, "\.\s.*$", "", RegexOptions.Singleline)
 
                 ' "hold short of runway ..." und "cross runway ..." bereinigen z.B
                 ' von Taxi to holding point D8 via Delta, Hotel, Lima and Lima, and cross runway 21L. Contact ... on 123.150 ...
@@ -363,6 +365,7 @@ Public Class BeyondATCTaxiInstructionParser
 
             Dim taxiwayPart =
                 atcText.Substring(lastMatch.Index + lastMatch.Length).Trim
+            taxiwayPart = Regex.Replace(taxiwayPart, "\.\s.*$", "", RegexOptions.Singleline)
 
             For Each raw In taxiwayPart.Split(","c)
 

@@ -343,7 +343,7 @@ Partial Public Class frmMain
 
             Dim lmatVia As Match = Regex.Match(
             lstrText,
-            "\bvia\s+((?:(?!\bcross\s+runway\b).)+?)(?=,\s*hold\s+short\s+of\s+runway\b|,\s*[A-Za-z]+\s+\d+\s*$|$)",
+            "\bvia\s+((?:(?!\bcross\s+runway\b).)+?)(?=,\s*hold\s+short\s+of\s+runway\b|,\s*[A-Za-z]+\s+\d+\s*$|\.\s|$)",
             RegexOptions.IgnoreCase)
 
             If lmatVia.Success Then
@@ -511,7 +511,7 @@ Partial Public Class frmMain
 
                 Dim lmatVia As Match = Regex.Match(
                 lstrText,
-                "\bvia\s+((?:(?!\bcross\s+runway\b).)+?)(?=,\s*hold\s+short\s+of\s+runway\b|,\s*[A-Za-z]+\s+\d+\s*$|$)",
+                "\bvia\s+((?:(?!\bcross\s+runway\b).)+?)(?=,\s*hold\s+short\s+of\s+runway\b|,\s*[A-Za-z]+\s+\d+\s*$|\.\s|$)",
                 RegexOptions.IgnoreCase)
 
                 If lmatVia.Success Then
