@@ -34,11 +34,15 @@ Public Class GSXBridge
 
         _server.Start(Sub(socket)
                           socket.OnOpen = Sub()
-                                              _clients.Add(socket)
+                                              SyncLock _clients
+                                                  _clients.Add(socket)
+                                              End SyncLock
                                               GSXBridge.WriteGSXLog("[GSX] Browser connected: " & socket.ConnectionInfo.ClientIpAddress)
                                           End Sub
                           socket.OnClose = Sub()
-                                               _clients.Remove(socket)
+                                               SyncLock _clients
+                                                   _clients.Remove(socket)
+                                               End SyncLock
                                                GSXBridge.WriteGSXLog("[GSX] Browser separated.")
                                            End Sub
                           socket.OnMessage = Sub(message) GSXBridge.HandleIncomingMessage(message)
@@ -56,7 +60,11 @@ Public Class GSXBridge
             ' Vereinfachte Erstellung des Anonymous Objects durch Typinferenz (DataPayload)
             Dim msg = JsonConvert.SerializeObject(New With {.type = type, .payload = content, .timestamp = DateTime.Now.ToString("HH:mm:ss")})
             ' ToList() erstellt eine Kopie, sodass die Liste bei einem Verbindungsabbruch im UI-Thread sicher verändert werden kann.
-            For Each socket In _clients.ToList()
+            Dim lstClients As List(Of IWebSocketConnection)
+            SyncLock _clients
+                lstClients = _clients.ToList()
+            End SyncLock
+            For Each socket In lstClients
                 If socket.IsAvailable Then socket.Send(msg)
             Next
         Catch ex As Exception
@@ -229,10 +237,12 @@ Public Class GSXBridge
     ''' </summary>
     Public Shared Sub StopServer()
         Try
-            For Each socket In _clients.ToList()
-                socket.Close()
-            Next
-            _clients.Clear()
+            SyncLock _clients
+                For Each socket In _clients.ToList()
+                    socket.Close()
+                Next
+                _clients.Clear()
+            End SyncLock
             If _server IsNot Nothing Then
                 _server.Dispose()
                 _server = Nothing
