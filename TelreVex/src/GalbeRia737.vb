@@ -241,7 +241,7 @@ Public Class GalbeRia737
     Public Sub CheckFtdiLatency_V1(lstrPortName As String)
         Try
             Const basePath As String = "SYSTEM\CurrentControlSet\Enum\FTDIBUS"
-            Dim baseKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(basePath)
+            Using baseKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(basePath)
 
             If baseKey Is Nothing Then
                 WriteLog("FTDI-Treiber nicht in der Registry gefunden.")
@@ -249,9 +249,9 @@ Public Class GalbeRia737
             End If
 
             For Each deviceKey In baseKey.GetSubKeyNames()
-                Dim deviceSubKey = baseKey.OpenSubKey(deviceKey)
+                Using deviceSubKey = baseKey.OpenSubKey(deviceKey)
                 For Each instanceName In deviceSubKey.GetSubKeyNames()
-                    Dim instanceKey = deviceSubKey.OpenSubKey(instanceName & "\Device Parameters")
+                    Using instanceKey = deviceSubKey.OpenSubKey(instanceName & "\Device Parameters")
                     If instanceKey IsNot Nothing Then
                         Dim portName = instanceKey.GetValue("PortName")
                         If portName IsNot Nothing AndAlso portName.ToString() = lstrPortName Then
@@ -269,8 +269,11 @@ Public Class GalbeRia737
                             End If
                         End If
                     End If
+                    End Using
                 Next
+                End Using
             Next
+            End Using
         Catch ex As Exception
             WriteLog("Fehler beim Prüfen der Registry-Latency: " & ex.Message)
         End Try
