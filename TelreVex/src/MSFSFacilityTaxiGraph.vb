@@ -59,6 +59,8 @@ Public Class MSFSFacilityTaxiGraph
 
                 If larrEdge.FromNode Is Nothing OrElse larrEdge.ToNode Is Nothing Then Continue For
 
+                If Not larrAllowed.Contains(If(larrEdge.Taxiway, "")) Then Continue For
+
                 ' relativ position till runway center
                 Dim dx1 As Double = larrEdge.FromNode.BiasX - runwayX
                 ' alongStart and alongEnd are each endpoint's signed offset across the runway, the
