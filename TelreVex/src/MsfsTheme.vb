@@ -415,7 +415,7 @@ Public NotInheritable Class MsfsTheme
     Private Shared Sub StyleCheckBox(checkBox As CheckBox)
         checkBox.Font = FontNormal
         checkBox.BackColor = Color.Transparent
-        checkBox.ForeColor = Color.Black
+        checkBox.ForeColor = TextPrimary
         checkBox.FlatStyle = FlatStyle.Flat
         checkBox.FlatAppearance.BorderColor = Border
         checkBox.FlatAppearance.CheckedBackColor = Accent
