@@ -414,8 +414,8 @@ Public Class PilotPAEngine
         ' PlaySound returns before playback starts. Any failure while opening or starting the file
         ' is only written to the console and never reaches the caller.
         Task.Run(Sub()
-                     Dim reader As AudioFileReader
-                     Dim player As WaveOutEvent
+                     Dim reader As AudioFileReader = Nothing
+                     Dim player As WaveOutEvent = Nothing
 
                      Try
                          reader = New AudioFileReader(path)
@@ -424,21 +424,32 @@ Public Class PilotPAEngine
                          player = New WaveOutEvent()
                          player.Init(reader)
 
-                         player.Play()
-
                          ' The list holds each running player until this handler removes it. The
                          ' handler also disposes the player and its reader, so neither may be
                          ' touched once playback has stopped.
                          AddHandler player.PlaybackStopped, Sub(sender, args)
+                                                                SyncLock ActivePlayers
+                                                                    ActivePlayers.Remove(player)
+                                                                End SyncLock
                                                                 player.Dispose()
                                                                 reader.Dispose()
-                                                                ActivePlayers.Remove(player)
                                                             End Sub
 
-                         ActivePlayers.Add(player)
+                         SyncLock ActivePlayers
+                             ActivePlayers.Add(player)
+                         End SyncLock
+
+                         player.Play()
 
                      Catch ex As Exception
                          Console.WriteLine("Audio-Fehler " & ex.Message.ToString)
+                         If player IsNot Nothing Then
+                             SyncLock ActivePlayers
+                                 ActivePlayers.Remove(player)
+                             End SyncLock
+                             player.Dispose()
+                         End If
+                         If reader IsNot Nothing Then reader.Dispose()
 
                      End Try
                  End Sub)
