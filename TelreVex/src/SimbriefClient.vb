@@ -150,6 +150,7 @@ Public Class SimBriefClient
 
                     ' Lade alle Wegpunkte
                     Dim waypoints As XmlNodeList = xmlDoc.SelectNodes("/OFP/navlog/fix")
+                    Plan.Route = New List(Of Waypoint)
                     ' A fix without a type, ident or position child throws here and fails the
                     ' whole load.
                     For Each waypoint As XmlNode In waypoints
@@ -158,6 +159,7 @@ Public Class SimBriefClient
                             Dim ident = waypoint.SelectSingleNode("ident").InnerText
                             Dim lat = Double.Parse(waypoint.SelectSingleNode("pos_lat").InnerText, CultureInfo.InvariantCulture)
                             Dim lon = Double.Parse(waypoint.SelectSingleNode("pos_long").InnerText, CultureInfo.InvariantCulture)
+                            Plan.Route.Add(New Waypoint With {.Name = ident, .Latitude = lat, .Longitude = lon})
                         End If
                     Next
 
