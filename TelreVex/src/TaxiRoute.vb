@@ -340,9 +340,9 @@ Public Class TaxiRoute
                     Dim latRaw As Integer = br.ReadInt32()
                     Dim lonRaw As Integer = br.ReadInt32()
                     ' Here the raw value is signed and has no offset. For example, a raw value of
-                    ' 2^30 gives a latitude of 45 and a longitude of 180.
+                    ' 2^30 gives a latitude of 45 and a longitude of 90.
                     Dim latitude As Double = latRaw * (180.0 / 4294967296.0)
-                    Dim longitude As Double = lonRaw * (720.0 / 4294967296.0)
+                    Dim longitude As Double = lonRaw * (360.0 / 4294967296.0)
 
                     Return $"Erfolg! Airport {targetIcao} gefunden bei: {longitude:F4}, {latitude:F4}"
                 End Using
@@ -555,7 +555,7 @@ Public Class TaxiRoute
                 While InlineAssignHelper(bytesRead, fs.Read(buffer, 0, bufferSize)) > 0
                     ' Suche im aktuellen Puffer
                     ' Wir suchen nach [0x3C 0x00] gefolgt vom ICAO (4 Bytes) an Offset +12
-                    For i As Integer = 0 To bytesRead - 5
+                    For i As Integer = 0 To bytesRead - 16
                         If buffer(i) = &H3C AndAlso buffer(i + 1) = &H0 Then
                             ' Präziser Vergleich der ICAO-Bytes
                             Dim match As Boolean = True
@@ -569,15 +569,15 @@ Public Class TaxiRoute
                         End If
                     Next
 
-                    ' Puffer verschieben (mit 5 Bytes Überlappung für Sicherheit)
+                    ' Puffer verschieben (mit 15 Bytes Überlappung für Sicherheit)
                     globalOffset += bytesRead
                     If fs.Position >= fs.Length Then Exit While
-                    ' The next read starts 5 bytes early so that a marker split across two chunks
-                    ' is seen again. globalOffset is pulled back by the same 5 bytes so that
+                    ' The next read starts 15 bytes early so that a marker split across two chunks
+                    ' is seen again. globalOffset is pulled back by the same 15 bytes so that
                     ' returned offsets stay absolute.
-                    If fs.Position > 5 Then
-                        fs.Position -= 5
-                        globalOffset -= 5
+                    If fs.Position > 15 Then
+                        fs.Position -= 15
+                        globalOffset -= 15
                     End If
                 End While
             End Using
