@@ -13,15 +13,15 @@ Friend Class TurbulenceDetector
     Private Const MOD_OFF As Double = 1.2
     Private Const SEV_OFF As Double = 2.2
     Public Sub Update(verticalAcceleration As Double)
-        ' Because the sign is dropped, a swing between -1 and +1 shows no spread.
-        Dim currentAccel As Double = Math.Abs(verticalAcceleration)
+        ' The sign is kept, so a swing between -1 and +1 shows a spread of 2.
+        Dim currentAccel As Double = verticalAcceleration
         accelHistory.Add(currentAccel)
         If accelHistory.Count > historySize Then
             accelHistory.RemoveAt(0)
         End If
         ' Until 20 samples have arrived, the level stays as it is.
         If accelHistory.Count < historySize Then Return
-        ' Jitter is the spread of |acceleration| across the window. For example, max 1.4 and min
+        ' Jitter is the spread of acceleration across the window. For example, max 1.4 and min
         ' 0.3 give 1.1, enough to go from None to Light.
         Dim jitter As Double = accelHistory.Max() - accelHistory.Min()
         ' The level moves at most one step per update, so going from None to Severe takes at least
