@@ -47,8 +47,8 @@ Partial Public Class frmMain
         Handles bgWorker_TaxiLanding.DoWork
         Dim worker As BackgroundWorker = CType(sender, BackgroundWorker)
 
-        ' Exceptions from the script are caught here and become Result False, so the completed
-        ' handler reports them as "not completed" rather than through e.Error.
+        ' Cancellation is caught here and becomes e.Cancel. Any other exception is rethrown, so the
+        ' completed handler reports it through e.Error.
         Try
             ' Hier rufen wir die Landung-Phase auf (deine eigentliche Logik)
             e.Result = Set_Play_Script_TaxiLanding(worker, e).GetAwaiter().GetResult()
@@ -60,7 +60,7 @@ Partial Public Class frmMain
             e.Result = False
         Catch ex As Exception
             ' Alle anderen Fehler weiter oben behandeln
-            e.Result = False
+            Throw
         End Try
     End Sub
 
@@ -96,7 +96,7 @@ Partial Public Class frmMain
         Dim worker As BackgroundWorker = CType(sender, BackgroundWorker)
 
         ' Same pattern as the other script workers: cancellation becomes e.Cancel, and every other
-        ' exception becomes Result False.
+        ' exception is rethrown to e.Error.
         Try
             ' Hier rufen wir die Open-Phase auf (deine eigentliche Logik)
             e.Result = Set_Play_Script_DoorsOpen(worker, e).GetAwaiter().GetResult()
@@ -106,7 +106,7 @@ Partial Public Class frmMain
             e.Result = False
         Catch ex As Exception
             ' Alle anderen Fehler weiter oben behandeln
-            e.Result = False
+            Throw
         End Try
     End Sub
 
@@ -139,7 +139,7 @@ Partial Public Class frmMain
         Dim worker As BackgroundWorker = CType(sender, BackgroundWorker)
 
         ' Same pattern as the other script workers: cancellation becomes e.Cancel, and every other
-        ' exception becomes Result False.
+        ' exception is rethrown to e.Error.
         Try
             ' Hier rufen wir die Turbulence-Phase auf (deine eigentliche Logik)
             e.Result = Set_Play_Script_Turbulence(worker, e).GetAwaiter().GetResult()
@@ -149,7 +149,7 @@ Partial Public Class frmMain
             e.Result = False
         Catch ex As Exception
             ' Alle anderen Fehler weiter oben behandeln
-            e.Result = False
+            Throw
         End Try
     End Sub
 

@@ -356,8 +356,8 @@ Partial Public Class frmMain
         Dim worker As System.ComponentModel.BackgroundWorker = CType(sender, System.ComponentModel.BackgroundWorker)
         ' GetAwaiter().GetResult() waits on the worker thread and rethrows the script's own
         ' exception rather than an AggregateException, which lets the OperationCanceledException
-        ' catch below match. All other exceptions become Result False, so e.Error in the completed
-        ' handler stays Nothing for script failures.
+        ' catch below match. All other exceptions are rethrown, so the completed handler reports
+        ' them through e.Error.
         Try
             'Welcome ausführen
             e.Result = Set_Play_Script_Welcome(worker, e).GetAwaiter().GetResult()
@@ -366,7 +366,7 @@ Partial Public Class frmMain
             e.Cancel = True
             e.Result = False
         Catch ex As Exception
-            e.Result = False
+            Throw
         End Try
     End Sub
 
@@ -406,7 +406,7 @@ Partial Public Class frmMain
             e.Cancel = True
             e.Result = False
         Catch ex As Exception
-            e.Result = False
+            Throw
         End Try
 
     End Sub
@@ -444,7 +444,7 @@ Partial Public Class frmMain
             e.Cancel = True
             e.Result = False
         Catch ex As Exception
-            e.Result = False
+            Throw
         End Try
 
     End Sub
@@ -498,7 +498,7 @@ Partial Public Class frmMain
             e.Cancel = True
             e.Result = False
         Catch ex As Exception
-            e.Result = False
+            Throw
         End Try
 
     End Sub
@@ -546,7 +546,7 @@ Partial Public Class frmMain
             e.Cancel = True
             e.Result = False
         Catch ex As Exception
-            e.Result = False
+            Throw
         End Try
 
     End Sub
@@ -594,7 +594,7 @@ Partial Public Class frmMain
             End If
 
             ' The argument is read late-bound, so it must expose Target and Tol members. If either
-            ' is missing or not numeric, the run ends with Result False.
+            ' is missing or not numeric, the completed handler reports the error.
             Dim arg = e.Argument
             Dim lDblTarget As Double = CDbl(arg.Target)
             ' The tolerance is taken as an absolute value, so a negative Tol still gives a band.
@@ -635,7 +635,7 @@ Partial Public Class frmMain
             e.Cancel = True
             e.Result = False
         Catch ex As Exception
-            e.Result = False
+            Throw
         End Try
     End Sub
 
@@ -710,7 +710,7 @@ Partial Public Class frmMain
             e.Cancel = True
             e.Result = False
         Catch ex As Exception
-            e.Result = False
+            Throw
         End Try
     End Sub
 
