@@ -103,6 +103,9 @@ Partial Public Class frmMain
         Try
             ' If a process with this name is running, no second instance is started.
             Dim processes = Process.GetProcessesByName("BeyondATC")
+            For Each lobjRunning As Process In processes
+                lobjRunning.Dispose()
+            Next
             If processes.Length > 0 Then
                 WriteLog("BeyondATC is already running.")
                 Return
@@ -132,7 +135,7 @@ Partial Public Class frmMain
             End Select
             WriteLog("[BATC START] Renderer: " & fstrBATCRenderer)
             WriteLog("[BATC START] Arguments: " & lobjStartInfo.Arguments)
-            Dim lobjProcess = Process.Start(lobjStartInfo)
+            Using lobjProcess = Process.Start(lobjStartInfo)
             If lobjProcess IsNot Nothing Then
                 WriteLog("[BATC START] Process ID: " & lobjProcess.Id)
                 ' Blocks the caller for up to GROUND_VEHICLE_REQUEST_TIMEOUT_MS, to see whether
@@ -143,6 +146,7 @@ Partial Public Class frmMain
                     WriteLog("[BATC START] BeyondATC still running after 5 seconds.")
                 End If
             End If
+            End Using
             WriteLog("BeyondATC started: " & lstrPath)
         Catch ex As Exception
             WriteLog("BeyondATC start error: " & ex.Message)
