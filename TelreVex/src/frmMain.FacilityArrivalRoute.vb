@@ -493,9 +493,8 @@ Partial Public Class frmMain
                 )
 
             ' Arrival and departure both write airport_taxi_<icao>.geojson, so for the same
-            ' airport the latest route replaces the earlier file. The webroot folder must exist;
-            ' otherwise the write throws and the catch returns Nothing even though the route was
-            ' computed.
+            ' airport the latest route replaces the earlier file. If the webroot folder does not
+            ' exist, the write error is logged and the computed route is still returned.
             Dim lstrGeoJsonPath As String =
                 Path.Combine(
                     Application.StartupPath,
@@ -505,15 +504,19 @@ Partial Public Class frmMain
                     ".geojson"
                 )
 
-            IO.File.WriteAllText(
+            Try
+                IO.File.WriteAllText(
     lstrGeoJsonPath,
     lstrGeoJson
 )
 
-            TaxiLog.Info(
+                TaxiLog.Info(
     "[FACILITY ARRIVAL GEOJSON] Route saved: " &
     lstrGeoJsonPath
 )
+            Catch lobjGeoEx As Exception
+                TaxiLog.Info("[FACILITY ARRIVAL GEOJSON] ERROR: " & lobjGeoEx.ToString())
+            End Try
 
             Return lobjMSFSFacilityArrivalRoute
 
@@ -952,12 +955,16 @@ GetFacilityRouteLength(
                 ".geojson"
             )
 
-            File.WriteAllText(lstrGeoJsonPath, lstrGeoJson)
+            Try
+                File.WriteAllText(lstrGeoJsonPath, lstrGeoJson)
 
-            TaxiLog.Info(
+                TaxiLog.Info(
             "[DEPARTURE HOLD GEOJSON] Route gespeichert: " &
             lstrGeoJsonPath
         )
+            Catch lobjGeoEx As Exception
+                TaxiLog.Info("[DEPARTURE HOLD GEOJSON] ERROR: " & lobjGeoEx.ToString())
+            End Try
 
             Return lobjMSFSFacilityDepartureRoute
 

@@ -1415,6 +1415,14 @@ lobjExplicitHoldingRoute.Count >= 1 Then
                 ' tail.
                 If lintExistingTaxiwayIndex < lobjFinalRoute.Count - 1 Then
 
+                    ldblTotalRouteMetres -=
+                GetFacilityRouteLength(
+                    lobjFinalRoute.GetRange(
+                        lintExistingTaxiwayIndex,
+                        lobjFinalRoute.Count - lintExistingTaxiwayIndex
+                    )
+                )
+
                     lobjFinalRoute.RemoveRange(
                 lintExistingTaxiwayIndex + 1,
                 lobjFinalRoute.Count - lintExistingTaxiwayIndex - 1
@@ -1591,19 +1599,28 @@ ldblHoldingConnectionLength
                 )
 
             ' The file name uses the departure ICAO in lower case. If the webroot folder does not
-            ' exist, the write throws and the Catch returns Nothing, even though the route was
-            ' complete.
-            Dim lstrGeoPath = Path.Combine(Application.StartupPath, "webroot", "airport_taxi_" & gstrSimBriefDepartureICAO.ToLowerInvariant() + ".geojson")
+            ' exist, the write error is logged and the complete route is still returned.
+            Try
 
-            File.WriteAllText(
-                lstrGeoPath,
-                lstrGeoJson
-            )
+                Dim lstrGeoPath = Path.Combine(Application.StartupPath, "webroot", "airport_taxi_" & gstrSimBriefDepartureICAO.ToLowerInvariant() + ".geojson")
 
-            TaxiLog.Info(
-                "[FACILITY GEOJSON] Route gespeichert: " &
-                lstrGeoPath
-            )
+                File.WriteAllText(
+                    lstrGeoPath,
+                    lstrGeoJson
+                )
+
+                TaxiLog.Info(
+                    "[FACILITY GEOJSON] Route gespeichert: " &
+                    lstrGeoPath
+                )
+
+            Catch lobjGeoEx As Exception
+
+                TaxiLog.Info(
+                    "[FACILITY GEOJSON] ERROR: " & lobjGeoEx.ToString()
+                )
+
+            End Try
             ' The returned list is the same one that was exported to GeoJSON.
             Return lobjFinalRoute
 

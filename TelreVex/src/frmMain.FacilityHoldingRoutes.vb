@@ -281,16 +281,20 @@ Partial Public Class frmMain
                     lobjLastArrivalNode.BiasZ)
 
             ' The file name uses the lower-cased ICAO, so each airport has one file that is
-            ' overwritten on every call. The webroot folder must exist; otherwise the write throws
-            ' and the catch below returns Nothing.
+            ' overwritten on every call. If the webroot folder does not exist, the write error is
+            ' logged and the route is still returned.
             Dim lstrExportedArrivalRoutePath = IO.Path.Combine(
                             Application.StartupPath,
                             "webroot",
                             "airport_taxi_" & lstrArrivalICAO.ToLowerInvariant() & ".geojson")
 
-            IO.File.WriteAllText(lstrExportedArrivalRoutePath, lstrExportedArrivalRoute)
+            Try
+                IO.File.WriteAllText(lstrExportedArrivalRoutePath, lstrExportedArrivalRoute)
 
-            TaxiLog.Info("[FACILITY HOLD GEOJSON] Route saved: " & lstrExportedArrivalRoutePath)
+                TaxiLog.Info("[FACILITY HOLD GEOJSON] Route saved: " & lstrExportedArrivalRoutePath)
+            Catch lobjGeoEx As Exception
+                TaxiLog.Info("[FACILITY HOLD GEOJSON] ERROR: " & lobjGeoEx.ToString())
+            End Try
 
             Return lstrArrivalHoldingRoute
 
