@@ -56,6 +56,10 @@ Partial Public Class frmMain
                     Return True ' SIM is Connected
                 Else
                     WriteLog("Timeout, try again in 5 Seconds...")
+                    RemoveHandler my_SimConnect.OnRecvOpen, AddressOf SimConnect_OnRecvOpen
+                    RemoveHandler my_SimConnect.OnRecvQuit, AddressOf SimConnect_OnRecvQuit
+                    my_SimConnect.Dispose()
+                    my_SimConnect = Nothing
                     Await Task.Delay(GROUND_VEHICLE_REQUEST_TIMEOUT_MS) ' wait 5 seconds
                 End If
             End If
@@ -236,9 +240,9 @@ Partial Public Class frmMain
         Await Task.Run(
             Sub()
                 Select Case lsngVolume
-                    Case 0.8
+                    Case 0.8F
                         Threading.Thread.Sleep(1020)
-                    Case 0.9
+                    Case 0.9F
                         Threading.Thread.Sleep(1050)
                     Case 1
                         Threading.Thread.Sleep(1080)
@@ -275,9 +279,15 @@ Partial Public Class frmMain
                                            End Sub
 
         ' Start playback
-        player.Init(reader)
-        ' The returned task completes only when playback stops, not when it starts.
-        player.Play()
+        Try
+            player.Init(reader)
+            ' The returned task completes only when playback stops, not when it starts.
+            player.Play()
+        Catch
+            player.Dispose()
+            reader.Dispose()
+            Throw
+        End Try
 
         ' Small delay to ensure playback starts before awaiting the TCS
         Await Task.Delay(10)
