@@ -26,7 +26,7 @@ Partial Public Class frmMain
         Dim Cabin_BackgroundFile As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' The paths are built before the Try, so an error while building them is not logged or
         ' shown by the handlers below. The airline name is upper-cased to form the folder name.
-        Dim Airline_Folder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
+        Dim Airline_Folder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant())
         Dim Pax_Sign_Source As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try

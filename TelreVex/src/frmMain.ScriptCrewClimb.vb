@@ -13,7 +13,7 @@ Partial Public Class frmMain
     Private Async Function Set_Play_Script_CrewClimb_V1(worker As BackgroundWorker, e As DoWorkEventArgs) As Task(Of Boolean)
 
         Dim strBackgroundAudioFile As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
-        Dim strSoundFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
+        Dim strSoundFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant)
         Dim strPaxSignFile As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try
@@ -52,9 +52,9 @@ Partial Public Class frmMain
         ' The ambience loop comes from the application folder, while announcements come from
         ' fstrSoundFilePath.
         Dim strBackgroundAudioFile As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
-        ' Plan.Airline is upper-cased into a folder name here, before the Try, so a Nothing
-        ' airline throws to the caller instead of reaching the handlers below.
-        Dim strSoundFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
+        ' Plan.Airline is upper-cased into a folder name here; a plan without an airline gives
+        ' the Cabin folder itself.
+        Dim strSoundFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant)
         Dim strPaxSignFile As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try

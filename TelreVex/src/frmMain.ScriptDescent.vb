@@ -13,7 +13,7 @@ Partial Public Class frmMain
         Dim cockpitPaxSignPath As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
         Dim get_background_noise = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' The invariant upper-casing keeps the folder name the same under every culture.
-        Dim sAirline = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
+        Dim sAirline = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant)
 
 
         Try

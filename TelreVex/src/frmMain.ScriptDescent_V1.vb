@@ -17,7 +17,7 @@ Partial Public Class frmMain
         ' fstrSoundFilePath.
         Dim cabinAmbientLoop As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' Folder named by the upper-cased airline.
-        Dim strAirlineFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
+        Dim strAirlineFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant())
         Dim PAXSign As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try

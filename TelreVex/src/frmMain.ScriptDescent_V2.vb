@@ -26,7 +26,7 @@ Partial Public Class frmMain
         cabinambientpath = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' The seatbelt recordings sit in a folder named after the airline in upper case, so
         ' Plan.Airline must match that folder name.
-        seatpath = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
+        seatpath = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant)
         paxSignPath = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try

@@ -21,7 +21,7 @@ Partial Public Class frmMain
         Dim cabinAmbientLoop As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' Airline folder name is upper-cased so the lookup uses one spelling whatever the plan's
         ' case. It is outside the Try, so an exception here reaches the caller.
-        Dim Buffer_Disarm As String = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
+        Dim Buffer_Disarm As String = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant())
 
         Try
             If IsWorkerCancelled(worker, e) Then
@@ -96,7 +96,7 @@ Partial Public Class frmMain
     Private Async Function Set_Play_Script_DoorsOpen_V2(worker As BackgroundWorker, e As System.ComponentModel.DoWorkEventArgs) As Task(Of Boolean)
         ' Compute file paths.
         Dim cabinAmbientLoop As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
-        Dim Buffer_Disarm As String = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
+        Dim Buffer_Disarm As String = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant())
         Dim Paxsign_Sound As String = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try

@@ -20,7 +20,7 @@ Partial Public Class frmMain
 
         ' The airline folder name is upper-cased, so airline sound folders must use upper-case
         ' names.
-        Dim strFolder As String = IO.Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
+        Dim strFolder As String = IO.Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant)
         Dim wavPaxSign As String = IO.Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try

@@ -31,7 +31,7 @@ Partial Public Class frmMain
         Dim strMainPath = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' The airline code is upper-cased for the folder name. This line runs before the Try, so
         ' an exception here reaches the caller instead of the handlers below.
-        Dim strAirlinePath = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
+        Dim strAirlinePath = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant)
         Dim strCommonPath = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
         Try

@@ -25,7 +25,7 @@ Partial Public Class frmMain
         ' The ambient loop is read from the application folder, while the announcements come from
         ' fstrSoundFilePath.
         Dim strcabinAmbientLoop As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
-        Dim AudioFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
+        Dim AudioFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant)
         Dim strPaxSignFile As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
         Try
             If IsWorkerCancelled(worker, e) Then

@@ -17,7 +17,7 @@ Partial Public Class frmMain
         strCabinAmbientFile = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' Airline-specific briefings are looked up in a folder named by the upper-cased airline.
         strAirlineFolder = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin",
-             Plan.Airline.ToUpperInvariant)
+             If(Plan.Airline, "").ToUpperInvariant)
         ' These paths are built outside the Try, so an exception from building them reaches the
         ' caller instead of the error handlers below.
         paxSignFile = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")

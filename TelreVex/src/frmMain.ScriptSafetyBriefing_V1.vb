@@ -30,7 +30,7 @@ Partial Public Class frmMain
 
         Dim strCabinAmbiance As String = System.IO.Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' Airline recordings are looked up in a folder named by the upper-cased airline code.
-        Dim strAirlineFolderPath As String = IO.Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
+        Dim strAirlineFolderPath As String = IO.Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant)
         ' paxsign.wav is the chime played before each briefing, not a briefing fallback.
         Dim strPaxSignFile As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 

@@ -26,7 +26,7 @@ Partial Public Class frmMain
         Dim backgroundSoundPath As String = IO.Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' Announcements for the Ogg branch live in a folder named after the upper-cased airline,
         ' e.g. "dlh" becomes "DLH".
-        Dim safetyBriefingPath As String = IO.Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
+        Dim safetyBriefingPath As String = IO.Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant)
 
         ' --- 1. PA Beep und Hintergrund STARTEN ---
         Dim paxsignPath As String = IO.Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")

@@ -13,7 +13,7 @@ Partial Public Class frmMain
         Dim sCabinAmbientLoopWav As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' Evaluated before the Try, so any exception from building these paths reaches the caller
         ' instead of the handlers below.
-        Dim sCabinAnnouncements As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
+        Dim sCabinAnnouncements As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant)
 
         Dim sPaxSignPath As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 

@@ -31,7 +31,7 @@ Partial Public Class frmMain
 
         ' These paths are built before the Try, so an exception here reaches the caller instead of
         ' the error log.
-        fstrCabin_File = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", modFunction.Plan.Airline.ToUpperInvariant())
+        fstrCabin_File = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", If(modFunction.Plan.Airline, "").ToUpperInvariant())
 
         fstrAfterLanding_Path = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
@@ -111,7 +111,7 @@ Partial Public Class frmMain
 
         fstrCabinAnnouncement_File = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
 
-        fstrCabin_File = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", modFunction.Plan.Airline.ToUpperInvariant())
+        fstrCabin_File = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", If(modFunction.Plan.Airline, "").ToUpperInvariant())
 
         fstrAfterLanding_Path = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 

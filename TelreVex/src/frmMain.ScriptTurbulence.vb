@@ -27,9 +27,8 @@ Partial Public Class frmMain
             ' The ambience loop is read from the application folder, while the chime and
             ' announcements come from fstrSoundFilePath, so the two roots can differ.
             Dim cabinAmbientPath As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
-            ' A Nothing Plan.Airline throws here; the general handler below logs it and returns
-            ' False.
-            Dim cabinSoundsPath As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
+            ' A plan without an airline gives the Cabin folder itself.
+            Dim cabinSoundsPath As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant())
             Dim cabinPaxSignPath As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
             ' 1) Wait 1 second (non‐blocking)
@@ -82,7 +81,7 @@ Partial Public Class frmMain
     Private Async Function Set_Play_Script_Turbulence(worker As BackgroundWorker, e As DoWorkEventArgs) As Task(Of Boolean)
         Try
             Dim cabinAmbientPath As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
-            Dim cabinSoundsPath As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
+            Dim cabinSoundsPath As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant())
             Dim cabinPaxSignPath As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "paxsign.wav")
 
             ' 1) Wait 1 second (non‐blocking)

@@ -54,7 +54,7 @@ Partial Public Class frmMain
         strCabinAnnouncementsPath =
         Path.Combine(fstrSoundFilePath,
             "Sounds", "Cabin",
-            Plan.Airline.ToUpperInvariant
+            If(Plan.Airline, "").ToUpperInvariant
         )
 
         Try

@@ -18,7 +18,7 @@ Partial Public Class frmMain
         Dim WavFile = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' The airline code is upper-cased, so the folder name does not depend on how Plan.Airline
         ' is cased.
-        Dim LSKSoundFolder = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant)
+        Dim LSKSoundFolder = Path.Combine(Me.fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant)
 
         Try
 

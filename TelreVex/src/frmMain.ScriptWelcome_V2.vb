@@ -28,7 +28,7 @@ Partial Public Class frmMain
         Dim backgroundPath As String = Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
         ' This sits before the Try, so an exception here reaches the caller instead of the Catch
         ' blocks.
-        Dim airlineFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
+        Dim airlineFolder As String = Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", If(Plan.Airline, "").ToUpperInvariant())
 
         Try
             If IsWorkerCancelled(worker, e) Then Return False

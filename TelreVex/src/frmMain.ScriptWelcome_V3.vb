@@ -25,9 +25,6 @@ Partial Public Class frmMain
         ' The ambience loop comes from the application folder, not fstrSoundFilePath, and is
         ' shared by both sound sets.
         strCabinAmbientPath = IO.Path.Combine(Application.StartupPath, "Sounds", "Cabin", "cabinambientloop.wav")
-        ' This runs before the Try, so a Nothing Plan.Airline throws to the caller unlogged. The
-        ' airline folder name is the upper-cased airline code.
-        strAirlinePath = IO.Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
 
         Try
             If IsWorkerCancelled(worker, e) Then Return False
@@ -35,6 +32,11 @@ Partial Public Class frmMain
             ' Only "0" selects the built-in WAV set. Any other value, including blank, selects the
             ' airline OGG set.
             strCabinSoundSource = Config("CabinSource")
+
+            ' The airline folder name is the upper-cased airline code. Only the airline set uses it.
+            If strCabinSoundSource <> "0" Then
+                strAirlinePath = IO.Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", Plan.Airline.ToUpperInvariant())
+            End If
 
             ' Task.Delay is not cancellable here. Cancellation is only checked between steps, so a
             ' cancel can take up to 10 s to take effect.
