@@ -487,7 +487,7 @@ Partial Public Class frmMain
             End If
 
             ' SimBrief Pilot ID:
-            fstrSimBriefID = Convert.ToString(Config("SimBriefID")).Trim()
+            fstrSimBriefID = If(Config("SimBriefID"), String.Empty).Trim()
 
             If String.IsNullOrWhiteSpace(fstrSimBriefID) Then
                 Do

@@ -69,8 +69,8 @@ Partial Public Class frmMain
         ' required. A missing file throws here.
         Config = New ConfigurationBuilder().SetBasePath(Directory.GetCurrentDirectory()).AddJsonFile("appsettings.json").Build()
 
-        ' Convert.ToString turns a missing key into an empty string, so Trim cannot hit Nothing.
-        gstrAircraftProvider = Convert.ToString(Config("AircraftProvider")).Trim()
+        ' A missing key is replaced by an empty string, so Trim cannot hit Nothing.
+        gstrAircraftProvider = If(Config("AircraftProvider"), String.Empty).Trim()
 
         ' The comparison is case-sensitive. Empty, unknown or differently cased values all fall
         ' back to GalbeRia.

@@ -7,9 +7,10 @@ Public Class StartTests
 
     <Fact>
     Public Sub StartBehindGate_ReachesReady()
-        ' Saved: captain voice 7, no BeyondATC renderer, no final approach rate, the GalbeRia A320.
+        ' Saved: captain voice 7, no BeyondATC renderer, no final approach rate, the GalbeRia A320;
+        ' an older settings file has no aircraft provider at all.
         EnsureStarted()
-        WriteSettings(New Dictionary(Of String, String) From {{"CaptainVoice", "7"}, {"BATCRenderer", ""}, {"Settings_VSpeed_Final", "0"}, {"AircraftVersion", "GalbeRiaA320"}})
+        WriteSettings(New Dictionary(Of String, String) From {{"CaptainVoice", "7"}, {"BATCRenderer", ""}, {"Settings_VSpeed_Final", "0"}, {"AircraftVersion", "GalbeRiaA320"}, {"AircraftProvider", Nothing}})
         Dim lfrmMain = StartedMainForm()
         Dim lstrStatus = OnUi(Function() Task.FromResult(lfrmMain.ToolStripStatusLabel.Text))
         Assert.Equal("Ready...", lstrStatus)

@@ -55,13 +55,13 @@ Public Module TestHost
 
     ''' <summary>
     ''' Writes the working folder's appsettings.json: the shipped one, pointed at the stand-in, with
-    ''' the given values on top.
+    ''' the given values on top; a value of Nothing leaves its key out.
     ''' </summary>
     Public Sub WriteSettings(lobjValues As Dictionary(Of String, String))
         Dim lobjSettings = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(RepoRoot, "TelreVex", "src", "appsettings.json")))
         lobjSettings.Merge(Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(RepoRoot, "stubs", "run-settings.json"))))
         For Each lobjPair In lobjValues
-            lobjSettings(lobjPair.Key) = lobjPair.Value
+            If lobjPair.Value Is Nothing Then lobjSettings.Remove(lobjPair.Key) Else lobjSettings(lobjPair.Key) = lobjPair.Value
         Next
         File.WriteAllText(Path.Combine(WorkFolder, "appsettings.json"), lobjSettings.ToString())
     End Sub
