@@ -84,7 +84,7 @@ Partial Public Class frmMain
             If strSource = "0" Then
                 Dim wavprepare As String = IO.Path.Combine(fstrSoundFilePath, "Sounds", "Cabin", "Announcements", "preparelanding.wav")
                 If IO.File.Exists(wavprepare) Then
-                    Await AudioService.PlayWavWithMixerAsync(wavprepare, wavCabinAmbient, 1.0F, fsngCabinBackgroundVolume).ConfigureAwait(False)
+                    Await AudioService.PlayWavWithMixerAsync(wavprepare, wavCabinAmbient, fsngCabinCockpitVolume, fsngCabinBackgroundVolume).ConfigureAwait(False)
                     Await WriteLogAsync("TelreVex Prepare for Landing played.").ConfigureAwait(False)
                 Else
                     Await WriteLogAsync("TelreVex Prepare for Landing not found: " & wavprepare).ConfigureAwait(False)
