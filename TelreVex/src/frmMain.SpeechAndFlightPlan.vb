@@ -90,7 +90,7 @@ Partial Public Class frmMain
 
             ' The speech runs in a separate PowerShell process that is not waited for, so this
             ' method returns after about 100 ms while speech may still be playing.
-            Process.Start(lstrPowershellProcess)
+            Process.Start(lstrPowershellProcess)?.Dispose()
             Await Task.Delay(100)
 
         Catch ex As Exception
