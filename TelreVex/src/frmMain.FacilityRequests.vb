@@ -10,6 +10,14 @@ Imports Microsoft.FlightSimulator.SimConnect
 Partial Public Class frmMain
     Inherits Form
 
+    ' SimConnect instance on which each facility definition below was last registered.
+    Private fobjTaxiPointDefinedFor As SimConnect
+    Private fobjAirportReferenceDefinedFor As SimConnect
+    Private fobjRunwayDefinedFor As SimConnect
+    Private fobjTaxiNameDefinedFor As SimConnect
+    Private fobjTaxiPathDefinedFor As SimConnect
+    Private fobjTaxiParkingDefinedFor As SimConnect
+
     ' Runtime cache for parsed Taxi Points.
 
     ' Runtime cache for parsed Taxi Names.
@@ -92,6 +100,12 @@ Partial Public Class frmMain
 
         Try
 
+            If fobjTaxiPointDefinedFor Is my_SimConnect Then
+
+                Exit Sub
+
+            End If
+
             ' Add Facility Data definition structure.
             my_SimConnect.AddToFacilityDefinition(FACILITY_DEFINITIONS.TAXI_POINTS, "OPEN AIRPORT")
             ' Between OPEN and CLOSE, the fields are delivered in the order they are added, so
@@ -109,6 +123,7 @@ Partial Public Class frmMain
             ' above also means changing that structure.
             my_SimConnect.RegisterFacilityDataDefineStruct(Of TaxiPointFacilityData)(SIMCONNECT_FACILITY_DATA_TYPE.TAXI_POINT)
 
+            fobjTaxiPointDefinedFor = my_SimConnect
             WriteLog("[FACILITY] Taxi Point definition registered.")
 
         Catch ex As Exception
@@ -124,6 +139,12 @@ Partial Public Class frmMain
     Private Sub InitTaxiNameDefinition()
         Try
 
+            If fobjTaxiNameDefinedFor Is my_SimConnect Then
+
+                Exit Sub
+
+            End If
+
             my_SimConnect.AddToFacilityDefinition(FACILITY_DEFINITIONS.TAXI_NAMES, "OPEN AIRPORT")
             my_SimConnect.AddToFacilityDefinition(FACILITY_DEFINITIONS.TAXI_NAMES, "OPEN TAXI_NAME")
             my_SimConnect.AddToFacilityDefinition(FACILITY_DEFINITIONS.TAXI_NAMES, "NAME")
@@ -132,6 +153,7 @@ Partial Public Class frmMain
 
             my_SimConnect.RegisterFacilityDataDefineStruct(Of TaxiNameFacilityData)(SIMCONNECT_FACILITY_DATA_TYPE.TAXI_NAME)
 
+            fobjTaxiNameDefinedFor = my_SimConnect
             WriteLog("[FACILITY] Taxi Name definition registered.")
 
         Catch ex As Exception
@@ -142,8 +164,8 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Combines names, points and paths in one airport definition. This is the only definition
-    ''' guarded against being added twice while the flag stays True.
+    ''' Combines names, points and paths in one airport definition, added once while the flag
+    ''' stays True.
     ''' </summary>
     Private Sub InitTaxiFacilityDefinition()
         ' Initializes the Taxi Facility definition if not already registered.
@@ -202,6 +224,12 @@ Partial Public Class frmMain
         ' Taxi Paths facility data.
         Try
 
+            If fobjTaxiPathDefinedFor Is my_SimConnect Then
+
+                Exit Sub
+
+            End If
+
             ' START, END and NAME_INDEX are indices into the taxi point and taxi name lists of the
             ' same airport. A path is only meaningful with those loaded for that airport.
             my_SimConnect.AddToFacilityDefinition(FACILITY_DEFINITIONS.TAXI_PATHS, "OPEN AIRPORT")
@@ -215,6 +243,7 @@ Partial Public Class frmMain
             my_SimConnect.AddToFacilityDefinition(FACILITY_DEFINITIONS.TAXI_PATHS, "CLOSE AIRPORT")
             my_SimConnect.RegisterFacilityDataDefineStruct(Of TaxiPathFacilityData)(SIMCONNECT_FACILITY_DATA_TYPE.TAXI_PATH)
 
+            fobjTaxiPathDefinedFor = my_SimConnect
             WriteLog("[FACILITY] Taxi Path definition registered.")
 
         Catch ex As Exception
@@ -227,6 +256,12 @@ Partial Public Class frmMain
     Private Sub InitTaxiParkingDefinition()
 
         Try
+
+            If fobjTaxiParkingDefinedFor Is my_SimConnect Then
+
+                Exit Sub
+
+            End If
 
             ' Add Facility Data definition structure.
             my_SimConnect.AddToFacilityDefinition(FACILITY_DEFINITIONS.TAXI_PARKING, "OPEN AIRPORT")
@@ -248,6 +283,7 @@ Partial Public Class frmMain
 
             my_SimConnect.RegisterFacilityDataDefineStruct(Of TaxiParkingFacilityData)(SIMCONNECT_FACILITY_DATA_TYPE.TAXI_PARKING)
 
+            fobjTaxiParkingDefinedFor = my_SimConnect
             WriteLog("[FACILITY] Taxi Parking definition registered.")
 
         Catch ex As Exception
@@ -260,6 +296,12 @@ Partial Public Class frmMain
     Private Sub InitAirportReferenceDefinition()
 
         Try
+
+            If fobjAirportReferenceDefinedFor Is my_SimConnect Then
+
+                Exit Sub
+
+            End If
 
             ' Open airport request definition
             my_SimConnect.AddToFacilityDefinition(FACILITY_DEFINITIONS.TAXI_REFERENCE, "OPEN AIRPORT")
@@ -274,6 +316,7 @@ Partial Public Class frmMain
             ' directly in the AIRPORT block.
             my_SimConnect.RegisterFacilityDataDefineStruct(Of AirportReferenceFacilityData)(SIMCONNECT_FACILITY_DATA_TYPE.AIRPORT)
 
+            fobjAirportReferenceDefinedFor = my_SimConnect
             WriteLog("[AIRPORT REF] Definition registered.")
 
         Catch ex As Exception
@@ -286,6 +329,12 @@ Partial Public Class frmMain
     Private Sub InitRunwayDefinition()
 
         Try
+
+            If fobjRunwayDefinedFor Is my_SimConnect Then
+
+                Exit Sub
+
+            End If
 
             ' Open airport request definition
             my_SimConnect.AddToFacilityDefinition(FACILITY_DEFINITIONS.TAXI_RUNWAY, "OPEN AIRPORT")
@@ -314,6 +363,7 @@ Partial Public Class frmMain
             ' fields are read inside the RUNWAY block.
             my_SimConnect.RegisterFacilityDataDefineStruct(Of RunwayFacilityData)(SIMCONNECT_FACILITY_DATA_TYPE.RUNWAY)
 
+            fobjRunwayDefinedFor = my_SimConnect
             WriteLog("[RUNWAY] Definition registered.")
 
         Catch ex As Exception
