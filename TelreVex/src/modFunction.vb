@@ -695,12 +695,19 @@ Module modFunction
 
             ' runas raises a UAC prompt. Declining it throws, which is caught below and logged,
             ' and WaitForExit blocks the calling thread until netsh ends.
-            Dim lprocInfo As New ProcessStartInfo("netsh", $"http add urlacl url={lstrPrefix} user=Everyone") With {
+            Dim lstrEveryone As String = New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing).Translate(GetType(System.Security.Principal.NTAccount)).Value
+            Dim lprocInfo As New ProcessStartInfo("netsh", $"http add urlacl url={lstrPrefix} user=""{lstrEveryone}""") With {
             .UseShellExecute = True,
             .Verb = "runas",
             .WindowStyle = ProcessWindowStyle.Hidden
         }
-            Process.Start(lprocInfo).WaitForExit()
+            Using lproc = Process.Start(lprocInfo)
+                lproc.WaitForExit()
+                If lproc.ExitCode <> 0 Then
+                    WriteLog($"ACL could not be set: netsh exit code {lproc.ExitCode}")
+                    Exit Sub
+                End If
+            End Using
             WriteLog($"URL ACL set: {lstrPrefix}")
         Catch ex As Exception
             WriteLog($"ACL could not be set: {ex.Message}")
@@ -788,7 +795,7 @@ Module modFunction
                 lproc.WaitForExit()
 
                 ' Check if the port is in the firewall rules
-                Return lstrOutput.Contains($"LocalPort: {lintPort}")
+                Return Regex.IsMatch(lstrOutput, $"LocalPort:\s+{lintPort}\b")
             End Using
         Catch ex As Exception
             Console.WriteLine("Fehler beim Prüfen der Firewall-Regeln: " & ex.Message)
@@ -837,10 +844,11 @@ Module modFunction
             If Not rule.Enabled Then Continue For
             If rule.Direction <> 1 Then Continue For ' 1 = incoming
             If rule.Protocol <> 6 Then Continue For ' 6 = TCP
+            If rule.Action <> 1 Then Continue For ' 1 = allow
 
             Dim lstrRulePorts As String = rule.LocalPorts.ToString()
             ' A rule covering all ports counts as a match for any port.
-            If String.Equals(lstrRulePorts, "Any", StringComparison.OrdinalIgnoreCase) Then Return True
+            If lstrRulePorts = "*" OrElse String.Equals(lstrRulePorts, "Any", StringComparison.OrdinalIgnoreCase) Then Return True
 
             ' LocalPorts is a comma list of single ports and ranges. Ranges are inclusive:
             ' "3000-3010" matches both 3000 and 3010.
@@ -931,6 +939,7 @@ Module modFunction
         If Threading.Interlocked.CompareExchange(fintLogWriterRunning, 1, 0) <> 0 Then Return
 
         Task.Run(Sub()
+                     Dim lbolFailed As Boolean = False
                      Try
                          Dim lstrLogDirectory = Path.GetDirectoryName(gstrLogFilePath)
 
@@ -954,14 +963,15 @@ Module modFunction
                          End Using
 
                      Catch ex As Exception
-
+                         ' Entries stay queued; the next WriteLog call tries again.
+                         lbolFailed = True
                      Finally
                          ' The flag is cleared before the queue is checked again. An entry
                          ' enqueued after the last TryDequeue but before this reset would
                          ' otherwise sit in the queue until the next WriteLog call.
                          Threading.Interlocked.Exchange(fintLogWriterRunning, 0)
 
-                         If Not fobjLogQueue.IsEmpty Then
+                         If Not lbolFailed AndAlso Not fobjLogQueue.IsEmpty Then
                              StartLogWriter()
                          End If
                      End Try

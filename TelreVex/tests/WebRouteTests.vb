@@ -197,7 +197,8 @@ Public Class WebRouteTests
     Public Sub Start_AddsTheFirewallRule_NextStartFindsIt()
         StartedMainForm()
         Dim lstrRules = Path.Combine(WorkFolder, "firewall-rules-test.txt")
-        File.Delete(lstrRules)
+        ' A rule that blocks the port doesn't count as one that allows it.
+        File.WriteAllText(lstrRules, "name=Block6061 dir=in action=block protocol=TCP localport=6061" & vbLf)
         Environment.SetEnvironmentVariable("TELREVEX_FIREWALL_RULES", lstrRules)
         Dim lintLog = LogText().Length
         Try

@@ -20,8 +20,8 @@ Namespace HNetCfg
     End Class
 
     ''' <summary>
-    ''' One rule from netsh's key=value arguments: dir=in|out, protocol=TCP|UDP|any, localport=…,
-    ''' enable=yes|no (yes when not given).
+    ''' One rule from netsh's key=value arguments: dir=in|out, protocol=TCP|UDP|any, action=allow|block,
+    ''' localport=…, enable=yes|no (yes when not given).
     ''' </summary>
     Public Class FwRule
         Public ReadOnly Property Enabled As Boolean = True
@@ -29,7 +29,10 @@ Namespace HNetCfg
         Public ReadOnly Property Direction As Integer = 1
         ''' <summary>6 TCP, 17 UDP, 256 any.</summary>
         Public ReadOnly Property Protocol As Integer = 256
-        Public ReadOnly Property LocalPorts As String = "Any"
+        ''' <summary>1 allow, 0 block.</summary>
+        Public ReadOnly Property Action As Integer = 1
+        ''' <summary>"*" for all ports.</summary>
+        Public ReadOnly Property LocalPorts As String = "*"
 
         Public Sub New(lstrArguments As String)
             For Each lstrPair In lstrArguments.Split(" "c).Where(Function(p) p.Contains("="))
@@ -38,7 +41,8 @@ Namespace HNetCfg
                     Case "enable" : Enabled = Not lstrValue.Equals("no", StringComparison.OrdinalIgnoreCase)
                     Case "dir" : Direction = If(lstrValue.Equals("out", StringComparison.OrdinalIgnoreCase), 2, 1)
                     Case "protocol" : Protocol = If(lstrValue.Equals("TCP", StringComparison.OrdinalIgnoreCase), 6, If(lstrValue.Equals("UDP", StringComparison.OrdinalIgnoreCase), 17, 256))
-                    Case "localport" : LocalPorts = lstrValue
+                    Case "action" : Action = If(lstrValue.Equals("block", StringComparison.OrdinalIgnoreCase), 0, 1)
+                    Case "localport" : LocalPorts = If(lstrValue.Equals("any", StringComparison.OrdinalIgnoreCase), "*", lstrValue)
                 End Select
             Next
         End Sub
