@@ -156,6 +156,7 @@ Public Module modNetwork
                 End If
             End Using
         Catch ex As Exception
+            modFunction.WriteLog($"[NETWORK] Gate-Download failed for {lstrAirportIcao}: {ex.Message}")
         End Try
 
         Return ""
@@ -163,7 +164,8 @@ Public Module modNetwork
 
     ''' <summary>
     ''' Writes webroot\&lt;CODE&gt;.geojson with the code in upper case and overwrites it on every
-    ''' call. Returns Nothing for an invalid code, a 504 or a local timeout.
+    ''' call. Returns Nothing for an invalid code, an error status, a local timeout or any other
+    ''' error.
     ''' </summary>
     Public Async Function UpdateAirportGeoJson(lstrAirportIcao As String) As Task(Of WebServer.MapData)
         Dim lstrWebRootPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "webroot")
@@ -263,12 +265,16 @@ Public Module modNetwork
 
                     Await modFunction.WriteLogAsync(lstrAirportIcao.ToUpperInvariant() & ".geojson was created successfully!")
                 End If
+            Else
+                modFunction.WriteLog("[OSM] Server error: " & CInt(response.StatusCode).ToString())
+                Return Nothing
             End If
         Catch ex As TaskCanceledException
             modFunction.WriteLog("[OSM] Local timeout - server took too long.")
             Return Nothing
         Catch ex As Exception
             modFunction.WriteLog("Error in UpdateAirportGeoJson: " & ex.Message)
+            Return Nothing
         End Try
 
         Return lclsReturnData
