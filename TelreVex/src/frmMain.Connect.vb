@@ -178,7 +178,7 @@ Partial Public Class frmMain
 
                                         ' Kill is used only if the process has not exited within
                                         ' the timeout.
-                                        If Not p.WaitForExit(GROUND_VEHICLE_REQUEST_TIMEOUT_MS) Then
+                                        If Not p.WaitForExit(5000) Then
 
                                             WriteLog("[GALBERIA] Process did not exit - forcing close.")
                                             p.Kill()
@@ -232,7 +232,7 @@ Partial Public Class frmMain
         Dim success As Boolean = Await ConnectAsync(
                                             Me.Handle,
                                             AddressOf UpdateStatus,       ' wird intern per InvokeRequired auf den UI-Thread geschoben
-                                            GROUND_VEHICLE_REQUEST_TIMEOUT_MS,
+                                            5000,
                                             Threading.CancellationToken.None
                                         )
 
@@ -409,7 +409,7 @@ Partial Public Class frmMain
                 ' Statusaktualisierung
                 ToolStripStatusLabel.Text = "Connecting..."
 
-                Dim lobjStatus As Boolean = Await ConnectAsync(Me.Handle, AddressOf UpdateStatus, GROUND_VEHICLE_REQUEST_TIMEOUT_MS, Threading.CancellationToken.None)
+                Dim lobjStatus As Boolean = Await ConnectAsync(Me.Handle, AddressOf UpdateStatus, 5000, Threading.CancellationToken.None)
 
                 If lobjStatus = True Then
 

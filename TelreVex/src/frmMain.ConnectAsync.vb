@@ -41,7 +41,7 @@ Partial Public Class frmMain
             End Try
 
             If fbolCommError Then
-                Await Task.Delay(GROUND_VEHICLE_REQUEST_TIMEOUT_MS) ' wait 5 seconds
+                Await Task.Delay(5000) ' wait 5 seconds
             Else
                 ' If the token is cancelled, Task.WhenAny returns the cancelled delay without
                 ' throwing. The loop then ends after the uncancellable 5 second wait.
@@ -60,7 +60,7 @@ Partial Public Class frmMain
                     RemoveHandler my_SimConnect.OnRecvQuit, AddressOf SimConnect_OnRecvQuit
                     my_SimConnect.Dispose()
                     my_SimConnect = Nothing
-                    Await Task.Delay(GROUND_VEHICLE_REQUEST_TIMEOUT_MS) ' wait 5 seconds
+                    Await Task.Delay(5000) ' wait 5 seconds
                 End If
             End If
 

@@ -972,7 +972,7 @@ lobjRunwayCrossingRouteToDepartureTaxiway.Count < 2 Then
         larrExplicitHoldingNode,
         lobjAllowedExplicitHoldingTaxiways,
         False,
-        GROUND_VEHICLE_REQUEST_TIMEOUT_MS,
+        5000,
         lstrHoldingPoint,
         False,
         Nothing
@@ -993,7 +993,7 @@ lobjExplicitHoldingRoute.Count = 0 Then
             larrExplicitHoldingNode,
             lobjAllowedExplicitHoldingTaxiways,
             True,
-            GROUND_VEHICLE_REQUEST_TIMEOUT_MS,
+            5000,
             lstrHoldingPoint,
             False,
             Nothing

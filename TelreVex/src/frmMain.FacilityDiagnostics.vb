@@ -251,13 +251,13 @@ Partial Public Class frmMain
 
         TaxiLog.Info("[FACILITY FIXED TARGET] =============================")
 
-        Dim llstOriginalRoute As List(Of MSFSFacilityTaxiGraph.Node) = fobjMSFSFacilityTaxiGraph.FindFacilityDepartureRouteToNode(lobjStartNode, lobjTargetNode, llstRunwayTaxiways, False, GROUND_VEHICLE_REQUEST_TIMEOUT_MS, "", False, Nothing)
+        Dim llstOriginalRoute As List(Of MSFSFacilityTaxiGraph.Node) = fobjMSFSFacilityTaxiGraph.FindFacilityDepartureRouteToNode(lobjStartNode, lobjTargetNode, llstRunwayTaxiways, False, 5000, "", False, Nothing)
 
         Dim llstBlockedEdges As New HashSet(Of String)(StringComparer.Ordinal)
         llstBlockedEdges.Add("514:516")
 
         ' Every argument matches the call above except the blocked-edge set.
-        Dim llstBlockedRoute As List(Of MSFSFacilityTaxiGraph.Node) = fobjMSFSFacilityTaxiGraph.FindFacilityDepartureRouteToNode(lobjStartNode, lobjTargetNode, llstRunwayTaxiways, False, GROUND_VEHICLE_REQUEST_TIMEOUT_MS, "", False, llstBlockedEdges)
+        Dim llstBlockedRoute As List(Of MSFSFacilityTaxiGraph.Node) = fobjMSFSFacilityTaxiGraph.FindFacilityDepartureRouteToNode(lobjStartNode, lobjTargetNode, llstRunwayTaxiways, False, 5000, "", False, llstBlockedEdges)
 
         ' A null result and an empty route are both reported as no route found.
         If llstOriginalRoute IsNot Nothing AndAlso llstOriginalRoute.Count > 0 Then

@@ -138,9 +138,9 @@ Partial Public Class frmMain
             Using lobjProcess = Process.Start(lobjStartInfo)
             If lobjProcess IsNot Nothing Then
                 WriteLog("[BATC START] Process ID: " & lobjProcess.Id)
-                ' Blocks the caller for up to GROUND_VEHICLE_REQUEST_TIMEOUT_MS, to see whether
+                ' Blocks the caller for up to 5 seconds, to see whether
                 ' the process exits right after launch.
-                If lobjProcess.WaitForExit(GROUND_VEHICLE_REQUEST_TIMEOUT_MS) Then
+                If lobjProcess.WaitForExit(5000) Then
                     WriteLog("[BATC START] BeyondATC exited after launch. ExitCode=" & lobjProcess.ExitCode.ToString())
                 Else
                     WriteLog("[BATC START] BeyondATC still running after 5 seconds.")

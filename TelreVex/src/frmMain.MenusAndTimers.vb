@@ -146,10 +146,10 @@ Partial Public Class frmMain
                 Exit Sub
             End If
 
-            ' This follows the same pending, timeout and claim pattern as the AI traffic tick, and
-            ' it shares the same 5000 ms limit.
+            ' This follows the same pending, timeout and claim pattern as the AI traffic tick, with
+            ' its own 5000 ms limit.
             If Threading.Volatile.Read(fintGroundVehicleRequestPending) = 1 Then
-                If (Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)) - flngGroundVehicleRequestStarted >= AI_TRAFFIC_REQUEST_TIMEOUT_MS Then
+                If (Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)) - flngGroundVehicleRequestStarted >= GROUND_VEHICLE_REQUEST_TIMEOUT_MS Then
                     ' When no answer came within the timeout, both lists are emptied under
                     ' groundVehicleLock. This drops the last known vehicles rather than showing a
                     ' batch that may be partial or stale.

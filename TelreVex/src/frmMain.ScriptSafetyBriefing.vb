@@ -29,7 +29,7 @@ Partial Public Class frmMain
 
             ' The delay takes no cancellation token, so a cancel during the wait is only noticed
             ' at the next check.
-            Await Task.Delay(GROUND_VEHICLE_REQUEST_TIMEOUT_MS).ConfigureAwait(False)
+            Await Task.Delay(5000).ConfigureAwait(False)
 
             If IsWorkerCancelled(worker, e) Then
                 Return False
@@ -100,7 +100,7 @@ Partial Public Class frmMain
                         Return False
                     End If
 
-                    Await Task.Delay(GROUND_VEHICLE_REQUEST_TIMEOUT_MS).ConfigureAwait(False)
+                    Await Task.Delay(5000).ConfigureAwait(False)
 
                     If IsWorkerCancelled(worker, e) Then
                         Return False

@@ -41,7 +41,7 @@ Partial Public Class frmMain
             If IsWorkerCancelled(worker, e) Then Return False
 
             'PRE SAFETY BRIEFING
-            Await Task.Delay(GROUND_VEHICLE_REQUEST_TIMEOUT_MS).ConfigureAwait(False)
+            Await Task.Delay(5000).ConfigureAwait(False)
 
             If IsWorkerCancelled(worker, e) Then Return False
 
@@ -65,7 +65,7 @@ Partial Public Class frmMain
             'SAFETY BRIEFING 
             If IsWorkerCancelled(worker, e) Then Return False
 
-            Await Task.Delay(GROUND_VEHICLE_REQUEST_TIMEOUT_MS).ConfigureAwait(False)
+            Await Task.Delay(5000).ConfigureAwait(False)
 
             If IsWorkerCancelled(worker, e) Then Return False
 

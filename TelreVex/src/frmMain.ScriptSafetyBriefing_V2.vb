@@ -36,9 +36,8 @@ Partial Public Class frmMain
             ' checks between steps.
             If IsWorkerCancelled(worker, e) Then Return False
 
-            ' Pause before the first chime, reusing the ground vehicle request timeout as its
-            ' length.
-            Await Task.Delay(GROUND_VEHICLE_REQUEST_TIMEOUT_MS).ConfigureAwait(False)
+            ' Pause of 5 seconds before the first chime.
+            Await Task.Delay(5000).ConfigureAwait(False)
 
             If IsWorkerCancelled(worker, e) Then Return False
 
@@ -96,7 +95,7 @@ Partial Public Class frmMain
 
                 If IsWorkerCancelled(worker, e) Then Return False
 
-                Await Task.Delay(GROUND_VEHICLE_REQUEST_TIMEOUT_MS).ConfigureAwait(False)
+                Await Task.Delay(5000).ConfigureAwait(False)
 
                 If IsWorkerCancelled(worker, e) Then Return False
 
