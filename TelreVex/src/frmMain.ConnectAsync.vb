@@ -32,7 +32,7 @@ Partial Public Class frmMain
 
             Dim fbolCommError As Boolean = False
             Try
-                my_SimConnect = New SimConnect("VB.NET SimConnect Client", ownerHandle, 1026, Nothing, 0)
+                my_SimConnect = New SimConnect("VB.NET SimConnect Client", ownerHandle, WM_USER_SIMCONNECT, Nothing, 0)
                 AddHandler my_SimConnect.OnRecvOpen, AddressOf SimConnect_OnRecvOpen
                 AddHandler my_SimConnect.OnRecvQuit, AddressOf SimConnect_OnRecvQuit
             Catch ex As System.Exception
