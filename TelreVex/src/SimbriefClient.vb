@@ -129,18 +129,14 @@ Public Class SimBriefClient
 
 
                     Dim lobjDepartureLatNode As XmlNode = xmlDoc.SelectSingleNode("//origin/pos_lat")
-                    Dim latNode = xmlDoc.SelectSingleNode("//origin/pos_lat")
                     Dim lobjDepartureLonNode As XmlNode = xmlDoc.SelectSingleNode("//origin/pos_long")
-                    Dim lonNode = xmlDoc.SelectSingleNode("//origin/pos_long")
                     Dim lobjArrivalLatNode As XmlNode = xmlDoc.SelectSingleNode("//destination/pos_lat")
-                    Dim destLatNode = xmlDoc.SelectSingleNode("//destination/pos_lat")
                     Dim lobjArrivalLonNode As XmlNode = xmlDoc.SelectSingleNode("//destination/pos_long")
-                    Dim destLonNode = xmlDoc.SelectSingleNode("//destination/pos_long")
 
                     ' The coordinates change only when both nodes exist and the latitude parses.
                     ' Otherwise the values from an earlier load stay. An unparsable longitude
                     ' still throws and fails the load.
-                    If latNode IsNot Nothing AndAlso lonNode IsNot Nothing Then
+                    If lobjDepartureLatNode IsNot Nothing AndAlso lobjDepartureLonNode IsNot Nothing Then
                         Dim ldblDepartureLatTestValue As Double
                         If Double.TryParse(lobjDepartureLatNode.InnerText, NumberStyles.Any, CultureInfo.InvariantCulture, ldblDepartureLatTestValue) Then
                             Plan.DepartureLat = Double.Parse(lobjDepartureLatNode.InnerText, CultureInfo.InvariantCulture)
@@ -165,7 +161,7 @@ Public Class SimBriefClient
 
                     ' This uses the same rule as the departure block: a missing or unparsable
                     ' latitude leaves the previous arrival coordinates in place.
-                    If destLatNode IsNot Nothing AndAlso destLonNode IsNot Nothing Then
+                    If lobjArrivalLatNode IsNot Nothing AndAlso lobjArrivalLonNode IsNot Nothing Then
                         Dim ldblArrivalLatTestValue As Double
                         If Double.TryParse(lobjArrivalLatNode.InnerText, NumberStyles.Any, CultureInfo.InvariantCulture, ldblArrivalLatTestValue) Then
                             Plan.ArrivalLat = Double.Parse(lobjArrivalLatNode.InnerText, CultureInfo.InvariantCulture)
