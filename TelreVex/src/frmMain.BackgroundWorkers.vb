@@ -58,9 +58,6 @@ Partial Public Class frmMain
             ' e.Cancel = True makes RunWorkerCompleted see e.Cancelled, so the Result set here is
             ' never read there.
             e.Result = False
-        Catch ex As Exception
-            ' Alle anderen Fehler weiter oben behandeln
-            Throw
         End Try
     End Sub
 
@@ -104,9 +101,6 @@ Partial Public Class frmMain
             ' Wird geworfen, wenn NotifyCancel() aufgerufen wurde
             e.Cancel = True
             e.Result = False
-        Catch ex As Exception
-            ' Alle anderen Fehler weiter oben behandeln
-            Throw
         End Try
     End Sub
 
@@ -147,9 +141,6 @@ Partial Public Class frmMain
             ' Wird geworfen, wenn NotifyCancel() aufgerufen wurde
             e.Cancel = True
             e.Result = False
-        Catch ex As Exception
-            ' Alle anderen Fehler weiter oben behandeln
-            Throw
         End Try
     End Sub
 

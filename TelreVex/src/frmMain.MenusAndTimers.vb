@@ -365,8 +365,6 @@ Partial Public Class frmMain
             ' Setting e.Cancel makes RunWorkerCompleted see Cancelled = True.
             e.Cancel = True
             e.Result = False
-        Catch ex As Exception
-            Throw
         End Try
     End Sub
 
@@ -405,8 +403,6 @@ Partial Public Class frmMain
         Catch ex As OperationCanceledException
             e.Cancel = True
             e.Result = False
-        Catch ex As Exception
-            Throw
         End Try
 
     End Sub
@@ -443,8 +439,6 @@ Partial Public Class frmMain
         Catch ex As OperationCanceledException
             e.Cancel = True
             e.Result = False
-        Catch ex As Exception
-            Throw
         End Try
 
     End Sub
@@ -497,8 +491,6 @@ Partial Public Class frmMain
         Catch ex As OperationCanceledException
             e.Cancel = True
             e.Result = False
-        Catch ex As Exception
-            Throw
         End Try
 
     End Sub
@@ -545,8 +537,6 @@ Partial Public Class frmMain
         Catch ex As OperationCanceledException
             e.Cancel = True
             e.Result = False
-        Catch ex As Exception
-            Throw
         End Try
 
     End Sub
@@ -634,8 +624,6 @@ Partial Public Class frmMain
         Catch ex As OperationCanceledException
             e.Cancel = True
             e.Result = False
-        Catch ex As Exception
-            Throw
         End Try
     End Sub
 
@@ -709,8 +697,6 @@ Partial Public Class frmMain
         Catch ex As OperationCanceledException
             e.Cancel = True
             e.Result = False
-        Catch ex As Exception
-            Throw
         End Try
     End Sub
 
