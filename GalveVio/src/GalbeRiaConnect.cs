@@ -229,6 +229,8 @@ namespace GalveVio
             // exception.
             if (!_host.Subscribe(VERSION))
             {
+                // Aborted so the refused channel is not left open and the guard tries again.
+                ((ICommunicationObject)_host).Abort();
                 throw new VersionMismatchException(VERSION);
             }
 

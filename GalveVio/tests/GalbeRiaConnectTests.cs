@@ -36,6 +36,7 @@ public class GalbeRiaConnectTests(StandIn standIn) : IClassFixture<StandIn>
         {
             using var mismatched = new GalbeRiaConnect();
             Assert.Throws<VersionMismatchException>(() => mismatched.Connect("127.0.0.2"));
+            Assert.False(mismatched.isConnected);
         }
         finally { other.Kill(); }
     }
