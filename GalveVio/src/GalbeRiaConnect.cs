@@ -308,9 +308,8 @@ namespace GalveVio
             }
             catch
             { }
-            // Always returns false, whatever the host answered, so Register also always returns
-            // false.
-            return false;
+            // True only when the host accepted the DataRef.
+            return dataRef.DataRefState == DataRefStateEnum.OK;
         }
 
         internal void unRegister(DataRef dataRef)
@@ -384,7 +383,7 @@ namespace GalveVio
             onDataRefsUpdated?.Invoke();
         }
         /// <summary>
-        /// Any exception from the call is swallowed, and the method then returns true.
+        /// Any exception from the call is swallowed, and the method then returns false.
         /// </summary>
         internal bool writeDataRef(int channel, object value)
         {
@@ -395,7 +394,7 @@ namespace GalveVio
             catch
             {
             }
-            return true;
+            return false;
         }
 
         public IEnumerable<DataRefDescription> getDataRefDescriptions()
