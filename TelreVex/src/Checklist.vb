@@ -969,10 +969,12 @@ Public Class Checklist
     ''' Step-by-step state machine, one call per press. The first press announces the checklist and
     ''' plays the first call. Each later press plays the current response, ticks it, then plays the
     ''' next call or finishes. For example, 3 phrases take 4 presses: start, then one confirm per
-    ''' phrase. The current entry must exist and contain a comma, since both parts are read before
-    ''' any check.
+    ''' phrase. The current entry must contain a comma, since both parts are read before any check.
+    ''' A press with no phrase loaded, or after the last checklist is done, does nothing.
     ''' </summary>
     Private Async Sub HandleButtonPress()
+
+        If fintCurrentIndex >= lstCheckPhrase.Items.Count OrElse fintChecklistIndex >= lstChecklist.Items.Count Then Return
 
         ' Phrase lesen
         Dim lparts = lstCheckPhrase.Items(fintCurrentIndex).ToString.Split(","c)
