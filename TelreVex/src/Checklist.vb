@@ -557,7 +557,7 @@ Public Class Checklist
                 Return "TakeoffChecklist"
 
             Case "Takeoff"
-                Return "TaxiChecklist"
+                Return "TakeoffChecklist"
 
             Case "After Takeoff"
                 Return "AfterTakeoffChecklist"

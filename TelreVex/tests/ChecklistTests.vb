@@ -60,6 +60,16 @@ Public Class ChecklistTests
             ' With the completion call, which plays after the item is checked.
             Assert.True(WaitFor(Function() OnUi(Function() Task.FromResult(f.lstCheckList.GetItemChecked(Taxi))) AndAlso Directory.GetFiles(lstrAudio, "*.wav").Length >= 12, 5))
             Assert.Equal(12, Directory.GetFiles(lstrAudio, "*.wav").Length)
+
+            ' Takeoff (row 5) announces its own checklist.
+            OnUi(Sub() f.lstCheckList.SelectedIndex = 5)
+            lintLog = LogText().Length
+            For Each lintLines In {2, 4, 5}
+                Press(f)
+                Assert.True(WaitFor(Function() PlayedLines(lintLog).Length = lintLines))
+                Threading.Thread.Sleep(1500)
+            Next
+            Assert.Equal("Pilot/TakeoffChecklist", PlayedLines(lintLog)(0))
         Finally
             Directory.Delete(lstrAudio, True)
             Environment.SetEnvironmentVariable("TELREVEX_AUDIO_OUT", Nothing)
