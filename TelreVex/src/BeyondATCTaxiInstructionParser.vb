@@ -185,8 +185,8 @@ Public Class BeyondATCTaxiInstructionParser
                 lstrTaxiwayPart = Regex.Replace(lstrTaxiwayPart, ",?\s*hold\s+short\s+of\s+runway\s+[0-9]{1,2}[LRC]?.*$", "", RegexOptions.IgnoreCase)
                 lstrTaxiwayPart = Regex.Replace(lstrTaxiwayPart, ",?\s*cross\s+runway\s+[0-9]{1,2}[LRC]?.*$", "", RegexOptions.IgnoreCase)
 
-                ' Splits only on commas, so "Lima and Lima" stays one entry, LIMA AND LIMA.
-                For Each lstrRaw In lstrTaxiwayPart.Split(","c)
+                ' Splits on commas and on "and", so "Lima and Lima" gives LIMA twice and the filter below keeps one.
+                For Each lstrRaw In Regex.Split(lstrTaxiwayPart, ",|\band\b", RegexOptions.IgnoreCase)
 
                     Dim lstrTaxiway = lstrRaw.Trim.TrimEnd("."c).ToUpper
 
@@ -367,7 +367,7 @@ Public Class BeyondATCTaxiInstructionParser
                 atcText.Substring(lastMatch.Index + lastMatch.Length).Trim
             taxiwayPart = Regex.Replace(taxiwayPart, "\.\s.*$", "", RegexOptions.Singleline)
 
-            For Each raw In taxiwayPart.Split(","c)
+            For Each raw In Regex.Split(taxiwayPart, ",|\band\b", RegexOptions.IgnoreCase)
 
                 Dim taxiway = raw.Trim.ToUpper
 

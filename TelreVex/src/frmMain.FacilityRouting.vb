@@ -347,7 +347,7 @@ Partial Public Class frmMain
             RegexOptions.IgnoreCase)
 
             If lmatVia.Success Then
-                Dim larrWays() As String = lmatVia.Groups(1).Value.Split(","c)
+                Dim larrWays() As String = Regex.Split(lmatVia.Groups(1).Value, ",|\band\b", RegexOptions.IgnoreCase)
 
                 For Each lstrWay In larrWays
                     Dim lstrCleanWay As String = lstrWay.Trim().TrimEnd("."c).ToUpperInvariant()
@@ -380,7 +380,7 @@ Partial Public Class frmMain
     RegexOptions.IgnoreCase)
 
         If lmatVia2.Success Then
-            Dim larrWays() As String = lmatVia2.Groups(1).Value.Split(","c)
+            Dim larrWays() As String = Regex.Split(lmatVia2.Groups(1).Value, ",|\band\b", RegexOptions.IgnoreCase)
 
             For Each lstrWay In larrWays
                 ' Unlike the other blocks, this one does not trim a trailing period.
@@ -404,7 +404,7 @@ Partial Public Class frmMain
     RegexOptions.IgnoreCase)
 
         If lmatContinue.Success Then
-            Dim larrWays() As String = lmatContinue.Groups(1).Value.Split(","c)
+            Dim larrWays() As String = Regex.Split(lmatContinue.Groups(1).Value, ",|\band\b", RegexOptions.IgnoreCase)
 
             For Each lstrWay In larrWays
                 Dim lstrCleanWay As String = lstrWay.Trim().TrimEnd("."c).ToUpperInvariant()
@@ -434,7 +434,7 @@ Partial Public Class frmMain
         RegexOptions.IgnoreCase).Trim().TrimEnd(","c, " "c)
 
             Dim larrResult As New List(Of String)
-            Dim larrWays() As String = lstrVia.Split(","c)
+            Dim larrWays() As String = Regex.Split(lstrVia, ",|\band\b", RegexOptions.IgnoreCase)
 
             For Each lstrWay In larrWays
                 Dim lstrCleanWay As String = lstrWay.Trim().TrimEnd("."c).ToUpperInvariant()
@@ -515,7 +515,7 @@ Partial Public Class frmMain
                 RegexOptions.IgnoreCase)
 
                 If lmatVia.Success Then
-                    Dim larrWays() As String = lmatVia.Groups(1).Value.Split(","c)
+                    Dim larrWays() As String = Regex.Split(lmatVia.Groups(1).Value, ",|\band\b", RegexOptions.IgnoreCase)
 
                     For Each lstrWay In larrWays
                         Dim lstrCleanWay As String = lstrWay.Trim().TrimEnd("."c).ToUpperInvariant()
@@ -546,7 +546,7 @@ Partial Public Class frmMain
     RegexOptions.IgnoreCase)
 
         If lmatVia2.Success Then
-            Dim larrWays() As String = lmatVia2.Groups(1).Value.Split(","c)
+            Dim larrWays() As String = Regex.Split(lmatVia2.Groups(1).Value, ",|\band\b", RegexOptions.IgnoreCase)
 
             For Each lstrWay In larrWays
                 Dim lstrCleanWay As String = lstrWay.Trim().ToUpperInvariant()
@@ -569,7 +569,7 @@ Partial Public Class frmMain
     RegexOptions.IgnoreCase)
 
         If lmatContinue.Success Then
-            Dim larrWays() As String = lmatContinue.Groups(1).Value.Split(","c)
+            Dim larrWays() As String = Regex.Split(lmatContinue.Groups(1).Value, ",|\band\b", RegexOptions.IgnoreCase)
 
             For Each lstrWay In larrWays
                 Dim lstrCleanWay As String = lstrWay.Trim().TrimEnd("."c).ToUpperInvariant()
@@ -597,7 +597,7 @@ Partial Public Class frmMain
         RegexOptions.IgnoreCase).Trim().TrimEnd(","c, " "c)
 
             Dim larrResult As New List(Of String)
-            Dim larrWays() As String = lstrVia.Split(","c)
+            Dim larrWays() As String = Regex.Split(lstrVia, ",|\band\b", RegexOptions.IgnoreCase)
 
             For Each lstrWay In larrWays
                 Dim lstrCleanWay As String = lstrWay.Trim().TrimEnd("."c).ToUpperInvariant()

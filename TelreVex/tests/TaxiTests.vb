@@ -78,8 +78,9 @@ Public Class TaxiTests
         Assert.Equal(5, lobjPoints.Count)
         Assert.Equal(50.033333 + 1379 / 111320.0, lobjPoints.Last().Lat, 4)
         Assert.Equal(8.570556 + 1152 / (111320.0 * Math.Cos(50.033333 * Math.PI / 180)), lobjPoints.Last().Lon, 4)
-        ' A sentence after the taxiway list is no part of it.
+        ' A sentence after the taxiway list is no part of it, and "and" joins two names.
         Assert.Equal(5, PostTaxi("{""Airport"":""EDDF"",""RawText"":""Lufthansa 100, taxi to runway 25C via L, N8. Contact ground on 121.900.""}")("TaxiRoute").Count())
+        Assert.Equal(5, PostTaxi("{""Airport"":""EDDF"",""RawText"":""Lufthansa 100, taxi to runway 25C via L and N8""}")("TaxiRoute").Count())
 
         ' The route's GeoJSON: [lon, lat] from the stand, then the route's nodes.
         Dim lobjLine = JObject.Parse(File.ReadAllText(Path.Combine(WebRoot, "airport_taxi_eddf.geojson")))("features")(0)("geometry")("coordinates")
